@@ -1,0 +1,16 @@
+using System;
+using DWSIM.UnitOperations.Streams;
+using DWSIM.UnitOperations;
+using Java.Lang;
+
+namespace LanleFen
+{
+	/// <summary>
+	/// The Java.Lang.Object base lets this flowsheet holder pass through Android APIs that take
+	/// Java objects.
+	/// </summary>
+	public class FlowsheetWrapper : Java.Lang.Object
+	{
+        public Flowsheet fs;
+	}
+}
