@@ -43,7 +43,7 @@ namespace LanleFen
 
             AddView(Inflate(Context, Resource.Layout.layout_about, null));
 
-            FindViewById<TextView>(Resource.Id.tvtm).Text = Resources.GetString(Resource.String.dwsim_license_text);
+            FindViewById<TextView>(Resource.Id.tvtm).Text = Resources.GetString(Resource.String.license_text);
 
             // VersionName is read from the installed package, so it always matches the running
             // build.

@@ -12,8 +12,6 @@ using Android.Runtime;
 using Android.Text;
 using Android.Views;
 using Android.Widget;
-using CT;
-using DWSIM.Thermodynamics.Streams;
 using LanleFen.Code;
 using Microsoft.AppCenter.Crashes;
 using PortableSharedClasses.SystemsOfUnits;

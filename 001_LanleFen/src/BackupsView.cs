@@ -1,7 +1,6 @@
 using System.IO;
 using System.IO.Compression;
 using System.Xml.Linq;
-using DWSIM.Interfaces;
 using Android.App;
 using Android.Content;
 using Android.Util;

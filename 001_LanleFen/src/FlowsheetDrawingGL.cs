@@ -181,6 +181,16 @@ namespace LanleFen
 		/// </summary>
 		public void AddObject(string objtname, int x, int y)
 		{
+			AddObject(fsheet, objtname, x, y);
+			this.Invalidate();
+		}
+
+		/// <summary>
+		/// Adds the item named objtname to fsheet at drawing coordinates x, y. Shared by both
+		/// flowsheet renderers.
+		/// </summary>
+		public static void AddObject(PortableInterfaces.IFlowsheet fsheet, string objtname, int x, int y)
+		{
 
 			int count = fsheet.SimulationObjects.Count;
 
@@ -285,8 +295,6 @@ namespace LanleFen
 			{
 				fsheet.AddObject(gObjType, x, y, "");
 			}
-
-			this.Invalidate();
 
 		}
 	}

@@ -1,6 +1,4 @@
 using System;
-using DWSIM.UnitOperations.Streams;
-using DWSIM.UnitOperations;
 using Java.Lang;
 
 namespace LanleFen

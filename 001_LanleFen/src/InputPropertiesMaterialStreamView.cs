@@ -12,7 +12,6 @@ using Android.Text;
 
 using PortableDTL.DTL.SimulationObjects.Streams;
 using Android.Graphics;
-using PortableDTL.DTL.DWSIM.GlobalSettings;
 using LanleFen.Code;
 using PortableInterfaces;
 using PortableDTL;

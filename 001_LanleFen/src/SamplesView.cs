@@ -53,7 +53,7 @@ namespace LanleFen
 			var samplefiles = mc.Assets.List("").Where((arg) => arg.ToLower().EndsWith(".xml", StringComparison.Ordinal));
 
 			foreach (var sample in samplefiles){
-				var row = CreateAndAddButtonRow(this, Resource.Mipmap.dwsim, sample, (arg1, arg2, arg3) => {
+				var row = CreateAndAddButtonRow(this, Resource.Mipmap.ic_launcher, sample, (arg1, arg2, arg3) => {
 					// The list dialog closes before loading starts, so it is gone even when the
 					// load fails.
 					if (dialog != null) dialog.Dismiss();

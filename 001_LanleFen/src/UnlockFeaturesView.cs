@@ -8,7 +8,6 @@ using Android.Widget;
 using Android.OS;
 using Java.Lang;
 using Android.Util;
-using WELNOLIO.ExtensionMethods;
 using System.Drawing;
 using Plugin.InAppBilling;
 using LanleFen.Code;

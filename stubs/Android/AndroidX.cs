@@ -1,0 +1,103 @@
+// Phone stand-in: AndroidX.AppCompat.App (AppCompatActivity, AlertDialog) and Material's Snackbar.
+using System;
+using Android.App;
+using Android.Content;
+using Android.Views;
+
+namespace AndroidX.AppCompat.App
+{
+    public class AppCompatActivity : Activity
+    {
+        /// <summary>What the previous instance retained before a simulated configuration change (Phone.Recreate).</summary>
+        public Java.Lang.Object LastCustomNonConfigurationInstance => LastInstance;
+
+        public virtual Java.Lang.Object OnRetainCustomNonConfigurationInstance() => null;
+
+        internal override Java.Lang.Object RetainInstance() => OnRetainCustomNonConfigurationInstance();
+    }
+
+    public class AlertDialog : Android.App.AlertDialog
+    {
+        protected internal AlertDialog(Context context) : base(context)
+        {
+        }
+
+        public new class Builder : Java.Lang.Object
+        {
+            private readonly Context context;
+            private readonly DialogSpec spec = new DialogSpec();
+
+            public Builder(Context context)
+            {
+                this.context = context;
+            }
+
+            public Builder SetTitle(string title) { spec.Title = title; return this; }
+            public Builder SetMessage(string message) { spec.Message = message; return this; }
+            public Builder SetIcon(int iconId) { spec.Icon = iconId; return this; }
+            public Builder SetView(View view) { spec.View = view; return this; }
+            public Builder SetCancelable(bool cancelable) { spec.Cancelable = cancelable; return this; }
+            public Builder SetPositiveButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-1] = (text, handler); return this; }
+            public Builder SetNegativeButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-2] = (text, handler); return this; }
+            public Builder SetNeutralButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-3] = (text, handler); return this; }
+
+            public AlertDialog Create()
+            {
+                var dialog = new AlertDialog(context);
+                dialog.Apply(spec);
+                return dialog;
+            }
+
+            public AlertDialog Show()
+            {
+                var dialog = Create();
+                dialog.Show();
+                return dialog;
+            }
+        }
+    }
+}
+
+namespace Google.Android.Material.Snackbar
+{
+    using global::Android.App;
+    using global::Android.Views;
+
+    public class Snackbar : Java.Lang.Object
+    {
+        private readonly View view;
+        private string actionText;
+        private Action<View> action;
+
+        private Snackbar(View view, string text)
+        {
+            this.view = view;
+            Text = text;
+        }
+
+        public string Text { get; }
+
+        public static Snackbar Make(View view, string text, int duration) => new Snackbar(view, text);
+
+        public Snackbar SetAction(string text, Action<View> action)
+        {
+            actionText = text;
+            this.action = action;
+            return this;
+        }
+
+        public void Show()
+        {
+            Phone.LastSnackbar = this;
+            Phone.AddLog("snackbar: " + Text + (actionText != null ? " [" + actionText + "]" : ""));
+        }
+
+        /// <summary>Stand-in: the user presses the snackbar's action (false when it has none).</summary>
+        public bool PressAction()
+        {
+            if (action == null) return false;
+            action(view);
+            return true;
+        }
+    }
+}
