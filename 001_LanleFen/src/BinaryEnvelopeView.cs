@@ -62,9 +62,10 @@ namespace LanleFen
             string d = flowsheet.FlowsheetOptions.NumberFormat;
 
             var complist = flowsheet.SelectedCompounds.Values.Select(x2 => x2.Name).ToList();
-            // A blank entry at position 0 keeps spinner positions aligned with complist, which is
-            // later indexed by SelectedItemPosition to get the compound name.
-            complist.Insert(0, "");
+            // A "touch to select..." entry at position 0 (as in the envelope types array) keeps
+            // spinner positions aligned with complist, which is later indexed by
+            // SelectedItemPosition to get the compound name, and is refused by the build guard.
+            complist.Insert(0, Shared.SpinnerHint);
 
             var spinnerComp1 = Shared.CreateAndAddSpinnerRow(
                 this, Resource.Id.linearLayout1, "Compound 1", complist, 0,

@@ -226,7 +226,7 @@ namespace LanleFen
                         sc3.SetTextColor(Android.Graphics.Color.White);
                         if (!rx.Components.ContainsKey(comp.Name))
                         {
-                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, double.Parse(sc3.Text), 0.0f));
+                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, double.Parse(sc3.Text)));
                         }
                         else
                         {

@@ -530,8 +530,8 @@ namespace LanleFen {
                 ed.Apply();
             }
 
-            SharedOptions.ChartScale = prefs.GetInt("CHART_S", SharedOptions.ChartScale);
-            SharedOptions.ChartZoomable = prefs.GetBoolean("CHART_Z", SharedOptions.ChartZoomable);
+            SharedOptions.ChartScale = prefs.GetInt("CHARTS_S", SharedOptions.ChartScale);
+            SharedOptions.ChartZoomable = prefs.GetBoolean("CHARTS_Z", SharedOptions.ChartZoomable);
 
             // analytics, metrics and crash report initialization
 
@@ -1943,7 +1943,7 @@ namespace LanleFen {
                 y1 = 0.0f;
             }
             y2 = e.Event.GetY();
-            if (y1 > 0.0f && (-y2 - y1) > 4 && e.Event.Action == MotionEventActions.Move)
+            if (y1 > 0.0f && (-y2 + y1) > 4 && e.Event.Action == MotionEventActions.Move)
             {
                 var b = (ImageButton)sender;
                 if ((int)Build.VERSION.SdkInt >= 24)
@@ -2218,6 +2218,14 @@ namespace LanleFen {
                     {
                         builder2.Create().Show();
                     }
+                }
+            }
+            if (requestCode == 71 && resultCode == Result.Ok)
+            {
+                using (var writer = new StreamWriter(ContentResolver.OpenOutputStream(data.Data)))
+                {
+                    writer.Write(Newtonsoft.Json.JsonConvert.SerializeObject(Data, Newtonsoft.Json.Formatting.Indented));
+                    Toast.MakeText(this, "Compound data saved successfully.", ToastLength.Short).Show();
                 }
             }
         }

@@ -565,11 +565,13 @@ namespace LanleFen
 
             if (!ongradient)
             {
+                // A copy: the closure runs later, after the sign flip below.
+                var shown = objval;
                 (this.Context as Activity).RunOnUiThread(() =>
                 {
                     if (AndHUD.Shared.CurrentDialog != null)
                     {
-                        AndHUD.Shared.statusText.Text = "Optimizing flowsheet, please wait...\n" + "\n" + "Objective Function Value: " + objval.ToString("G8") + "\n\n(touch to abort calculation)";
+                        AndHUD.Shared.statusText.Text = "Optimizing flowsheet, please wait...\n" + "\n" + "Objective Function Value: " + shown.ToString("G8") + "\n\n(touch to abort calculation)";
                     }
                 });
             }
@@ -630,7 +632,7 @@ namespace LanleFen
 
         /// <summary>
         /// This is a penalty for CON variables, added to the objective before any sign flip. A
-        /// value below the lower bound adds 1e6 per unit of violation. Otherwise the
+        /// value outside its bounds adds 1e6 per unit of violation. Otherwise the
         /// inverse-distance terms apply. For example, with bounds 0..10 and value 2: 1/2 + 1/(2 -
         /// 10) = 0.375, then scaled by r. An unset limit counts as 0.
         /// </summary>
@@ -651,7 +653,7 @@ namespace LanleFen
                 {
                     sum += -rlow * 1000000.0;
                 }
-                else if (rhigh > 1)
+                else if (rhigh > 0)
                 {
                     sum += rhigh * 1000000.0;
                 }

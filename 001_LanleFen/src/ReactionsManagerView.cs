@@ -213,8 +213,9 @@ namespace LanleFen
                         {
                             if (!rset.Reactions.ContainsKey(item.ID))
                             {
-                                // Picking a rank for a non-member adds it as active.
-                                rset.Reactions.Add(item.ID, new ReactionSetBase(item.ID, a3.SelectedItemPosition, true));
+                                // Picking a rank for a non-member adds it as active. A non-member
+                                // shows rank 0, so position 0 is only the spinner's initial event.
+                                if (a3.SelectedItemPosition != 0) rset.Reactions.Add(item.ID, new ReactionSetBase(item.ID, a3.SelectedItemPosition, true));
                             }
                             else
                             {

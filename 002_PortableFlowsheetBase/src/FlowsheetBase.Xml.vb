@@ -295,8 +295,6 @@ Partial Public Class FlowsheetBase
         Dim sa = root.Element("SensitivityAnalysisCase")
         If sa IsNot Nothing Then SensitivityAnalysisCase = DirectCast(FromJson(sa.Value, GetType(Optimization.SensitivityAnalysisCase)), Optimization.SensitivityAnalysisCase)
 
-        AddDefaultReactionSet()
-
     End Sub
 
     ' ---- report ----

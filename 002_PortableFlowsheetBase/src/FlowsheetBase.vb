@@ -67,21 +67,15 @@ Partial Public Class FlowsheetBase
     Public Sub New()
         _surface = New Global.PortableFlowsheetBase.FlowsheetSurface(Me)
         MobileSpreadsheet = New Global.PortableFlowsheetBase.MobileSpreadsheet(Me)
-        AddDefaultReactionSet()
     End Sub
 
-    Private Sub AddDefaultReactionSet()
-        If Not ReactionSets.ContainsKey("DefaultSet") Then
-            ReactionSets.Add("DefaultSet", New ReactionSet("DefaultSet", "Default Set", "Default reaction set"))
-        End If
-    End Sub
-
-    ''' <summary>Loads the compound database into AvailableCompounds (off the calling thread).</summary>
+    ''' <summary>Loads the compound database into AvailableCompounds (off the calling thread) and gives each object type its default visible properties.</summary>
     Public Async Function Initialize() As Task
         Dim comps = Await Task.Run(Function() ConstantProperties.LoadDefaultDatabase())
         For Each c In comps
             If Not AvailableCompounds.ContainsKey(c.Name) Then AvailableCompounds.Add(c.Name, c)
         Next
+        AddDefaultProperties()
     End Function
 
     ''' <summary>Empties the model (a new simulation); the available compounds stay.</summary>
@@ -91,7 +85,6 @@ Partial Public Class FlowsheetBase
         PropertyPackages.Clear()
         Reactions.Clear()
         ReactionSets.Clear()
-        AddDefaultReactionSet()
         _surface.SelectedObject = Nothing
         _surface.DrawingObjects.Clear()
         Options = New PortableSharedClasses.FlowsheetOptions

@@ -282,6 +282,7 @@ namespace Android.Views
                 case "invisible": view.Visibility = ViewStates.Invisible; break;
             }
             if (a.Android("enabled") == "false") view.Enabled = false;
+            if (a.Android("alpha") != null) view.Alpha = float.Parse(a.Android("alpha"), System.Globalization.CultureInfo.InvariantCulture);
             if (view is LinearLayout linear && a.Android("orientation") == "vertical") linear.Orientation = Orientation.Vertical;
             if (view is TextView text)
             {

@@ -92,6 +92,15 @@ namespace Plugin.InAppBilling
             }
         }
 
+        /// <summary>Stand-in only: a test gives back what it marked, so later tests start unpaid.</summary>
+        public static void ClearOwnedForTest()
+        {
+            lock (owned)
+            {
+                owned.Clear();
+            }
+        }
+
         internal static List<InAppBillingPurchase> Owned()
         {
             lock (owned)

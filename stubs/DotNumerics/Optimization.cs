@@ -43,7 +43,8 @@ namespace DotNumerics.Optimization
 
     /// <summary>
     /// Shared settings and plumbing of the three minimisers. Each ComputeMin returns the best
-    /// point found; if the method stops without converging, the best point it evaluated.
+    /// point found; if the method stops without converging, the best point it evaluated. The
+    /// function is evaluated at that point last, so a model it drives is left there.
     /// </summary>
     public abstract class OptimizerBase
     {
@@ -52,11 +53,13 @@ namespace DotNumerics.Optimization
 
         double[] best;
         double bestValue;
+        Func<double[], double> function;
 
         protected Func<Vector<double>, double> Track(Func<double[], double> f, Func<double[], double[]> project)
         {
             best = null;
             bestValue = double.PositiveInfinity;
+            function = f;
             return v =>
             {
                 var x = project(v.ToArray());
@@ -72,9 +75,10 @@ namespace DotNumerics.Optimization
 
         protected double[] Run(Func<Vector<double>> minimize, double[] start, Func<double[], double[]> project)
         {
+            double[] x;
             try
             {
-                return project(minimize().ToArray());
+                x = project(minimize().ToArray());
             }
             catch (OperationCanceledException)
             {
@@ -82,8 +86,10 @@ namespace DotNumerics.Optimization
             }
             catch (Exception ex) when (ex is OptimizationException || ex is MathNet.Numerics.NonConvergenceException)
             {
-                return best ?? start;
+                x = best ?? start;
             }
+            function(x);
+            return x;
         }
 
         protected static double[] Clamp(double[] x, OptBoundVariable[] vars)
@@ -104,17 +110,14 @@ namespace DotNumerics.Optimization
         /// <summary>
         /// Gradient-based minimisation of f over free variables.
         /// </summary>
-        protected double[] ComputeMinGradient(Func<double[], double> f, Func<double[], double[]> g, OptVariable[] variables, bool limitedMemory)
+        protected double[] ComputeMinGradient(Func<double[], double> f, Func<double[], double[]> g, OptVariable[] variables, int memory)
         {
             var x0 = variables.Select(v => v.InitialGuess).ToArray();
-            var fv = Track(f, Same);
-            var obj = ObjectiveFunction.Gradient(fv, v => V(g(v.ToArray())));
-            return Run(() =>
-            {
-                if (limitedMemory)
-                    return new LimitedMemoryBfgsMinimizer(Tolerance, Tolerance, Tolerance, 5, MaxFunEvaluations).FindMinimum(obj, V(x0)).MinimizingPoint;
-                return new BfgsMinimizer(Tolerance, Tolerance, Tolerance, MaxFunEvaluations).FindMinimum(obj, V(x0)).MinimizingPoint;
-            }, x0, Same);
+            var s = Scales(x0);
+            Func<double[], double[]> unscale = u => u.Select((v, i) => v * s[i]).ToArray();
+            var obj = ScaledObjective(f, g, s, unscale);
+            var u0 = V(x0.Select((v, i) => v / s[i]).ToArray());
+            return Run(() => new LimitedMemoryBfgsMinimizer(Tolerance, Tolerance, Tolerance, memory, MaxFunEvaluations).FindMinimum(obj, u0).MinimizingPoint, x0, unscale);
         }
 
         /// <summary>
@@ -122,13 +125,32 @@ namespace DotNumerics.Optimization
         /// </summary>
         protected double[] ComputeMinGradient(Func<double[], double> f, Func<double[], double[]> g, OptBoundVariable[] variables)
         {
-            Func<double[], double[]> project = x => Clamp(x, variables);
-            var x0 = project(variables.Select(v => v.InitialGuess).ToArray());
-            var fv = Track(f, project);
-            var obj = ObjectiveFunction.Gradient(fv, v => V(g(project(v.ToArray()))));
-            var lo = V(variables.Select(v => v.LowerBound).ToArray());
-            var hi = V(variables.Select(v => v.UpperBound).ToArray());
-            return Run(() => new BfgsBMinimizer(Tolerance, Tolerance, Tolerance, MaxFunEvaluations).FindMinimum(obj, lo, hi, V(x0)).MinimizingPoint, x0, project);
+            var x0 = Clamp(variables.Select(v => v.InitialGuess).ToArray(), variables);
+            var s = Scales(x0);
+            Func<double[], double[]> project = u => Clamp(u.Select((v, i) => v * s[i]).ToArray(), variables);
+            var obj = ScaledObjective(f, g, s, project);
+            var lo = V(variables.Select((v, i) => v.LowerBound / s[i]).ToArray());
+            var hi = V(variables.Select((v, i) => v.UpperBound / s[i]).ToArray());
+            var u0 = V(x0.Select((v, i) => v / s[i]).ToArray());
+            return Run(() => new BfgsBMinimizer(Tolerance, Tolerance, Tolerance, MaxFunEvaluations).FindMinimum(obj, lo, hi, u0).MinimizingPoint, x0, project);
+        }
+
+        /// <summary>
+        /// The quasi-Newton methods start with unit steps, so each variable is divided by the size
+        /// of its starting value (at least 1) and they work on numbers of order one.
+        /// </summary>
+        static double[] Scales(double[] x0)
+        {
+            return x0.Select(v => Math.Max(Math.Abs(v), 1.0)).ToArray();
+        }
+
+        /// <summary>
+        /// f and its gradient g over scaled variables u (x = toX(u)); the gradient scales with s.
+        /// </summary>
+        IObjectiveFunction ScaledObjective(Func<double[], double> f, Func<double[], double[]> g, double[] s, Func<double[], double[]> toX)
+        {
+            var fv = Track(f, toX);
+            return ObjectiveFunction.Gradient(fv, u => V(g(toX(u.ToArray())).Select((d, i) => d * s[i]).ToArray()));
         }
     }
 
@@ -161,7 +183,7 @@ namespace DotNumerics.Optimization
     {
         public double[] ComputeMin(Func<double[], double> function, Func<double[], double[]> gradient, OptVariable[] variables)
         {
-            return ComputeMinGradient(function, gradient, variables, true);
+            return ComputeMinGradient(function, gradient, variables, 5);
         }
 
         public double[] ComputeMin(Func<double[], double> function, Func<double[], double[]> gradient, OptBoundVariable[] variables)
@@ -171,14 +193,14 @@ namespace DotNumerics.Optimization
     }
 
     /// <summary>
-    /// Stands in for the truncated Newton method with a full-memory BFGS (unbounded) or BFGS-B
+    /// Stands in for the truncated Newton method with a longer-memory L-BFGS (unbounded) or BFGS-B
     /// (bounded); both use the same function and gradient.
     /// </summary>
     public class TruncatedNewton : OptimizerBase
     {
         public double[] ComputeMin(Func<double[], double> function, Func<double[], double[]> gradient, OptVariable[] variables)
         {
-            return ComputeMinGradient(function, gradient, variables, false);
+            return ComputeMinGradient(function, gradient, variables, 20);
         }
 
         public double[] ComputeMin(Func<double[], double> function, Func<double[], double[]> gradient, OptBoundVariable[] variables)

@@ -20,6 +20,18 @@ namespace LanleFen.Tests
         {
             string data = Path.Combine(Path.GetTempPath(), "start-test-" + Guid.NewGuid().ToString("N"));
 
+            try
+            {
+                FirstAndSecondStart(data);
+            }
+            finally
+            {
+                try { Directory.Delete(data, true); } catch (IOException) { }
+            }
+        }
+
+        private static void FirstAndSecondStart(string data)
+        {
             using (var s = new Session(data))
             {
                 s.Start();

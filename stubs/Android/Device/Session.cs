@@ -20,6 +20,7 @@ namespace Device
     public sealed class Session : IDisposable
     {
         private readonly List<View> numbered = new List<View>();
+        private readonly HashSet<Activity> seen = new HashSet<Activity>();
         private long clock = Environment.TickCount64;
 
         public Session(string dataDir = null)
@@ -38,6 +39,9 @@ namespace Device
             Directory.CreateDirectory(DataDir);
             Phone.DataDir = DataDir;
             Environment.SetEnvironmentVariable("HOME", DataDir);
+            // .NET on Unix answers SpecialFolder.Personal/MyDocuments with $HOME/Documents, and "" (so
+            // paths under the working folder) while that folder is missing; the phone's personal folder always exists.
+            Directory.CreateDirectory(Path.Combine(DataDir, "Documents"));
             Phone.TakeLog();
             Phone.BeginCommand();
             Phone.LaunchMainLauncher(Assembly.Load("LanleFen"));
@@ -71,7 +75,14 @@ namespace Device
                     case "check": OnUi(() => Check(Find(rest))); break;
                     case "button": OnUi(() => PressButton(rest)); break;
                     case "back": Back(); break;
-                    case "canvas": { var p = Numbers(rest, 2); OnUi(() => CanvasTap(p[0], p[1])); break; }
+                    case "canvas":
+                        {
+                            bool hold = rest.EndsWith(" long");
+                            if (hold) rest = rest.Substring(0, rest.Length - 5);
+                            var p = Numbers(rest, rest.Split(' ', StringSplitOptions.RemoveEmptyEntries).Length > 2 ? 4 : 2);
+                            OnUi(() => CanvasTap(p, hold));
+                            break;
+                        }
                     case "drag": Drag(rest); break;
                     case "pick": Pick(rest); break;
                     case "hud": OnUi(() => { if (!AndHUD.Shared.Touch()) throw new DeviceException("no HUD is showing"); }); break;
@@ -117,12 +128,17 @@ namespace Device
                 Phone.Invoke(top.Finish);
                 Phone.RunUntilIdle(TimeSpan.FromSeconds(5));
             }
-            Phone.TakeLog();
+            Phone.Reset();
+            // On the phone the run's process ends here, and with it the backup timer MainActivity.SetupBackup starts.
+            // In one test process that timer would go on purging and writing the next run's backup folder (the
+            // personal folder is read when it fires), so each run's timer body is held off by the flag it checks.
+            foreach (var a in seen) a.GetType().GetField("backupbusy", BindingFlags.NonPublic | BindingFlags.Instance)?.SetValue(a, true);
         }
 
         private void WaitIdle(StringBuilder sb, TimeSpan timeout)
         {
             bool idle = Phone.RunUntilIdle(timeout);
+            if (Phone.TopActivity != null) seen.Add(Phone.TopActivity);
             foreach (var l in Phone.TakeLog()) sb.AppendLine(OneLine(l));
             if (!idle) sb.AppendLine("busy: the phone is still working");
         }
@@ -156,14 +172,15 @@ namespace Device
         /// <summary>V: @idname, #n from the last screen, or a label/text (a row's label finds its editor).</summary>
         private View Find(string v)
         {
+            if (v.Length > 1 && v.StartsWith("\"") && v.EndsWith("\"")) v = v.Substring(1, v.Length - 2);
             if (v.Length == 0) throw new DeviceException("which view?");
-            var root = TopRoot(out _);
+            var root = TopRoot(out var dialog);
             if (v.StartsWith("#") && int.TryParse(v.Substring(1), out int n))
             {
                 if (n < 1 || n > numbered.Count) throw new DeviceException("no view " + v + " in the last screen");
                 return numbered[n - 1];
             }
-            if (root == null) throw new DeviceException("nothing is showing");
+            if (root == null) throw new DeviceException(dialog != null ? "the top dialog shows only a message and buttons" : "nothing is showing");
             var views = root.Descendants().ToList();
             if (v.StartsWith("@"))
             {
@@ -369,14 +386,17 @@ namespace Device
             }
         }
 
-        private void CanvasTap(float x, float y)
+        /// <summary>canvas X Y: a tap; canvas X Y X2 Y2: press at X Y, move to X2 Y2 and release there; "long" at the end holds the press 600 ms.</summary>
+        private void CanvasTap(float[] p, bool hold)
         {
             NoDialog();
             var canvas = Canvas();
             float zoom = Zoom(canvas);
             long t = NextGesture();
-            canvas.DispatchTouch(Event(t, t, MotionEventActions.Down, x * zoom, y * zoom));
-            canvas.DispatchTouch(Event(t, t + 50, MotionEventActions.Up, x * zoom, y * zoom));
+            float x = p[p.Length - 2] * zoom, y = p[p.Length - 1] * zoom;
+            canvas.DispatchTouch(Event(t, t, MotionEventActions.Down, p[0] * zoom, p[1] * zoom));
+            if (p.Length > 2) canvas.DispatchTouch(Event(t, t + 50, MotionEventActions.Move, x, y));
+            canvas.DispatchTouch(Event(t, t + (hold ? 600 : 100), MotionEventActions.Up, x, y));
         }
 
         /// <summary>drag V X Y: the palette button is pulled upwards (starting a drag) and dropped on the canvas.</summary>
@@ -396,12 +416,13 @@ namespace Device
                 CheckUsable(button);
                 canvas = Canvas();
                 zoom = Zoom(canvas);
-                float x = Math.Max(1, button.Width) / 2f;
+                // The finger goes down mid-button and moves 10 px up, still on the button.
+                float x = Math.Max(1, button.Width) / 2f, y = Math.Max(20, button.Height) / 2f;
                 long t = NextGesture();
-                button.DispatchTouch(Event(t, t, MotionEventActions.Down, x, 10));
-                button.DispatchTouch(Event(t, t + 100, MotionEventActions.Move, x, -30));
+                button.DispatchTouch(Event(t, t, MotionEventActions.Down, x, y));
+                button.DispatchTouch(Event(t, t + 100, MotionEventActions.Move, x, y - 10));
                 if (Phone.DragClip == null) throw new DeviceException("the view started no drag");
-                button.DispatchTouch(Event(t, t + 150, MotionEventActions.Cancel, x, -30));
+                button.DispatchTouch(Event(t, t + 150, MotionEventActions.Cancel, x, y - 10));
             });
             Phone.DropTarget = canvas;
             try
@@ -497,6 +518,7 @@ namespace Device
                 if (id != null) sb.Append(" @").Append(id);
                 sb.Append(Details(view));
                 if (!view.Enabled) sb.Append(" [disabled]");
+                if (view.Alpha < 1f) sb.Append(" [alpha " + view.Alpha.ToString("0.##", CultureInfo.InvariantCulture) + "]");
                 if (view.Visibility == ViewStates.Gone) sb.Append(" [gone]");
                 if (view.Visibility == ViewStates.Invisible) sb.Append(" [invisible]");
                 sb.AppendLine();
@@ -523,9 +545,22 @@ namespace Device
                     return " = " + np.Value + " (" + np.MinValue + ".." + np.MaxValue + ")";
                 case ImageView iv:
                     return iv.Tag == null ? "" : " tag" + Quote(iv.Tag.ToString());
+                case OxyPlot.Xamarin.Android.PlotView pv:
+                    return pv.Model == null ? " (no chart)" : Quote(pv.Model.Title) + string.Concat(pv.Model.Series.Select(SeriesText));
                 default:
                     return "";
             }
+        }
+
+        /// <summary>A chart series as the eye takes it in: title, points, first and last, and whether y only rises or only falls.</summary>
+        private static string SeriesText(OxyPlot.Series.Series s)
+        {
+            var pts = s is OxyPlot.Series.DataPointSeries d ? d.Points.Select(p => (p.X, p.Y)).ToList()
+                : s is OxyPlot.Series.ScatterSeries sc ? sc.Points.Select(p => (p.X, p.Y)).ToList() : new List<(double X, double Y)>();
+            string P((double X, double Y) p) => "(" + p.X.ToString("G5", CultureInfo.InvariantCulture) + ", " + p.Y.ToString("G5", CultureInfo.InvariantCulture) + ")";
+            var dy = pts.Skip(1).Select((p, i) => p.Y - pts[i].Y).ToList();
+            string trend = dy.Count == 0 ? "" : dy.All(v => v > 0) ? ", y rising" : dy.All(v => v < 0) ? ", y falling" : "";
+            return " | " + s.Title + ": " + pts.Count + " points" + (pts.Count == 0 ? "" : " " + P(pts[0])) + (pts.Count > 1 ? " .. " + P(pts[pts.Count - 1]) : "") + trend;
         }
 
         private static (string, string) Split(string rest)

@@ -16,7 +16,8 @@ namespace PortableDTL
 
         public static double ToDoubleFromCurrent(this string s)
         {
-            return double.Parse(s, NumberStyles.Float, CultureInfo.CurrentCulture);
+            // the views show numbers with group separators (N4) and parse them back
+            return double.Parse(s, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.CurrentCulture);
         }
 
         /// <summary>A number (current culture, then invariant) or an arithmetic expression; 0 when neither.</summary>

@@ -12,6 +12,7 @@ using PortableDTL.UnitOperations;
 using PortableInterfaces.Enums;
 using PortableSharedClasses.BaseClasses;
 using PortableSharedClasses.Exceptions;
+using PortableSharedClasses.SystemsOfUnits;
 
 namespace PortableDTL.Reactors
 {
@@ -227,10 +228,11 @@ namespace PortableDTL.Reactors
             return -g;
         }
 
+        /// <summary>ln of the reaction quotient: vapour-phase reactions (and the fugacity or partial pressure bases) on y P / 1 atm, others on mole fractions.</summary>
         private static double LnQ(Reaction r, Dictionary<string, double> n, double p)
         {
             double nt = n.Values.Sum(), q = 0;
-            bool pres = r.ReactionBasis == ReactionBasis.Fugacity || r.ReactionBasis == ReactionBasis.PartialPressure;
+            bool pres = r.ReactionPhase == PhaseName.Vapor || r.ReactionBasis == ReactionBasis.Fugacity || r.ReactionBasis == ReactionBasis.PartialPressure;
             foreach (var c in r.Components.Values)
             {
                 double x = Math.Max(n.TryGetValue(c.CompName, out var v) ? v : 0, 1e-300) / nt;
@@ -479,18 +481,21 @@ namespace PortableDTL.Reactors
             l.Add(P(this is Reactor_CSTR ? "PROP_CR_0" : "PROP_PF_0", u => u.volume, () => Volume, v => Volume = v));
         }
 
-        /// <summary>Rate of a reaction (base reactant consumed) at compound flows n (mol/s), T and volumetric flow q (m3/s).</summary>
-        protected static double Rate(Reaction r, Dictionary<string, double> n, double t, double q)
+        /// <summary>Rate of a reaction (base reactant consumed, SI) at compound flows n (mol/s), T and volumetric flow q (m3/s);
+        /// the rate law takes the concentrations in the reaction's ConcUnit (molar or mass concentration, or partial pressure) and gives VelUnit.</summary>
+        protected static double Rate(Reaction r, Dictionary<string, double> n, double t, double q, MaterialStream s)
         {
             double kf = r.A_Forward * Math.Exp(-r.E_Forward / (Rgas * t)), kr = r.A_Reverse * Math.Exp(-r.E_Reverse / (Rgas * t));
             double fwd = kf, rev = kr;
+            bool pres = UnitsConverter.UnitSets[UnitOfMeasure.pressure].Contains(r.ConcUnit), mass = UnitsConverter.UnitSets[UnitOfMeasure.mass_concentration].Contains(r.ConcUnit);
             foreach (var c in r.Components.Values)
             {
                 double conc = Math.Max(0, n.TryGetValue(c.CompName, out var v) ? v : 0) / q;
+                conc = UnitsConverter.ConvertFromSI(r.ConcUnit, pres ? conc * Rgas * t : mass ? conc * (Const(s, c.CompName)?.Molar_Weight ?? 0) / 1000 : conc);
                 if (c.StoichCoeff < 0 && c.DirectOrder != 0) fwd *= Math.Pow(conc, c.DirectOrder);
                 if (c.StoichCoeff > 0 && c.ReverseOrder != 0) rev *= Math.Pow(conc, c.ReverseOrder);
             }
-            return fwd - (r.A_Reverse != 0 ? rev : 0);
+            return UnitsConverter.ConvertToSI(r.VelUnit, fwd - (r.A_Reverse != 0 ? rev : 0));
         }
 
         /// <summary>Volumetric flow (m3/s) and temperature of a composition at the reactor conditions.</summary>
@@ -541,7 +546,7 @@ namespace PortableDTL.Reactors
                 var d = comp(e);
                 if (d.Values.Any(v => v < -1e-12)) return null;
                 State(inl, d.ToDictionary(k => k.Key, k => Math.Max(0, k.Value)), work, out var t, out var q);
-                return rs.Select((r, i) => e[i] - Rate(r, d, t, q) * (r.ReactionType == ReactionType.HeterogeneousCatalytic ? CatalystAmount : Volume)).ToArray();
+                return rs.Select((r, i) => e[i] - Rate(r, d, t, q, inl) * (r.ReactionType == ReactionType.HeterogeneousCatalytic ? CatalystAmount : Volume)).ToArray();
             };
             double scale = Math.Max(n0.Values.Sum(), 1e-12);
             var f = res(ext);
@@ -645,7 +650,7 @@ namespace PortableDTL.Reactors
                 var dy = new double[keys.Count];
                 foreach (var r in rs)
                 {
-                    double rate = Rate(r, d, t, q) * (r.ReactionType == ReactionType.HeterogeneousCatalytic ? CatalystLoading : 1.0);
+                    double rate = Rate(r, d, t, q, inl) * (r.ReactionType == ReactionType.HeterogeneousCatalytic ? CatalystLoading : 1.0);
                     foreach (var c in r.Components.Values)
                     {
                         int i = keys.IndexOf(c.CompName);
