@@ -22,38 +22,13 @@ namespace AndroidX.AppCompat.App
         {
         }
 
-        public new class Builder : Java.Lang.Object
+        public new class Builder : AlertDialogBuilder<Builder, AlertDialog>
         {
-            private readonly Context context;
-            private readonly DialogSpec spec = new DialogSpec();
-
-            public Builder(Context context)
+            public Builder(Context context) : base(context)
             {
-                this.context = context;
             }
 
-            public Builder SetTitle(string title) { spec.Title = title; return this; }
-            public Builder SetMessage(string message) { spec.Message = message; return this; }
-            public Builder SetIcon(int iconId) { spec.Icon = iconId; return this; }
-            public Builder SetView(View view) { spec.View = view; return this; }
-            public Builder SetCancelable(bool cancelable) { spec.Cancelable = cancelable; return this; }
-            public Builder SetPositiveButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-1] = (text, handler); return this; }
-            public Builder SetNegativeButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-2] = (text, handler); return this; }
-            public Builder SetNeutralButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-3] = (text, handler); return this; }
-
-            public AlertDialog Create()
-            {
-                var dialog = new AlertDialog(context);
-                dialog.Apply(spec);
-                return dialog;
-            }
-
-            public AlertDialog Show()
-            {
-                var dialog = Create();
-                dialog.Show();
-                return dialog;
-            }
+            protected override AlertDialog NewDialog() => new AlertDialog(context);
         }
     }
 }

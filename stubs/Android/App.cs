@@ -240,38 +240,55 @@ namespace Android.App
             foreach (var b in spec.Buttons) Buttons[b.Key] = b.Value;
         }
 
-        public class Builder : Java.Lang.Object
+        public class Builder : AlertDialogBuilder<Builder, AlertDialog>
         {
-            private readonly Context context;
-            private readonly DialogSpec spec = new DialogSpec();
-
-            public Builder(Context context)
+            public Builder(Context context) : base(context)
             {
-                this.context = context;
             }
 
-            public Builder SetTitle(string title) { spec.Title = title; return this; }
-            public Builder SetMessage(string message) { spec.Message = message; return this; }
-            public Builder SetIcon(int iconId) { spec.Icon = iconId; return this; }
-            public Builder SetView(View view) { spec.View = view; return this; }
-            public Builder SetCancelable(bool cancelable) { spec.Cancelable = cancelable; return this; }
-            public Builder SetPositiveButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-1] = (text, handler); return this; }
-            public Builder SetNegativeButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-2] = (text, handler); return this; }
-            public Builder SetNeutralButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-3] = (text, handler); return this; }
+            protected override AlertDialog NewDialog() => new AlertDialog(context);
+        }
+    }
 
-            public AlertDialog Create()
-            {
-                var dialog = new AlertDialog(context);
-                dialog.Apply(spec);
-                return dialog;
-            }
+    /// <summary>
+    /// The builder of both AlertDialog flavours: collects title, message, icon, view, cancelable and
+    /// up to three buttons, and makes the flavour's dialog from them.
+    /// </summary>
+    public abstract class AlertDialogBuilder<TBuilder, TDialog> : Java.Lang.Object
+        where TBuilder : AlertDialogBuilder<TBuilder, TDialog>
+        where TDialog : AlertDialog
+    {
+        protected readonly Context context;
+        private readonly DialogSpec spec = new DialogSpec();
 
-            public AlertDialog Show()
-            {
-                var dialog = Create();
-                dialog.Show();
-                return dialog;
-            }
+        protected AlertDialogBuilder(Context context)
+        {
+            this.context = context;
+        }
+
+        protected abstract TDialog NewDialog();
+
+        public TBuilder SetTitle(string title) { spec.Title = title; return (TBuilder)this; }
+        public TBuilder SetMessage(string message) { spec.Message = message; return (TBuilder)this; }
+        public TBuilder SetIcon(int iconId) { spec.Icon = iconId; return (TBuilder)this; }
+        public TBuilder SetView(View view) { spec.View = view; return (TBuilder)this; }
+        public TBuilder SetCancelable(bool cancelable) { spec.Cancelable = cancelable; return (TBuilder)this; }
+        public TBuilder SetPositiveButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-1] = (text, handler); return (TBuilder)this; }
+        public TBuilder SetNegativeButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-2] = (text, handler); return (TBuilder)this; }
+        public TBuilder SetNeutralButton(string text, EventHandler<DialogClickEventArgs> handler) { spec.Buttons[-3] = (text, handler); return (TBuilder)this; }
+
+        public TDialog Create()
+        {
+            var dialog = NewDialog();
+            dialog.Apply(spec);
+            return dialog;
+        }
+
+        public TDialog Show()
+        {
+            var dialog = Create();
+            dialog.Show();
+            return dialog;
         }
     }
 

@@ -6,6 +6,7 @@ using System.Text;
 using Device;
 using Plugin.InAppBilling;
 using Xunit;
+using static LanleFen.Tests.TestKit;
 
 namespace LanleFen.Tests
 {
@@ -18,48 +19,9 @@ namespace LanleFen.Tests
         const string Start = "button positive\nbutton positive\ntap Compounds\n";
         const string Models = "back\ntap Models\nselect @propertypackagesspinner1 1\nback\ntap Add Objects\n";
 
-        static string Run(Session s, string script)
-        {
-            var sb = new StringBuilder();
-            foreach (var l in script.Split('\n').Select(x => x.Trim()).Where(x => x.Length > 0))
-            {
-                string r = s.Run(l);
-                Assert.False(r.Contains("error:"), l + ": " + r);
-                sb.Append(r);
-            }
-            return sb.ToString();
-        }
-
-        /// <summary>The number shown on the line after the last row labelled <paramref name="label"/>.</summary>
-        static double Num(string output, string label)
-        {
-            var lines = output.Split('\n');
-            int i = Array.FindLastIndex(lines, l => l.EndsWith("\"" + label + "\""));
-            Assert.True(i >= 0, "no row " + label);
-            var v = lines[i + 1].Split('"')[1].Split(' ')[0];
-            return double.Parse(v, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture);
-        }
-
         static string Results(Session s, string xy)
         {
             return Run(s, "canvas " + xy + "\ntap @btnResults\nscreen\nback");
-        }
-
-        static void Gated(string[] keys, Action<Session> body)
-        {
-            foreach (var k in keys) CrossInAppBilling.MarkOwnedForTest(k);
-            try
-            {
-                using (var s = new Session(Path.Combine(Path.GetTempPath(), "i7-test-" + Guid.NewGuid().ToString("N"))))
-                {
-                    s.Start();
-                    body(s);
-                }
-            }
-            finally
-            {
-                CrossInAppBilling.ClearOwnedForTest();
-            }
         }
 
         /// <summary>
@@ -71,7 +33,7 @@ namespace LanleFen.Tests
         [Fact]
         public void DistillationColumnSolvesAndReactsToRefluxAndStages()
         {
-            Gated(new string[0], s =>
+            App(new string[0], s =>
             {
                 Run(s, Start + "tap Benzene\ntap Toluene\n" + Models + @"
                     drag @BtnFlowsheet 200 100
@@ -133,7 +95,7 @@ namespace LanleFen.Tests
         [Fact]
         public void AbsorptionColumnSolvesWithGasAndLiquidFeeds()
         {
-            Gated(new string[0], s =>
+            App(new string[0], s =>
             {
                 Run(s, Start + "tap Methane\ntap Propane\ntap N-octane\n" + Models + @"
                     drag @BtnCustomUO 200 100
@@ -195,7 +157,7 @@ namespace LanleFen.Tests
         [Fact]
         public void PipeSegmentsGivePressureDropAndThermalProfileChangesOutletT()
         {
-            Gated(new[] { "unitopspack3" }, s =>
+            App(new[] { "unitopspack3" }, s =>
             {
                 Run(s, Start + "tap Water\n" + Models + @"
                     drag @BtnPipe 200 100
@@ -247,7 +209,7 @@ namespace LanleFen.Tests
         [Fact]
         public void ShellAndTubeRatingUsesTheEnteredGeometry()
         {
-            Gated(new[] { "unitopspack2" }, s =>
+            App(new[] { "unitopspack2" }, s =>
             {
                 Run(s, Start + "tap Water\n" + Models + @"
                     drag @BtnHeatExchanger 200 100
@@ -303,7 +265,7 @@ namespace LanleFen.Tests
         [Fact]
         public void AdjustDrivesHeaterOutletToTarget()
         {
-            Gated(new[] { "unitopspack1", "unitopspack3" }, s =>
+            App(new[] { "unitopspack1", "unitopspack3" }, s =>
             {
                 Run(s, Start + "tap Water\n" + Models + @"
                     drag @BtnHeaterCooler 200 100

@@ -6,6 +6,7 @@ using System.Text;
 using Device;
 using Plugin.InAppBilling;
 using Xunit;
+using static LanleFen.Tests.TestKit;
 
 namespace LanleFen.Tests
 {
@@ -20,46 +21,9 @@ namespace LanleFen.Tests
         const string Setup = "tap Compounds\ntap Benzene\ntap Toluene\nback\n" +
             "tap Models\nselect @propertypackagesspinner1 Raoult's Law\nback\ntap Add Objects\n";
 
-        static string Run(Session s, string script)
-        {
-            var sb = new StringBuilder();
-            foreach (var l in script.Split('\n', ';').Select(x => x.Trim()).Where(x => x.Length > 0))
-            {
-                string r = s.Run(l);
-                Assert.False(r.Contains("error:"), l + " -> " + r);
-                sb.Append(r);
-            }
-            return sb.ToString();
-        }
-
-        /// <summary>The number on the line after the last row labelled <paramref name="label"/>.</summary>
-        static double Num(string output, string label)
-        {
-            var lines = output.Split('\n');
-            int i = Array.FindLastIndex(lines, l => l.TrimEnd().EndsWith("\"" + label + "\""));
-            Assert.True(i >= 0, "no row " + label);
-            var v = lines[i + 1].Split('"')[1].Split(' ')[0];
-            return double.Parse(v, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture);
-        }
+        static string Run(Session s, string script) => TestKit.Run(s, script, true);
 
         static string Results(Session s, string xy) => Run(s, "canvas " + xy + "\ntap @btnResults\nscreen\nback");
-
-        static void App(string[] owned, Action<Session> body)
-        {
-            foreach (var k in owned) CrossInAppBilling.MarkOwnedForTest(k);
-            try
-            {
-                using (var s = new Session(Path.Combine(Path.GetTempPath(), "i4-test-" + Guid.NewGuid().ToString("N"))))
-                {
-                    s.Start();
-                    body(s);
-                }
-            }
-            finally
-            {
-                CrossInAppBilling.ClearOwnedForTest();
-            }
-        }
 
         /// <summary>
         /// J17, J20, J35, J36, J41, J43: two feeds (one by long press, moved away, one by drag),

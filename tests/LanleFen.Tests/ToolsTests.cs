@@ -5,6 +5,7 @@ using System.Linq;
 using System.Text;
 using Device;
 using Xunit;
+using static LanleFen.Tests.TestKit;
 
 namespace LanleFen.Tests
 {
@@ -27,39 +28,14 @@ namespace LanleFen.Tests
         const string Optimizer = "tap @btnTools\ntap @btnOptimizer\nscreen\ntap #15\nscreen\n" +
             "type #22 dp\nselect #27 VALV-001\nselect #29 Pressure Drop\ntype #33 0\ntype #35 400000\ntype #39 100000\n";
 
-        static string Run(Session s, string script)
-        {
-            var sb = new StringBuilder();
-            foreach (var l in script.Split('\n').Select(x => x.Trim()).Where(x => x.Length > 0))
-            {
-                string r = s.Run(l);
-                Assert.False(r.Contains("error:"), l + " -> " + r);
-                sb.Append(r);
-            }
-            return sb.ToString();
-        }
-
-        /// <summary>The number on the line after the last row labelled <paramref name="label"/>.</summary>
-        static double Num(string output, string label)
-        {
-            var lines = output.Split('\n');
-            int i = Array.FindLastIndex(lines, l => l.TrimEnd().EndsWith("\"" + label + "\""));
-            Assert.True(i >= 0, "no row " + label);
-            return double.Parse(lines[i + 1].Split('"')[1].Split(' ')[0], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture);
-        }
-
         /// <summary>The outlet stream's results.</summary>
         static string Outlet(Session s) => Run(s, "canvas 360 110\ntap @btnResults\nscreen\nback");
 
-        static void App(Action<Session> body)
+        static void App(Action<Session> body) => TestKit.App(new string[0], s =>
         {
-            using (var s = new Session(Path.Combine(Path.GetTempPath(), "i9-test-" + Guid.NewGuid().ToString("N"))))
-            {
-                s.Start();
-                Run(s, Flowsheet);
-                body(s);
-            }
-        }
+            Run(s, Flowsheet);
+            body(s);
+        });
 
         /// <summary>
         /// Valve pressure drop 0..4 bar in 5 points against the outlet temperature: one table row a

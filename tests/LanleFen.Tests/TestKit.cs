@@ -1,0 +1,58 @@
+using System;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Text;
+using Device;
+using Plugin.InAppBilling;
+using Xunit;
+
+namespace LanleFen.Tests
+{
+    /// <summary>
+    /// What the Device-driven tests share: a script of commands, a figure read from a result row,
+    /// and a run of the app on a new data folder with some features owned.
+    /// </summary>
+    static class TestKit
+    {
+        /// <summary>Runs each line of the script (also split at ';' when asked), failing on any error.</summary>
+        public static string Run(Session s, string script, bool semicolons = false)
+        {
+            var sb = new StringBuilder();
+            foreach (var l in script.Split(semicolons ? new[] { '\n', ';' } : new[] { '\n' }).Select(x => x.Trim()).Where(x => x.Length > 0))
+            {
+                string r = s.Run(l);
+                Assert.False(r.Contains("error:"), l + " -> " + r);
+                sb.Append(r);
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>The number on the line after the last row labelled <paramref name="label"/>.</summary>
+        public static double Num(string output, string label)
+        {
+            var lines = output.Split('\n');
+            int i = Array.FindLastIndex(lines, l => l.TrimEnd().EndsWith("\"" + label + "\""));
+            Assert.True(i >= 0, "no row " + label);
+            return double.Parse(lines[i + 1].Split('"')[1].Split(' ')[0], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>Starts the app on a new data folder with the given features owned, and runs the body.</summary>
+        public static void App(string[] owned, Action<Session> body)
+        {
+            foreach (var k in owned) CrossInAppBilling.MarkOwnedForTest(k);
+            try
+            {
+                using (var s = new Session(Path.Combine(Path.GetTempPath(), "test-" + Guid.NewGuid().ToString("N"))))
+                {
+                    s.Start();
+                    body(s);
+                }
+            }
+            finally
+            {
+                CrossInAppBilling.ClearOwnedForTest();
+            }
+        }
+    }
+}
