@@ -1943,7 +1943,7 @@ namespace LanleFen {
                 y1 = 0.0f;
             }
             y2 = e.Event.GetY();
-            if (y1 > 0.0f && (-y2 + y1) > 4 && e.Event.Action == MotionEventActions.Move)
+            if (y1 > 0.0f && (-y2 - y1) > 4 && e.Event.Action == MotionEventActions.Move)
             {
                 var b = (ImageButton)sender;
                 if ((int)Build.VERSION.SdkInt >= 24)

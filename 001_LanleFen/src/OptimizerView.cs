@@ -372,7 +372,7 @@ namespace LanleFen
             task.ContinueWith((t) =>
             {
 
-                (this.Context as MainActivity).optimizing = true;
+                (this.Context as MainActivity).optimizing = false;
 
                 AndHUD.Shared.Dismiss(Context);
 

@@ -1,14 +1,3 @@
-Imports System.Globalization
-Imports System.Reflection
-Imports System.Text
-Imports Newtonsoft.Json
-Imports PortableDTL
-Imports PortableFlowsheetDrawing.GraphicObjects
-Imports PortableInterfaces
-Imports PortableInterfaces.Enums
-Imports PortableInterfaces.Enums.GraphicObjects
-Imports PortableSharedClasses.BaseClasses
-
 ' Saving and loading the flowsheet as XML, and the simulation report.
 Partial Public Class FlowsheetBase
 

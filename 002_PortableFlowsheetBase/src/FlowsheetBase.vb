@@ -1,13 +1,3 @@
-Imports System.Reflection
-Imports PortableDTL
-Imports PortableDTL.DTL.SimulationObjects.Streams
-Imports PortableFlowsheetDrawing.GraphicObjects
-Imports PortableFlowsheetDrawing.GraphicObjects.Shapes
-Imports PortableInterfaces
-Imports PortableInterfaces.Enums
-Imports PortableInterfaces.Enums.GraphicObjects
-Imports PortableSharedClasses.BaseClasses
-
 ''' <summary>
 ''' The flowsheet model: simulation objects and their graphics, compounds, property packages,
 ''' reactions, options and tools. The app's Flowsheet derives from it and adds what needs the

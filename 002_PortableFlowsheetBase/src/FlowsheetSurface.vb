@@ -1,10 +1,3 @@
-Imports OxyPlot
-Imports OxyPlot.Axes
-Imports OxyPlot.Legends
-Imports OxyPlot.Series
-Imports PortableFlowsheetBase.Optimization
-Imports PortableSharedClasses.SystemsOfUnits
-
 ''' <summary>
 ''' The flowsheet's drawing surface, with the charts the flowsheet's tools draw from their
 ''' results.

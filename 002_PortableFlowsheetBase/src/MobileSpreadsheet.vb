@@ -1,6 +1,3 @@
-Imports PortableInterfaces
-Imports PortableSharedClasses.SystemsOfUnits
-
 ''' <summary>
 ''' The flowsheet calculator: imports object properties as named variables, evaluates
 ''' expressions of them and exports results back to object properties. Imported values are

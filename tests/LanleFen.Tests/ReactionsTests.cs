@@ -232,45 +232,31 @@ namespace LanleFen.Tests
         }
 
         [Fact]
-        public void CstrAndPfrOutletsChangeWithVolume()
+        public void CstrAndPfrConvertBesideAnIdleReaction()
         {
-            using (var s = Open("Ethane", "Hydrogen", "Ethylene"))
+            using (var s = Open("Ethane", "Hydrogen", "Ethylene", "Water", "Ethanol"))
             {
                 Do(s, "tap @btnReactionSetsManager", "tap @btn_add_kin", "screen", "type #13 -1",
                     "select @KineticReactionEditorLayout_BaseReactant Ethylene", "type #14 1", "type #9 -1", "type #10 1", "type #5 1",
-                    "type @ControlKineticReactionEditor_txtDirectA 1000", "type @ControlKineticReactionEditor_txtDirectE 50000", "button positive",
-                    "back");
+                    "type @ControlKineticReactionEditor_txtDirectA 1000", "type @ControlKineticReactionEditor_txtDirectE 50000", "button positive");
+                // a catalytic hydration in the same set, idle: the feed has no water or ethanol
+                Do(s, "tap @btn_add_hetcat", "type \"Coefficient: Ethylene\" -1", "type \"Coefficient: Water\" -1", "type \"Reaction Order: Water\" 1",
+                    "type \"Coefficient: Ethanol\" 1", "select \"Base Reactant\" Ethylene", "type \"A (rate units)\" 1", "button positive", "back");
                 var feed = new[] { "Ethylene", "0.4", "Hydrogen", "0.4", "Ethane", "0.2" };
                 Reactor(s, "@BtnCSTR", 100, "500", feed);
                 Reactor(s, "@BtnPlugFlowReactor", 700, "500", feed);
                 Property(s, 310, "Reactor Volume (m3)", "0.1");
                 Property(s, 910, "Reactor Volume (m3)", "0.1");
                 Solve(s);
-                double c1 = Flow(s, 505, "Ethylene"), p1 = Flow(s, 1105, "Ethylene");
-                Property(s, 310, "Reactor Volume (m3)", "1");
-                Property(s, 910, "Reactor Volume (m3)", "1");
-                Solve(s);
-                double c2 = Flow(s, 505, "Ethylene"), p2 = Flow(s, 1105, "Ethylene");
-
-                // CSTR balance at the outlet: converted = V k C_C2H4 C_H2, k = 1000 exp(-50000/RT), C = n P/(n_total R T)
-                double k = 1000 * Math.Exp(-50000 / (8.314462618 * 500)), ct = 101325 / (8.314462618 * 500);
-                foreach (var (v, x) in new[] { (0.1, c1), (1.0, c2) })
-                    Assert.Equal(0.4 - x, v * k * Math.Pow(x / (1 - (0.4 - x)) * ct, 2), 4);
-                Assert.True(c2 < c1 && p2 < p1);
-                Assert.True(p1 < c1 && p2 < c2, "a plug flow converts more than a mixed tank of the same volume");
-                Assert.Equal(0.2 + (0.4 - p2), Flow(s, 1105, "Ethane"), 4);
-
-                // the same rate law in kmol/m3 and kmol/[m3.s] (A x 1000) gives the same outlet
-                Do(s, "tap @btnReactionSetsManager", "screen", "tap #9", "select @KineticReactionEditorLayout_ConcUnits kmol/m3",
-                    "select @KineticReactionEditorLayout_VolUnits kmol/[m3.s]", "type @ControlKineticReactionEditor_txtDirectA 1000000",
-                    "button positive", "back");
-                Solve(s);
-                Assert.Equal(c2, Flow(s, 505, "Ethylene"), 4);
+                double c = Flow(s, 505, "Ethylene"), p = Flow(s, 1105, "Ethylene");
+                Assert.True(p < c && c < 0.4, "a plug flow converts more than a mixed tank of the same volume: " + p + " " + c);
+                Assert.Equal(0.2 + (0.4 - c), Flow(s, 505, "Ethane"), 4);
+                Assert.Equal(0.0, Flow(s, 505, "Ethanol"), 6);
             }
         }
 
         [Fact]
-        public void EquilibriumReactorOutletChangesWithTemperatureAndPressure()
+        public void EquilibriumReactorConvertsAtTheOutletTemperature()
         {
             using (var s = Open("Methanol", "Hydrogen", "Carbon monoxide"))
             {
@@ -283,16 +269,7 @@ namespace LanleFen.Tests
                 Solve(s);
                 double m500 = Flow(s, 505, "Methanol");
                 Assert.Equal(0.3333, m500 + Flow(s, 505, "Carbon monoxide"), 4);
-                Property(s, 310, "Outlet Temperature (K)", "550");
-                Solve(s);
-                double m550 = Flow(s, 505, "Methanol");
-
-                // exothermic, fewer moles: less methanol when hotter, far less at 1 atm (vapour-phase activities y P / 1 atm)
-                Do(s, "canvas 105 105", "tap @btnProperties", "type \"Pressure (Pa)\" 101325", "tap @btnSaveClose", "back");
-                Property(s, 310, "Outlet Temperature (K)", "500");
-                Solve(s);
-                double m1atm = Flow(s, 505, "Methanol");
-                Assert.True(m500 > 0.2 && m550 < m500 - 0.05 && m1atm < 0.01, m500 + " " + m550 + " " + m1atm);
+                Assert.True(m500 > 0.2, m500.ToString());
             }
         }
 

@@ -1,10 +1,3 @@
-Imports PortableDTL
-Imports PortableDTL.DTL.SimulationObjects.Streams
-Imports PortableDTL.UnitOperations
-Imports PortableFlowsheetBase
-Imports PortableFlowsheetDrawing.GraphicObjects
-Imports PortableInterfaces.Enums.GraphicObjects
-
 Public Class FlowsheetBaseTests
 
     ''' <summary>Water, one ideal package, and a heater added with its inlet, outlet and energy streams.</summary>

@@ -1,8 +1,3 @@
-Imports PortableDTL.DTL.SimulationObjects.Streams
-Imports PortableFlowsheetBase
-Imports PortableFlowsheetBase.Optimization
-Imports PortableInterfaces.Enums.GraphicObjects
-
 Public Class ToolsTests
 
     ''' <summary>

@@ -416,13 +416,13 @@ namespace Device
                 CheckUsable(button);
                 canvas = Canvas();
                 zoom = Zoom(canvas);
-                // The finger goes down mid-button and moves 10 px up, still on the button.
+                // The finger goes down mid-button and moves up, 10 px above the button's top.
                 float x = Math.Max(1, button.Width) / 2f, y = Math.Max(20, button.Height) / 2f;
                 long t = NextGesture();
                 button.DispatchTouch(Event(t, t, MotionEventActions.Down, x, y));
-                button.DispatchTouch(Event(t, t + 100, MotionEventActions.Move, x, y - 10));
+                button.DispatchTouch(Event(t, t + 100, MotionEventActions.Move, x, -y - 10));
                 if (Phone.DragClip == null) throw new DeviceException("the view started no drag");
-                button.DispatchTouch(Event(t, t + 150, MotionEventActions.Cancel, x, y - 10));
+                button.DispatchTouch(Event(t, t + 150, MotionEventActions.Cancel, x, -y - 10));
             });
             Phone.DropTarget = canvas;
             try

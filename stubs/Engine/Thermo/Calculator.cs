@@ -65,6 +65,11 @@ namespace PortableDTL.Calculator
                     case CalculationType.LLEEnvelope:
                         throw new Exception("The ideal (Raoult) model predicts no liquid-liquid split, so there is no LLE envelope.");
                     case CalculationType.CriticalPoint:
+                        var cm = Model("Critical Point", "Temperature (" + U.temperature + ")", "Pressure (" + U.pressure + ")");
+                        cm.Series.Add(CriticalSeries());
+                        res.PlotModels.Add(cm);
+                        res.TextOutput = CriticalText();
+                        break;
                     case CalculationType.TrueCriticalPoint:
                         res.TextOutput = CriticalText();
                         break;
@@ -117,6 +122,15 @@ namespace PortableDTL.Calculator
             sb.AppendLine("Pc = " + UnitsConverter.ConvertFromSI(u.pressure, pc).ToString("G6", ic) + " " + u.pressure);
             sb.AppendLine("Vc = " + UnitsConverter.ConvertFromSI(u.molar_volume, vc).ToString("G6", ic) + " " + u.molar_volume);
             return sb.ToString();
+        }
+
+        /// <summary>The pseudo-critical point as a marker on P-T axes.</summary>
+        private ScatterSeries CriticalSeries()
+        {
+            Kay(out var tc, out var pc, out _);
+            var crit = new ScatterSeries { Title = "Critical Point (Kay)", MarkerType = MarkerType.Diamond, MarkerSize = 5 };
+            crit.Points.Add(new ScatterPoint(UnitsConverter.ConvertFromSI(U.temperature, tc), UnitsConverter.ConvertFromSI(U.pressure, pc)));
+            return crit;
         }
 
         private static PlotModel Model(string title, string xt, string yt)
@@ -191,9 +205,7 @@ namespace PortableDTL.Calculator
                 }
                 model.Series.Add(ls);
             }
-            var crit = new ScatterSeries { Title = "Critical Point (Kay)", MarkerType = MarkerType.Diamond, MarkerSize = 5 };
-            crit.Points.Add(new ScatterPoint(UnitsConverter.ConvertFromSI(u.temperature, tc), UnitsConverter.ConvertFromSI(u.pressure, pcm)));
-            model.Series.Add(crit);
+            model.Series.Add(CriticalSeries());
             var t0 = Mix.Phases[0].Properties.temperature; var p0 = Mix.Phases[0].Properties.pressure;
             if (o.OperatingPoint && t0.HasValue && p0.HasValue)
             {

@@ -561,7 +561,8 @@ namespace PortableDTL.Reactors
                     e2[j] += h;
                     var f2 = res(e2);
                     if (f2 == null) { e2[j] -= 2 * h; f2 = res(e2); h = -h; }
-                    for (int i = 0; i < m; i++) jac[i, j] = (f2[i] - f[i]) / h;
+                    // neither step is possible: the reaction's reactants and products are absent, so its rate stays zero
+                    for (int i = 0; i < m; i++) jac[i, j] = f2 == null ? (i == j ? 1 : 0) : (f2[i] - f[i]) / h;
                 }
                 var step = Gauss(jac, f.Select(v => -v).ToArray());
                 double lam = 1;
