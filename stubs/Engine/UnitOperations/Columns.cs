@@ -268,6 +268,7 @@ namespace PortableDTL.DTL.SimulationObjects.UnitOperations
             V[1] = v1;
             var x = new double[n][]; var y = new double[n][];
             var h = new double[n]; var Hv = new double[n];
+            double lastdT = double.MaxValue;
             for (int it = 1; it <= MaxIterations; it++)
             {
                 IterationsTaken = it;
@@ -291,6 +292,7 @@ namespace PortableDTL.DTL.SimulationObjects.UnitOperations
                     for (int j = 0; j < n; j++) x[j][i] = Math.Max(0, sol[j]);
                 }
                 double dT = 0;
+                var t0 = T.ToArray();
                 for (int j = 0; j < n; j++)
                 {
                     x[j] = Norm(x[j]);
@@ -313,6 +315,9 @@ namespace PortableDTL.DTL.SimulationObjects.UnitOperations
                 }
                 if (it > 1 && dT < ExternalLoopTolerance && dV < 1e-6) break;
                 if (it == MaxIterations) throw new GeneralDivergenceException("The column profiles did not converge in " + MaxIterations + " iterations.");
+                // near a pinch the temperatures settle geometrically: every fifth sweep, carry them to the limit of that series
+                if (it % 5 == 0 && dT < lastdT) for (int j = 0; j < n; j++) T[j] += (T[j] - t0[j]) * dT / (lastdT - dT);
+                lastdT = dT;
             }
             for (int j = 0; j < n - 1; j++) L[j] = V[j + 1] + S[j];
             L[n - 1] = B;
