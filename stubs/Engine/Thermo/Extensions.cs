@@ -1,5 +1,5 @@
 // Engine stand-in: the engine's general helpers - string/double extension methods (number parsing,
-// arithmetic expressions, unit conversion) and chart scaling for OxyPlot models.
+// arithmetic expressions through the YAMP stand-in, unit conversion) and chart scaling for OxyPlot models.
 using System;
 using System.Globalization;
 using System.Linq;
@@ -41,13 +41,11 @@ namespace PortableDTL
             }
         }
 
-        /// <summary>Evaluates a number or an arithmetic expression (+ - * / ^, parentheses, pi, e, and
-        /// sqrt exp ln log log10 abs sin cos tan asin acos atan).</summary>
+        /// <summary>Evaluates a number or an arithmetic expression, handed on to the expression parser (stubs/YAMP).</summary>
         public static double ParseExpressionToDouble(this string s)
         {
-            if (s == null) throw new FormatException("Empty expression.");
             if (double.TryParse(s, NumberStyles.Float, CultureInfo.CurrentCulture, out var d)) return d;
-            return new ExpressionParser(s).Parse();
+            return ((YAMP.ScalarValue)new YAMP.Parser().Evaluate(s, null)).Value;
         }
 
         public static double ConvertToSI(this double value, string unit) { return UnitsConverter.ConvertToSI(unit, value); }
@@ -57,117 +55,6 @@ namespace PortableDTL
         public static double ConvertToSI(this double? value, string unit) { return UnitsConverter.ConvertToSI(unit, value.GetValueOrDefault()); }
 
         public static double ConvertFromSI(this double? value, string unit) { return UnitsConverter.ConvertFromSI(unit, value.GetValueOrDefault()); }
-
-        private class ExpressionParser
-        {
-            private readonly string text;
-            private int pos;
-
-            public ExpressionParser(string s) { text = s.Trim(); }
-
-            public double Parse()
-            {
-                if (text.Length == 0) throw new FormatException("Empty expression.");
-                var v = Sum();
-                Skip();
-                if (pos < text.Length) throw new FormatException("Unexpected '" + text[pos] + "'.");
-                return v;
-            }
-
-            private void Skip() { while (pos < text.Length && char.IsWhiteSpace(text[pos])) pos++; }
-
-            private bool Eat(char c)
-            {
-                Skip();
-                if (pos < text.Length && text[pos] == c) { pos++; return true; }
-                return false;
-            }
-
-            private double Sum()
-            {
-                var v = Product();
-                while (true)
-                {
-                    if (Eat('+')) v += Product();
-                    else if (Eat('-')) v -= Product();
-                    else return v;
-                }
-            }
-
-            private double Product()
-            {
-                var v = Unary();
-                while (true)
-                {
-                    if (Eat('*')) v *= Unary();
-                    else if (Eat('/')) v /= Unary();
-                    else return v;
-                }
-            }
-
-            private double Unary()
-            {
-                if (Eat('-')) return -Unary();
-                if (Eat('+')) return Unary();
-                var b = Atom();
-                if (Eat('^')) return Math.Pow(b, Unary());
-                return b;
-            }
-
-            private double Atom()
-            {
-                Skip();
-                if (pos >= text.Length) throw new FormatException("Unexpected end of expression.");
-                if (Eat('('))
-                {
-                    var v = Sum();
-                    if (!Eat(')')) throw new FormatException("Missing ')'.");
-                    return v;
-                }
-                char c = text[pos];
-                if (char.IsDigit(c) || c == '.')
-                {
-                    int start = pos;
-                    while (pos < text.Length && (char.IsDigit(text[pos]) || text[pos] == '.')) pos++;
-                    if (pos < text.Length && (text[pos] == 'e' || text[pos] == 'E'))
-                    {
-                        int save = pos; pos++;
-                        if (pos < text.Length && (text[pos] == '+' || text[pos] == '-')) pos++;
-                        if (pos < text.Length && char.IsDigit(text[pos])) { while (pos < text.Length && char.IsDigit(text[pos])) pos++; }
-                        else pos = save;
-                    }
-                    return double.Parse(text.Substring(start, pos - start), NumberStyles.Float, CultureInfo.InvariantCulture);
-                }
-                if (char.IsLetter(c))
-                {
-                    int start = pos;
-                    while (pos < text.Length && char.IsLetterOrDigit(text[pos])) pos++;
-                    var name = text.Substring(start, pos - start).ToLowerInvariant();
-                    if (name == "pi") return Math.PI;
-                    if (name == "e") return Math.E;
-                    if (!Eat('(')) throw new FormatException("Unknown name '" + name + "'.");
-                    var a = Sum();
-                    if (!Eat(')')) throw new FormatException("Missing ')'.");
-                    switch (name)
-                    {
-                        case "sqrt": return Math.Sqrt(a);
-                        case "exp": return Math.Exp(a);
-                        case "ln": return Math.Log(a);
-                        case "log": return Math.Log(a);
-                        case "log10": return Math.Log10(a);
-                        case "abs": return Math.Abs(a);
-                        case "sin": return Math.Sin(a);
-                        case "cos": return Math.Cos(a);
-                        case "tan": return Math.Tan(a);
-                        case "asin": return Math.Asin(a);
-                        case "acos": return Math.Acos(a);
-                        case "atan": return Math.Atan(a);
-                    }
-                    throw new FormatException("Unknown function '" + name + "'.");
-                }
-                throw new FormatException("Unexpected '" + c + "'.");
-            }
-        }
     }
 
     /// <summary>Chart helpers.</summary>
