@@ -20,7 +20,8 @@ namespace LanleFen
 
         void OnUiThread(Action action)
         {
-            if (MainView?.Context is Activity activity)
+            var activity = MainView?.Context as Activity;
+            if (activity != null)
             {
                 activity.RunOnUiThread(action);
             }

@@ -108,23 +108,12 @@ namespace LanleFen
         /// </summary>
         static string Format(object v, string nf)
         {
-            switch (v)
-            {
-                case null:
-                    return "";
-                case double d:
-                    return double.IsNaN(d) ? "" : d.ToString(nf);
-                case float f:
-                    return f.ToString(nf);
-                case int or long:
-                    return v.ToString();
-                case string str:
-                    return str;
-                case IEnumerable list:
-                    return string.Join(", ", list.Cast<object>().Select(x => Format(x, nf)));
-                default:
-                    return v.ToString();
-            }
+            if (v == null) return "";
+            if (v is double) return double.IsNaN((double)v) ? "" : ((double)v).ToString(nf);
+            if (v is float) return ((float)v).ToString(nf);
+            var list = v as IEnumerable;
+            if (list != null && !(v is string)) return string.Join(", ", list.Cast<object>().Select(x => Format(x, nf)));
+            return v.ToString();
         }
     }
 }
