@@ -29,8 +29,6 @@ namespace LanleFen
 
         const int PanelId = 10000;
 
-        TextView txtEquation;
-
         public ConversionReactionEditorView(Context context) : base(context) { }
 
         public ConversionReactionEditorView(Context context, IAttributeSet attrs) : base(context, attrs) { }
@@ -59,7 +57,7 @@ namespace LanleFen
 
             Shared.CreateAndAddStringEditorRow(this, PanelId, "Name", rx.Name, (s, e, box) => rx.Name = box.Text);
 
-            txtEquation = AddStoichiometryRows(this, PanelId, flowsheet, rx, false);
+            AddStoichiometryRows(this, PanelId, flowsheet, rx, false);
 
             AddPhaseRow(this, PanelId, rx);
 
@@ -94,10 +92,10 @@ namespace LanleFen
 
         /// <summary>
         /// Adds a coefficient row per selected compound (and a direct order row when
-        /// withOrders), the base reactant spinner and the equation line, which it returns.
+        /// withOrders), the base reactant spinner and the equation line.
         /// Shared with HetCatReactionEditorView.
         /// </summary>
-        internal static TextView AddStoichiometryRows(Android.Views.View host, int panelId, IFlowsheet fs, Reaction rx, bool withOrders)
+        internal static void AddStoichiometryRows(Android.Views.View host, int panelId, IFlowsheet fs, Reaction rx, bool withOrders)
         {
             Shared.CreateAndAddLabelBoxRow(host, panelId, "STOICHIOMETRY");
             Shared.CreateAndAddDescriptionRow(host, panelId, "Negative coefficients for reactants, positive for products; 0 leaves the compound out.");
@@ -165,7 +163,6 @@ namespace LanleFen
 
             eq = Shared.CreateAndAddDescriptionRow2(host, panelId, "");
             update();
-            return eq;
         }
 
         /// <summary>

@@ -289,7 +289,7 @@ Partial Public Class FlowsheetBase
     ' ---- report ----
 
     ''' <summary>The report as lines: each object's properties in the flowsheet's units.</summary>
-    Public Function GetReportLines(objects As List(Of ISimulationObject)) As List(Of String)
+    Private Function GetReportLines(objects As List(Of ISimulationObject)) As List(Of String)
         Dim su = Options.SelectedUnitSystem
         Dim nf = Options.NumberFormat
         Dim lines As New List(Of String)

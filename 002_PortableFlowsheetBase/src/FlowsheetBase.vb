@@ -11,9 +11,6 @@ Partial Public Class FlowsheetBase
 
     Private _surface As Global.PortableFlowsheetBase.FlowsheetSurface
 
-    ''' <summary>Messages passed to ShowMessage, oldest first.</summary>
-    Public ReadOnly Property Messages As New List(Of KeyValuePair(Of String, IFlowsheet.MessageType))
-
     Public Property Options As New PortableSharedClasses.FlowsheetOptions
 
     Public Property FlowsheetOptions As PortableSharedClasses.FlowsheetOptions Implements IFlowsheet.FlowsheetOptions
@@ -81,7 +78,6 @@ Partial Public Class FlowsheetBase
         MobileSpreadsheet = New Global.PortableFlowsheetBase.MobileSpreadsheet(Me)
         OptimizationCase = Nothing
         SensitivityAnalysisCase = Nothing
-        Messages.Clear()
     End Sub
 
     ''' <summary>Gives each object type the first few of its properties as visible ones, where it has none.</summary>
@@ -109,8 +105,8 @@ Partial Public Class FlowsheetBase
         If cb IsNot Nothing Then cb.Invoke()
     End Sub
 
+    ''' <summary>Shows a message to the user: the app's Flowsheet shows it on the phone.</summary>
     Public Overridable Sub ShowMessage(text As String, mtype As IFlowsheet.MessageType) Implements IFlowsheet.ShowMessage
-        Messages.Add(New KeyValuePair(Of String, IFlowsheet.MessageType)(text, mtype))
     End Sub
 
     ''' <summary>The label for a key from the Properties resource, then Strings, else the key itself.</summary>
@@ -279,14 +275,6 @@ Partial Public Class FlowsheetBase
         SelectedCompounds.Add(name, AvailableCompounds(name))
         For Each ms In SimulationObjects.Values.OfType(Of MaterialStream)()
             ms.AddCompound(name, SelectedCompounds(name))
-        Next
-    End Sub
-
-    ''' <summary>Removes a compound from SelectedCompounds and from every material stream.</summary>
-    Public Sub RemoveCompound(name As String)
-        SelectedCompounds.Remove(name)
-        For Each ms In SimulationObjects.Values.OfType(Of MaterialStream)()
-            ms.RemoveCompound(name)
         Next
     End Sub
 

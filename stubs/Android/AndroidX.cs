@@ -8,12 +8,10 @@ namespace AndroidX.AppCompat.App
 {
     public class AppCompatActivity : Activity
     {
-        /// <summary>What the previous instance retained before a simulated configuration change (Phone.Recreate).</summary>
-        public Java.Lang.Object LastCustomNonConfigurationInstance => LastInstance;
+        /// <summary>Stand-in: the phone makes no configuration changes, so nothing is retained.</summary>
+        public Java.Lang.Object LastCustomNonConfigurationInstance => null;
 
         public virtual Java.Lang.Object OnRetainCustomNonConfigurationInstance() => null;
-
-        internal override Java.Lang.Object RetainInstance() => OnRetainCustomNonConfigurationInstance();
     }
 
     public class AlertDialog : Android.App.AlertDialog

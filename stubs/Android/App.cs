@@ -42,8 +42,6 @@ namespace Android.App
         /// <summary>The root of the content set by SetContentView (stand-in: for the Device).</summary>
         public View ContentRoot { get; private set; }
 
-        internal Java.Lang.Object LastInstance;
-
         protected virtual void OnCreate(Bundle savedInstanceState)
         {
         }
@@ -69,8 +67,6 @@ namespace Android.App
         public virtual void OnRequestPermissionsResult(int requestCode, string[] permissions, Android.Content.PM.Permission[] grantResults)
         {
         }
-
-        internal virtual Java.Lang.Object RetainInstance() => null;
 
         internal void Create() => OnCreate(null);
 

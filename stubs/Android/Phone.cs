@@ -42,9 +42,9 @@ namespace Android.App
         /// <summary>When set, drags are delivered to this view only; otherwise to every view with a Drag handler.</summary>
         public static View DropTarget { get; set; }
 
-        public static int ScreenWidth { get; private set; } = 1080;
-        public static int ScreenHeight { get; private set; } = 1920;
-        public static float Density { get; private set; } = 2f;
+        public static int ScreenWidth { get; } = 1080;
+        public static int ScreenHeight { get; } = 1920;
+        public static float Density { get; } = 2f;
 
         /// <summary>The app assembly (holds the Resource class); set by Launch.</summary>
         public static Assembly AppAssembly { get; set; }
@@ -66,20 +66,11 @@ namespace Android.App
             }
         }
 
-        public static Thread UiThread => uiThread;
-
         public static bool IsUiThread => Thread.CurrentThread == uiThread;
 
         public static Activity TopActivity
         {
             get { lock (activities) return activities.LastOrDefault(); }
-        }
-
-        public static void Configure(int widthPixels, int heightPixels, float density)
-        {
-            ScreenWidth = widthPixels;
-            ScreenHeight = heightPixels;
-            Density = density;
         }
 
         public static void AddLog(string line)
@@ -224,12 +215,11 @@ namespace Android.App
             return type;
         }
 
-        internal static void StartNow(Type activityType, Java.Lang.Object lastInstance = null)
+        internal static void StartNow(Type activityType)
         {
             Activity previous = TopActivity;
             previous?.Pause();
             var activity = (Activity)Activator.CreateInstance(activityType);
-            activity.LastInstance = lastInstance;
             lock (activities) activities.Add(activity);
             if (previous != null && previous.GetType().GetCustomAttribute<ActivityAttribute>()?.NoHistory == true)
             {
@@ -250,21 +240,6 @@ namespace Android.App
             activity.Pause();
             activity.Destroy();
             if (wasTop) TopActivity?.Resume();
-        }
-
-        /// <summary>Simulates a configuration change: the top activity is destroyed and built again.</summary>
-        public static void Recreate()
-        {
-            Post(() =>
-            {
-                var old = TopActivity;
-                if (old == null) return;
-                var kept = old.RetainInstance();
-                lock (activities) activities.Remove(old);
-                old.Pause();
-                old.Destroy();
-                StartNow(old.GetType(), kept);
-            });
         }
 
         /// <summary>Closes every dialog and activity and forgets pending answers and logs (between tests).</summary>

@@ -140,12 +140,6 @@ namespace Xamarin.Essentials
             }
         }
 
-        /// <summary>Stand-in only: true while a picker waits for the Device.</summary>
-        public static bool IsPending
-        {
-            get { lock (sync) return pending != null; }
-        }
-
         /// <summary>Stand-in only: answers the open picker with a path, or null to cancel.</summary>
         public static bool Answer(string path)
         {

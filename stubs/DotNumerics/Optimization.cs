@@ -14,8 +14,6 @@ namespace DotNumerics.Optimization
     {
         public double InitialGuess { get; set; }
 
-        public OptVariable() { }
-
         public OptVariable(double initialGuess)
         {
             InitialGuess = initialGuess;
@@ -30,8 +28,6 @@ namespace DotNumerics.Optimization
         public double InitialGuess { get; set; }
         public double LowerBound { get; set; }
         public double UpperBound { get; set; }
-
-        public OptBoundVariable() { }
 
         public OptBoundVariable(double initialGuess, double lowerBound, double upperBound)
         {

@@ -64,7 +64,6 @@ namespace PortableSharedClasses.BaseClasses
         public bool IsIon { get; set; }
         public bool IsBlackOil { get; set; }
         public bool IsHYPO { get; set; }
-        public bool IsPF { get; set; }
 
         // Correlation validity ranges (K; 0 = unset).
         public double Vapor_Viscosity_Tmin { get; set; }
@@ -149,10 +148,7 @@ namespace PortableSharedClasses.BaseClasses
         public double? MolarFlow { get; set; } = 0.0;
         /// <summary>kg/s.</summary>
         public double? MassFlow { get; set; } = 0.0;
-        public double? FugacityCoeff { get; set; } = 0.0;
-        public double? ActivityCoeff { get; set; } = 0.0;
         public double? PartialPressure { get; set; } = 0.0;
-        public double? Kvalue { get; set; } = 0.0;
         [JsonConverter(typeof(ConstantPropertiesConverter))]
         public ICompoundConstantProperties ConstantProperties { get; set; }
 

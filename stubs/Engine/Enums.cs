@@ -182,7 +182,6 @@ namespace PortableSharedClasses.SystemsOfUnits
         {
             public const PortableInterfaces.Enums.StabilityTestSeverity Fast = PortableInterfaces.Enums.StabilityTestSeverity.Low;
             public const PortableInterfaces.Enums.StabilityTestSeverity Normal = PortableInterfaces.Enums.StabilityTestSeverity.Medium;
-            public const PortableInterfaces.Enums.StabilityTestSeverity Thorough = PortableInterfaces.Enums.StabilityTestSeverity.High;
         }
     }
 }

@@ -253,12 +253,6 @@ namespace PortableSharedClasses.SystemsOfUnits
             table["m3/kmol"] = (1, 0);
         }
 
-        /// <summary>True when the unit string is known to the converter.</summary>
-        public static bool IsKnown(string unit)
-        {
-            return unit != null && table.ContainsKey(unit.Trim());
-        }
-
         /// <summary>Value in the named unit -> SI.</summary>
         public static double ConvertToSI(string unit, double value)
         {

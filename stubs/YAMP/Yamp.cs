@@ -38,11 +38,6 @@ namespace YAMP
     /// </summary>
     public class Parser
     {
-        public Value Evaluate(string expression)
-        {
-            return Evaluate(expression, new Dictionary<string, Value>());
-        }
-
         public Value Evaluate(string expression, Dictionary<string, Value> variables)
         {
             if (string.IsNullOrWhiteSpace(expression)) throw new Exceptions.YAMPParseError("empty expression");

@@ -16,9 +16,14 @@ namespace LanleFen.Tests
         private static Flowsheet Fs => ((MainActivity)Phone.TopActivity).flowsheet;
 
         /// <summary>Every object's tag, status, inlet sources and properties in the flowsheet's units (the report's lines, without the date).</summary>
-        private static string State() => string.Join("\n", Fs.SimulationObjects.Values.Select(o => o.GraphicObject.Tag + " <- " +
-            string.Join(",", o.GraphicObject.InputConnectors.Select(c => c.IsAttached ? c.AttachedConnector.AttachedFrom.Tag : "-"))))
-            + string.Join("\n", Fs.GetReportLines(Fs.SimulationObjects.Values.ToList()).Where(l => !l.StartsWith("Date:")));
+        private static string State()
+        {
+            var report = new MemoryStream();
+            Fs.GenerateReport(Fs.SimulationObjects.Values.ToList(), PortableInterfaces.Enums.ReportFormat.Text, report);
+            return string.Join("\n", Fs.SimulationObjects.Values.Select(o => o.GraphicObject.Tag + " <- " +
+                string.Join(",", o.GraphicObject.InputConnectors.Select(c => c.IsAttached ? c.AttachedConnector.AttachedFrom.Tag : "-"))))
+                + string.Join("\n", System.Text.Encoding.UTF8.GetString(report.ToArray()).Split('\n').Where(l => !l.StartsWith("Date:")));
+        }
 
         private static void Run(Action<string, Session> body)
         {

@@ -32,11 +32,13 @@ namespace LanleFen.Code
 
         static ViewGroup Container(View view, int parentId)
         {
-            if (view.FindViewById(parentId) is ViewGroup found) return found;
-            if (view is ViewGroup vg)
+            var found = view.FindViewById(parentId) as ViewGroup;
+            if (found != null) return found;
+            var vg = view as ViewGroup;
+            if (vg != null)
             {
-                if (vg.ChildCount > 0 && vg.GetChildAt(0) is ViewGroup first) return first;
-                return vg;
+                var first = vg.ChildCount > 0 ? vg.GetChildAt(0) as ViewGroup : null;
+                return first ?? vg;
             }
             throw new ArgumentException("No container with id " + parentId + " in the given view.");
         }
@@ -444,8 +446,6 @@ namespace LanleFen.Code
         public static TextView CreateAndAddRegularLabelBoxRow(this View view, int parentId, string text) => Shared.CreateAndAddRegularLabelBoxRow(view, parentId, text);
 
         public static TextView CreateAndAddDescriptionRow(this View view, int parentId, string text) => Shared.CreateAndAddDescriptionRow(view, parentId, text);
-
-        public static TextView CreateAndAddDescriptionRow(this View view, int parentId, string label, string value) => Shared.CreateAndAddDescriptionRow(view, parentId, label, value);
 
         public static TextView CreateAndAddDescriptionRow2(this View view, int parentId, string text) => Shared.CreateAndAddDescriptionRow2(view, parentId, text);
 

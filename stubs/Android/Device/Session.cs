@@ -31,7 +31,7 @@ namespace Device
         public string DataDir { get; }
 
         /// <summary>How long a command may keep the phone busy before its output is taken anyway.</summary>
-        public TimeSpan IdleTimeout { get; set; } = TimeSpan.FromSeconds(30);
+        public TimeSpan IdleTimeout { get; } = TimeSpan.FromSeconds(30);
 
         /// <summary>Launches the app's MainLauncher activity and returns what the start printed.</summary>
         public string Start()

@@ -90,11 +90,6 @@ namespace PortableFlowsheetDrawing
             return DrawingObjects.FirstOrDefault(o => o.Name == name);
         }
 
-        public GraphicObject FindObjectWithTag(string tag)
-        {
-            return DrawingObjects.FirstOrDefault(o => o.Tag == tag);
-        }
-
         /// <summary>The topmost object under a point in drawing units (text and tables last drawn, so first hit).</summary>
         public GraphicObject FindObjectAtPoint(float x, float y)
         {

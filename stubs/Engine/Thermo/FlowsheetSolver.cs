@@ -72,14 +72,6 @@ namespace PortableFlowsheetSolver
             if (errors.Count > 0) throw new AggregateException(errors);
         }
 
-        /// <summary>Calculates one object alone (used by the debug view).</summary>
-        public static void CalculateObject(IFlowsheet fs, string name)
-        {
-            var o = (SimulationObjects_BaseClass)fs.SimulationObjects[name];
-            Raise(o);
-            o.Calculate();
-        }
-
         private static void Raise(SimulationObjects_BaseClass o)
         {
             CalculatingObject?.Invoke(new CalculationArgs { Name = o.Name, Tag = o.GraphicObject != null ? o.GraphicObject.Tag : o.Name, ObjectType = o.GraphicObject != null ? o.GraphicObject.ObjectType : ObjectType.GO_Invalid });

@@ -36,7 +36,6 @@ namespace PortableDTL.DTL.SimulationObjects.PropertyPackages
         public string Name { get; set; } = "Raoult's Law";
         public string Tag { get; set; } = "";
         public string UniqueID { get; set; } = Guid.NewGuid().ToString();
-        public string ComponentDescription { get; set; } = "";
         [Newtonsoft.Json.JsonIgnore] public IFlowsheet Flowsheet { get; set; }
 
         /// <summary>Numeric settings: PP_FLASH_MAXIT (iteration limit), PP_FLASH_TOL (relative tolerance).</summary>
@@ -481,9 +480,6 @@ namespace PortableDTL.DTL.SimulationObjects.PropertyPackages
         }
 
         public double BubbleTemperature(IList<ConstantProperties> comps, double[] x, double P) { return FlashPVF(comps, x, P, 0).T; }
-        public double DewTemperature(IList<ConstantProperties> comps, double[] y, double P) { return FlashPVF(comps, y, P, 1).T; }
-        public double BubblePressure(IList<ConstantProperties> comps, double[] x, double T) { return FlashTVF(comps, x, T, 0).P; }
-        public double DewPressure(IList<ConstantProperties> comps, double[] y, double T) { return FlashTVF(comps, y, T, 1).P; }
 
         /// <summary>Flash by spec: PT (a = T, b = P), PH (a = P, b = H), PS (a = P, b = S), TVF (a = T, b = V), PVF (a = P, b = V).</summary>
         public FlashResult Flash(IList<ConstantProperties> comps, double[] z, StreamSpec spec, double a, double b)

@@ -96,8 +96,6 @@ namespace PortableDTL.DTL.SimulationObjects.Streams
 
         public double[] GetOverallMoleComposition() { return Phases[0].Compounds.Values.Select(c => c.MoleFraction.GetValueOrDefault()).ToArray(); }
 
-        public double[] GetPhaseMoleComposition(int phase) { return Phases[phase].Compounds.Values.Select(c => c.MoleFraction.GetValueOrDefault()).ToArray(); }
-
         /// <summary>Sets the overall mole fractions (normalised) and the matching mass fractions.</summary>
         public void SetOverallMoleComposition(double[] z)
         {

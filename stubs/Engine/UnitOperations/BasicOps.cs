@@ -429,7 +429,7 @@ namespace PortableDTL.UnitOperations
                 if (!EnableOpeningKvRelationship) OpeningPct = kvreq / Kv * 100.0;
                 else
                 {
-                    try { OpeningPct = Bisect(op => Kv * KvFraction(op) - kvreq, 0, 100, 1e-9 * Kv); } catch (Exception) { }
+                    OpeningPct = Bisect(op => Kv * KvFraction(op) - kvreq, 0, 100, 1e-9 * Kv);
                 }
             }
             Str.SetMoles(outl, Str.Moles(inl));
