@@ -4,6 +4,7 @@ using System.Linq;
 using Android.App;
 using Device;
 using Xunit;
+using static LanleFen.Tests.TestKit;
 
 namespace LanleFen.Tests
 {
@@ -20,9 +21,9 @@ namespace LanleFen.Tests
             string.Join(",", o.GraphicObject.InputConnectors.Select(c => c.IsAttached ? c.AttachedConnector.AttachedFrom.Tag : "-"))))
             + string.Join("\n", Fs.GetReportLines(Fs.SimulationObjects.Values.ToList()).Where(l => !l.StartsWith("Date:")));
 
-        private static void Run(Action<string, Session> body)
+        private static void App(Action<string, Session> body)
         {
-            string data = Path.Combine(Path.GetTempPath(), "i5-test-" + Guid.NewGuid().ToString("N"));
+            string data = NewData();
             try
             {
                 using (var s = Open(data)) body(data, s);
@@ -33,51 +34,32 @@ namespace LanleFen.Tests
             }
         }
 
-        private static Session Open(string data)
-        {
-            var s = new Session(data);
-            s.Start();
-            string top;
-            while ((top = s.Run("screen")).StartsWith("dialog: Release Notes") || top.Contains("USAGE/CRASH ANALYTICS")) s.Run("button positive");
-            return s;
-        }
-
-        private static void OpenSample(Session s, string name)
-        {
-            s.Run("tap @BtnLoad");
-            s.Run("button neutral");
-            s.Run("tap " + name);
-        }
+        private static void OpenSample(Session s, string name) => Run(s, "tap @BtnLoad\nbutton neutral\ntap " + name);
 
         /// <summary>J11, J12, J14: a solved sample saved to a picked file, New empties it, Load brings back the same objects,
         /// links and results, and it solves again to the same figures; a file that is not XML shows the code's error.</summary>
         [Fact]
-        public void SaveNewLoadRoundTrips() => Run((data, s) =>
+        public void SaveNewLoadRoundTrips() => App((data, s) =>
         {
             OpenSample(s, "MixingAndFlash.xml");
-            Assert.Contains("solved successfully", s.Run("tap @BtnSolve"));
+            Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
             string before = State(), file = Path.Combine(data, "saved.xml");
             Assert.Contains("MIX-001 <- MSTR-001,MSTR-002,-", before);
-            Assert.Contains("(request 43)", s.Run("tap @BtnSave"));
-            Assert.Contains("toast: Simulation data saved successfully.", s.Run("pick " + file));
+            Assert.Contains("(request 43)", Run(s, "tap @BtnSave"));
+            Assert.Contains("toast: Simulation data saved successfully.", Run(s, "pick " + file));
 
-            s.Run("tap @BtnNew");
-            s.Run("button positive");
+            Run(s, "tap @BtnNew\nbutton positive");
             Assert.Empty(Fs.SimulationObjects);
             Assert.Empty(((PortableFlowsheetDrawing.GraphicsSurface)Fs.GetSurface()).DrawingObjects);
 
-            s.Run("tap @BtnLoad");
-            s.Run("button positive");
-            s.Run("pick " + file);
+            Run(s, "tap @BtnLoad\nbutton positive\npick " + file);
             Assert.Equal(before, State());
-            Assert.Contains("solved successfully", s.Run("tap @BtnSolve"));
+            Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
             Assert.Equal(before, State());
 
             File.WriteAllText(Path.Combine(data, "notes.xml"), "not a flowsheet");
-            s.Run("tap @BtnLoad");
-            s.Run("button positive");
-            s.Run("pick " + Path.Combine(data, "notes.xml"));
-            string err = s.Run("screen");
+            Run(s, "tap @BtnLoad\nbutton positive\npick " + Path.Combine(data, "notes.xml"));
+            string err = Run(s, "screen");
             Assert.Contains("dialog: Error", err);
             Assert.Contains("Data at the root level is invalid", err);
         });
@@ -85,27 +67,24 @@ namespace LanleFen.Tests
         /// <summary>J13, J16: "Open a Sample" lists every asset sample, each opens, passes the gate and solves;
         /// the benchmark solves every sample and shows each one's time.</summary>
         [Fact]
-        public void SamplesOpenSolveAndBenchmark() => Run((data, s) =>
+        public void SamplesOpenSolveAndBenchmark() => App((data, s) =>
         {
             Assert.True(Samples.Length >= 2);
-            s.Run("tap @BtnLoad");
-            s.Run("button neutral");
-            string list = s.Run("screen");
+            Run(s, "tap @BtnLoad\nbutton neutral");
+            string list = Run(s, "screen");
             foreach (var name in Samples) Assert.Contains("Button \"" + name + "\"", list);
-            s.Run("back");
+            Run(s, "back");
             foreach (var name in Samples)
             {
                 OpenSample(s, name);
-                Assert.DoesNotContain("dialog:", s.Run("screen"));
+                Assert.DoesNotContain("dialog:", Run(s, "screen"));
                 Assert.NotEmpty(Fs.SimulationObjects);
-                Assert.Contains("solved successfully", s.Run("tap @BtnSolve"));
+                Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
                 Assert.All(Fs.SimulationObjects.Values, o => Assert.True(o.Calculated, o.GraphicObject.Tag));
             }
 
-            s.Run("tap @BtnAbout");
-            s.Run("button neutral");
-            s.Run("button positive");
-            string result = s.Run("screen");
+            Run(s, "tap @BtnAbout\nbutton neutral\nbutton positive");
+            string result = Run(s, "screen");
             Assert.Contains("dialog: Benchmark Results", result);
             foreach (var name in Samples) Assert.Matches(Path.GetFileNameWithoutExtension(name) + @": \d+\.\d\d s", result);
             Assert.Contains("Total solving time", result);
@@ -114,18 +93,15 @@ namespace LanleFen.Tests
 
         /// <summary>J15: the text report holds every object's figures; the PDF is a PDF with the same lines on its pages.</summary>
         [Fact]
-        public void ReportsAsTextAndPdf() => Run((data, s) =>
+        public void ReportsAsTextAndPdf() => App((data, s) =>
         {
             OpenSample(s, "MixingAndFlash.xml");
-            s.Run("tap @BtnSolve");
+            Run(s, "tap @BtnSolve");
             string txt = Path.Combine(data, "r.txt"), pdf = Path.Combine(data, "r.pdf");
-            s.Run("tap @btnSaveReport");
-            s.Run("tap @btn_export_txt");
-            Assert.Contains("Simulation report saved successfully.", s.Run("pick " + txt) + s.Run("screen"));
-            s.Run("button positive");
-            s.Run("tap @btn_export_pdf");
-            s.Run("pick " + pdf);
-            Assert.Contains("Simulation report saved successfully.", s.Run("screen"));
+            Run(s, "tap @btnSaveReport\ntap @btn_export_txt");
+            Assert.Contains("Simulation report saved successfully.", Run(s, "pick " + txt) + Run(s, "screen"));
+            Run(s, "button positive\ntap @btn_export_pdf\npick " + pdf);
+            Assert.Contains("Simulation report saved successfully.", Run(s, "screen"));
 
             string text = File.ReadAllText(txt), raw = File.ReadAllText(pdf);
             Assert.StartsWith("%PDF-", raw);
@@ -145,7 +121,7 @@ namespace LanleFen.Tests
         [Fact]
         public void BackupListedAndRestored()
         {
-            string data = Path.Combine(Path.GetTempPath(), "i5-test-" + Guid.NewGuid().ToString("N")), folder = Path.Combine(data, "Documents", "backup");
+            string data = NewData(), folder = Path.Combine(data, "Documents", "backup");
             string before, name = "noname_backup_" + DateTime.Now.Ticks;
             System.Xml.Linq.XDocument xdoc;
             try
@@ -153,7 +129,7 @@ namespace LanleFen.Tests
                 using (var s = Open(data))
                 {
                     OpenSample(s, "PumpAndSplitter.xml");
-                    s.Run("tap @BtnSolve");
+                    Run(s, "tap @BtnSolve");
                     before = State();
                     ((MainActivity)Phone.TopActivity).PurgeBackupFolder();
                     xdoc = Fs.SaveToXML();
@@ -161,11 +137,10 @@ namespace LanleFen.Tests
                 xdoc.Save(Path.Combine(folder, name));
                 using (var s = Open(data))
                 {
-                    Assert.Contains("Button \"" + name + "\"", s.Run("screen"));
-                    s.Run("tap " + name);
+                    Assert.Contains("Button \"" + name + "\"", Run(s, "screen"));
+                    Run(s, "tap " + name);
                     Assert.Equal(before, State());
-                    s.Run("back");
-                    s.Run("button negative");
+                    Run(s, "back\nbutton negative");
                     Assert.Empty(Directory.GetFiles(folder));
                 }
             }
@@ -177,39 +152,28 @@ namespace LanleFen.Tests
 
         /// <summary>J10: Back asks to save; Yes saves the flowsheet through the document picker.</summary>
         [Fact]
-        public void BackAsksToSaveAndYesSaves() => Run((data, s) =>
+        public void BackAsksToSaveAndYesSaves() => App((data, s) =>
         {
             OpenSample(s, "MixingAndFlash.xml");
-            s.Run("back");
-            Assert.Contains("message: Do you want to save current flowsheet data before exiting?", s.Run("screen"));
-            Assert.Contains("(request 43)", s.Run("button positive"));
+            Run(s, "back");
+            Assert.Contains("message: Do you want to save current flowsheet data before exiting?", Run(s, "screen"));
+            Assert.Contains("(request 43)", Run(s, "button positive"));
             string file = Path.Combine(data, "exit.xml");
-            s.Run("pick " + file);
+            Run(s, "pick " + file);
             Assert.Equal(Fs.SimulationObjects.Count, System.Xml.Linq.XDocument.Load(file).Root.Element("SimulationObjects").Elements().Count());
         });
 
         /// <summary>J12 gate: a file holding a locked object (the Solids Separator, which the palette only dims) is loaded
         /// and then dropped with the code's message.</summary>
         [Fact]
-        public void LockedContentIsLoadedThenDropped() => Run((data, s) =>
+        public void LockedContentIsLoadedThenDropped() => App((data, s) =>
         {
-            s.Run("tap @BtnCompounds");
-            s.Run("tap Water");
-            s.Run("back");
-            s.Run("tap @btnPPMgmt");
-            s.Run("select @propertypackagesspinner1 Raoult's Law");
-            s.Run("back");
-            s.Run("tap @btnAddRemoveUO");
-            s.Run("drag @BtnSolidsSeparator 200 200");
+            Run(s, "tap @BtnCompounds\ntap Water\nback\ntap @btnPPMgmt\nselect @propertypackagesspinner1 Raoult's Law\nback\ntap @btnAddRemoveUO\ndrag @BtnSolidsSeparator 200 200");
             string file = Path.Combine(data, "solids.xml");
-            s.Run("tap @BtnSave");
-            s.Run("pick " + file);
-            s.Run("tap @BtnLoad");
-            s.Run("button positive");
-            s.Run("pick " + file);
-            string err = s.Run("screen");
+            Run(s, "tap @BtnSave\npick " + file + "\ntap @BtnLoad\nbutton positive\npick " + file);
+            string err = Run(s, "screen");
             Assert.Contains("currently locked:\\n\\nSolids Separator", err);
-            s.Run("button positive");
+            Run(s, "button positive");
             Assert.Empty(Fs.SimulationObjects);
         });
     }

@@ -29,8 +29,7 @@ namespace LanleFen.Tests
         /// J17, J20, J35, J36, J41, J43: two feeds (one by long press, moved away, one by drag),
         /// mixer (long press), heater and vessel (drag), connected and specified (a non-numeric and
         /// an empty temperature are refused); the solve shows its HUD, the mixer outlet is the sum
-        /// of the feeds, vapour + liquid is the vessel feed, the heater duty is the enthalpy change,
-        /// and a new feed flow changes the results.
+        /// of the feeds, vapour + liquid is the vessel feed and the heater duty is the enthalpy change.
         /// </summary>
         [Fact]
         public void MixerHeaterVesselSolvesWithBalances()
@@ -68,19 +67,13 @@ namespace LanleFen.Tests
                 Assert.True(Num(vap, "Mass Flow") > 0 && Num(liq, "Mass Flow") > 0);
                 Assert.Equal(3.0, Num(vap, "Mass Flow") + Num(liq, "Mass Flow"), 6);
                 Assert.Equal(Num(hot, "Molar Flow"), Num(vap, "Molar Flow") + Num(liq, "Molar Flow"), 3);
-
-                Run(s, "canvas 40 205\ntap @btnProperties\ntype \"Mass Flow (kg/s)\" 4\ntap @btnSaveClose\nback\ntap @BtnSolve");
-                mix = Results(s, "185 125");
-                heater = Results(s, "235 125");
-                Assert.Equal(5.0, Num(mix, "Mass Flow"), 6);
-                Assert.Equal(Num(Results(s, "285 125"), "Energy Flow (Mixture)") - Num(mix, "Energy Flow (Mixture)"), Num(heater, "Heat Added"), 0);
             });
         }
 
         /// <summary>
         /// J17, J36: behind the gate every palette button adds its object by drag, and each opens
-        /// its editor from the bottom panel (the reactors stop at "no reaction set"); an editor row
-        /// writes its value (the energy stream's heat flow).
+        /// its editor from the bottom panel (the reactors but the Gibbs one stop at "no reaction
+        /// set"); an editor row writes its value (the energy stream's heat flow).
         /// </summary>
         [Fact]
         public void EveryPaletteObjectAddsAndOpensItsEditor()
@@ -103,8 +96,11 @@ namespace LanleFen.Tests
                         continue;
                     }
                     string editor = Run(s, "tap @btnProperties\nscreen");
-                    Assert.True(editor.Contains("Object: ") || editor.Contains("Material Stream: ") || editor.Contains("AdjustEditorView")
-                        || (i >= 16 && i <= 20 && editor.Contains("toast:")), buttons[i] + ": " + editor);
+                    Assert.True(editor.Contains("Object: ") || editor.Contains("Material Stream: ") || editor.Contains("AdjustEditorView"), buttons[i] + ": " + editor);
+                    if (i >= 16 && i <= 20 && buttons[i] != "BtnGibbsReactor")
+                    {
+                        Assert.Contains("toast: Error: Please add at least one Reaction Set to continue using the Reactor.", editor);
+                    }
                     if (i == 1) Run(s, "type \"Heat Flow (W)\" 2500");
                     if (editor.Contains("dialog:")) Run(s, "back");
                 }

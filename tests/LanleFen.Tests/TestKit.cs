@@ -37,13 +37,34 @@ namespace LanleFen.Tests
             return double.Parse(lines[i + 1].Split('"')[1].Split(' ')[0], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture);
         }
 
+        /// <summary>A new data folder.</summary>
+        public static string NewData() => Path.Combine(Path.GetTempPath(), "test-" + Guid.NewGuid().ToString("N"));
+
+        /// <summary>
+        /// Starts the app on the data folder with the given features owned (the test gives them back),
+        /// answers the first-run dialogs if they show, and picks the compounds, if any, with Raoult's Law.
+        /// </summary>
+        public static Session Open(string data, string[] owned = null, params string[] compounds)
+        {
+            foreach (var k in owned ?? new string[0]) CrossInAppBilling.MarkOwnedForTest(k);
+            var s = new Session(data);
+            s.Start();
+            string top;
+            while ((top = Run(s, "screen")).StartsWith("dialog: Release Notes") || top.Contains("USAGE/CRASH ANALYTICS")) Run(s, "button positive");
+            if (compounds.Length > 0)
+            {
+                Run(s, "tap @BtnCompounds\n" + string.Concat(compounds.Select(c => "tap \"" + c + "\"\n")) + "back\ntap @btnPPMgmt\nselect @propertypackagesspinner1 0\nback");
+            }
+            return s;
+        }
+
         /// <summary>Starts the app on a new data folder with the given features owned, and runs the body.</summary>
         public static void App(string[] owned, Action<Session> body)
         {
             foreach (var k in owned) CrossInAppBilling.MarkOwnedForTest(k);
             try
             {
-                using (var s = new Session(Path.Combine(Path.GetTempPath(), "test-" + Guid.NewGuid().ToString("N"))))
+                using (var s = new Session(NewData()))
                 {
                     s.Start();
                     body(s);

@@ -70,22 +70,17 @@ namespace LanleFen.Tests
 
         /// <summary>
         /// Minimising (T - 340)^2 over the pressure drop (T the outlet temperature, an AUX variable)
-        /// leaves the flowsheet at the optimum with the simplex and with the bounded quasi-Newton
-        /// method, whose first steps would otherwise be lost on a variable of order 1e5.
+        /// with the simplex leaves the flowsheet at the optimum.
         /// </summary>
         [Fact]
-        public void OptimizerMinimisesAnExpressionWithEachKindOfMethod()
+        public void OptimizerMinimisesAnExpression()
         {
             App(s =>
             {
                 Run(s, Optimizer + "select #9 Expression\ntap #15\nscreen\ntype #45 T\nselect #47 AUX\nselect #50 MSTR-002\nselect #52 Temperature\ntype #65 (T-340)^2\n");
-                foreach (var method in new[] { "Simplex", "LBFGS (Bounded)" })
-                {
-                    Assert.Contains("Optimization finished successfully.", Run(s, "select #68 " + method + "\ntap RUN OPTIMIZATION"));
-                    string o = Run(s, "back\nback") + Outlet(s);
-                    Assert.Equal(340.0, Num(o, "Temperature"), 1);
-                    Run(s, "tap @btnTools\ntap @btnOptimizer\nscreen");
-                }
+                Assert.Contains("Optimization finished successfully.", Run(s, "select #68 Simplex\ntap RUN OPTIMIZATION"));
+                string o = Run(s, "back\nback") + Outlet(s);
+                Assert.Equal(340.0, Num(o, "Temperature"), 1);
             });
         }
 

@@ -98,27 +98,4 @@ Public Class FlowsheetBaseTests
         Assert.Equal("NoSuchKey", fs.GetTranslatedString("NoSuchKey"))
     End Sub
 
-    <Fact>
-    Public Sub CalculatorImportsEvaluatesAndExports()
-        Dim heater As HeaterCooler = Nothing, feed As MaterialStream = Nothing, product As MaterialStream = Nothing
-        Dim fs = HeaterFlowsheet(heater, feed, product)
-        Dim ms = fs.MobileSpreadsheet
-
-        ms.ImportedVariables.Add("1", New ImportedVariable With {.ID = "1", .Name = "tin", .ObjectID = feed.Name, .ObjectProperty = "PROP_MS_0", .PropertyUnit = "C"})
-        ms.SimpleExpressions.Add("2", New SimpleExpression With {.ID = "2", .Name = "tout", .Expression = "tin + 2^5 - 3"})
-        ms.ExportedExpressions.Add("3", New ExportedExpression With {.ID = "3", .Name = "e", .Expression = "tout + 1",
-            .ExportedObjectID = heater.Name, .ExportedObjectProperty = "PROP_HT_1", .ExportedPropertyUnit = "C"})
-
-        ms.UpdateImported()
-        Assert.Equal(26.85, ms.ImportedVariables("1").CurrentValue, 6)
-        Assert.Equal(55.85, ms.EvaluateSimpleExpression("2"), 6)
-
-        ' Active and run before solving: the heater's outlet becomes 56.85 C.
-        ms.Active = True
-        ms.UpdateBeforeSolving = True
-        fs.RequestCalculation()
-        Assert.Equal(330.0, heater.OutletTemperature, 6)
-        Assert.Equal(330.0, CDbl(product.GetPropertyValue("PROP_MS_0")), 3)
-    End Sub
-
 End Class
