@@ -25,8 +25,9 @@ namespace LanleFen.Tests
         }
 
         /// <summary>
-        /// J37: benzene/toluene on 12 stages with reflux ratio and bottoms rate: the distillate is
-        /// richer in benzene, the products add up to the feed, the estimates take the solution, and
+        /// J37: n-pentane/n-hexane on 12 stages with a reflux ratio of 4 and the bottoms rate solves at
+        /// the default iteration limit: the distillate is richer in n-pentane, the products add up to
+        /// the feed, the estimates take the solution, and
         /// the stages can be removed and their pressures interpolated (from the grouped numbers the
         /// editor shows) before solving again.
         /// </summary>
@@ -35,7 +36,7 @@ namespace LanleFen.Tests
         {
             App(new string[0], s =>
             {
-                Run(s, Start + "tap Benzene\ntap Toluene\n" + Models + @"
+                Run(s, Start + "tap N-pentane\ntap N-hexane\n" + Models + @"
                     drag @BtnFlowsheet 200 100
                     drag @BtnMaterialStream 50 150
                     drag @BtnMaterialStream 350 50
@@ -54,29 +55,30 @@ namespace LanleFen.Tests
                     canvas 55 155
                     tap @btnProperties
                     screen
-                    type #17 360
+                    type #17 320
                     type #36 100
-                    type #47 0.5
-                    type #49 0.5
+                    type #47 0.4
+                    type #49 0.6
                     tap @btnSaveClose
                     back
                     canvas 210 110
                     tap @btnProperties
                     screen
                     select #20 Stage 6
+                    type #36 4
                     select #41 Product Molar Flow Rate
-                    type #45 50
+                    type #45 60
                     select #47 mol/s
                     back");
                 Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
                 string top = Results(s, "355 55"), bottom = Results(s, "355 255");
-                double xd = Num(top, "Mole Fraction (Mixture) / Benzene"), xb = Num(bottom, "Mole Fraction (Mixture) / Benzene");
+                double xd = Num(top, "Mole Fraction (Mixture) / N-pentane"), xb = Num(bottom, "Mole Fraction (Mixture) / N-pentane");
                 Assert.True(xd > 0.9 && xb < 0.1, xd + " / " + xb);
                 Assert.Equal(100.0, Num(top, "Molar Flow") + Num(bottom, "Molar Flow"), 3);
-                Assert.Equal(50.0, Num(top, "Molar Flow (Mixture) / Benzene") + Num(bottom, "Molar Flow (Mixture) / Benzene"), 2);
+                Assert.Equal(40.0, Num(top, "Molar Flow (Mixture) / N-pentane") + Num(bottom, "Molar Flow (Mixture) / N-pentane"), 2);
 
                 string est = Run(s, "canvas 210 110\ntap @btnProperties\ntap Update Estimates from Current Solution\nscreen");
-                Assert.Contains("\\n1 " + Num(top, "Temperature").ToString("N4", CultureInfo.InvariantCulture) + " 75.0000 ", est);
+                Assert.Contains("\\n1 " + Num(top, "Temperature").ToString("N4", CultureInfo.InvariantCulture) + " 160.0000 ", est);
                 Run(s, "back");
 
                 Run(s, "canvas 210 110\ntap @btnProperties\ntap Define Number of Stages\nscreen\nselect #1 14\nback");

@@ -27,8 +27,8 @@ namespace LanleFen.Tests
 
         /// <summary>
         /// J17, J20, J35, J36, J41, J43: two feeds (one by long press, moved away, one by drag),
-        /// mixer (long press), heater and vessel (drag), connected and specified (a non-numeric and
-        /// an empty temperature are refused); the solve shows its HUD, the mixer outlet is the sum
+        /// mixer (long press), heater and vessel (drag), connected and specified (a temperature typed
+        /// as an expression is evaluated, a non-numeric and an empty one are refused); the solve shows its HUD, the mixer outlet is the sum
         /// of the feeds, vapour + liquid is the vessel feed and the heater duty is the enthalpy change.
         /// </summary>
         [Fact]
@@ -46,7 +46,7 @@ namespace LanleFen.Tests
                     + "; select \"Vapor Outlet\" MSTR-005; select \"Liquid Outlet\" MSTR-006; back; canvas 40 55"
                     + "; tap @btnProperties; type \"Temperature (K)\" 300; type \"Mass Flow (kg/s)\" 1; type Benzene 0.7"
                     + "; type Toluene 0.3; tap @btnSaveClose; back; canvas 40 205; tap @btnProperties"
-                    + "; type \"Temperature (K)\" 310; type \"Temperature (K)\" abc; type \"Temperature (K)\""
+                    + "; type \"Temperature (K)\" 300+2*5; type \"Temperature (K)\" abc; type \"Temperature (K)\""
                     + "; type \"Mass Flow (kg/s)\" 2; type Benzene 0.2; type Toluene 0.8; tap @btnSaveClose; back"
                     + "; canvas 235 125; tap @btnProperties; type \"Outlet Temperature (K)\" 370; back");
                 Assert.Equal(310, Num(Run(s, "canvas 40 205\ntap @btnProperties\nscreen\nback"), "Temperature (K)"));

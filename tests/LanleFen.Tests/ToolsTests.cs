@@ -70,7 +70,7 @@ namespace LanleFen.Tests
 
         /// <summary>
         /// Minimising (T - 340)^2 over the pressure drop (T the outlet temperature, an AUX variable)
-        /// with the simplex leaves the flowsheet at the optimum.
+        /// with the simplex leaves the flowsheet at the optimum; a later solve shows its progress again.
         /// </summary>
         [Fact]
         public void OptimizerMinimisesAnExpression()
@@ -81,6 +81,7 @@ namespace LanleFen.Tests
                 Assert.Contains("Optimization finished successfully.", Run(s, "select #68 Simplex\ntap RUN OPTIMIZATION"));
                 string o = Run(s, "back\nback") + Outlet(s);
                 Assert.Equal(340.0, Num(o, "Temperature"), 1);
+                Assert.Contains("Current object: VALV-001", Run(s, "tap @BtnSolve"));
             });
         }
 

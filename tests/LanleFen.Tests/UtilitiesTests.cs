@@ -91,7 +91,8 @@ namespace LanleFen.Tests
 
         /// <summary>
         /// Behind the utility pack: the true critical point of a benzene/toluene stream (Kay's
-        /// rule: 0.4 x 562.2 + 0.6 x 591.8 K), and its phase envelope with text, chart and both exports.
+        /// rule: 0.4 x 562.2 + 0.6 x 591.8 K), its phase envelope with text, chart and both exports, and
+        /// the envelope of type Critical Point, charted with its text.
         /// </summary>
         [Fact]
         public void CriticalPointAndPhaseEnvelopeBehindTheUtilityPack()
@@ -124,6 +125,11 @@ namespace LanleFen.Tests
                 Assert.True(new FileInfo(pdf).Length > 1000);
                 string png = Regex.Match(Run(s, "tap @phasenvelope_btnSavePNG"), @"saved to (\S+\.png)").Groups[1].Value;
                 Assert.True(HasDrawing(png));
+
+                // the "Critical Point" type charts the point beside its text
+                string crit = Run(s, "select \"Envelope Type\" Critical Point\ntap \"Build Envelope\"\nscreen");
+                Assert.Contains("PlotView @phasenvelope_plotView \"Critical Point\" | Critical Point (Kay): 1 points (579.96", crit);
+                Assert.Contains("Tc = 579.96 K", crit);
             }
         }
     }
