@@ -16,7 +16,7 @@ namespace LanleFen.Tests
     /// </summary>
     public class ColumnsPipeTests
     {
-        const string Start = "button positive\nbutton positive\ntap Compounds\n";
+        const string Start = "tap Compounds\n";
         const string Models = "back\ntap Models\nselect @propertypackagesspinner1 1\nback\ntap Add Objects\n";
 
         static string Results(Session s, string xy)

@@ -17,7 +17,6 @@ namespace LanleFen.Tests
     /// </summary>
     public class FlowsheetTests
     {
-        const string Start = "button positive\nbutton positive\n" + Setup;
         const string Setup = "tap Compounds\ntap Benzene\ntap Toluene\nback\n" +
             "tap Models\nselect @propertypackagesspinner1 Raoult's Law\nback\ntap Add Objects\n";
 
@@ -36,7 +35,7 @@ namespace LanleFen.Tests
         {
             App(new[] { "unitopspack1" }, s =>
             {
-                Run(s, Start + "long @BtnMaterialStream; canvas 275 292 35 52; canvas 520 420; long @BtnMixer"
+                Run(s, Setup + "long @BtnMaterialStream; canvas 275 292 35 52; canvas 520 420; long @BtnMixer"
                     + "; canvas 290 308 140 128; canvas 520 420; drag @BtnMaterialStream 30 200"
                     + "; drag @BtnMaterialStream 180 120; drag @BtnHeaterCooler 220 110; drag @BtnMaterialStream 280 120"
                     + "; drag @BtnOrificePlate 330 100; drag @BtnMaterialStream 420 80; drag @BtnMaterialStream 420 200"
@@ -80,7 +79,7 @@ namespace LanleFen.Tests
         {
             App(new[] { "unlock_all_features" }, s =>
             {
-                Run(s, Start);
+                Run(s, Setup);
                 string[] buttons = { "BtnMaterialStream", "BtnEnergyStream", "BtnMixer", "BtnSplitter", "BtnHeaterCooler", "BtnPressureChanger",
                     "BtnCPesExp", "BtnValve", "BtnHeatExchanger", "BtnPipe", "BtnOrificePlate", "BtnSolidsSeparator", "BtnCompoundSeparator",
                     "BtnShortcutColumn", "BtnFlowsheet", "BtnCustomUO", "BtnConversionReactor", "BtnEquilibriumReactor", "BtnGibbsReactor",
@@ -119,7 +118,7 @@ namespace LanleFen.Tests
         {
             App(new[] { "unitopspack1" }, s =>
             {
-                Run(s, Start + "drag @BtnMaterialStream 20 40; drag @BtnPressureChanger 70 30; drag @BtnMaterialStream 130 40"
+                Run(s, Setup + "drag @BtnMaterialStream 20 40; drag @BtnPressureChanger 70 30; drag @BtnMaterialStream 130 40"
                     + "; drag @BtnValve 180 30; drag @BtnMaterialStream 240 40; drag @BtnSplitter 290 30"
                     + "; drag @BtnMaterialStream 380 20; drag @BtnMaterialStream 380 80; drag @BtnMaterialStream 20 240"
                     + "; drag @BtnCPesExp 70 230; drag @BtnMaterialStream 130 240; canvas 80 40; tap @btnConnections"
@@ -159,7 +158,7 @@ namespace LanleFen.Tests
         {
             App(new[] { "unitopspack2" }, s =>
             {
-                Run(s, Start + "drag @BtnMaterialStream 20 240; drag @BtnShortcutColumn 70 200; drag @BtnMaterialStream 200 180"
+                Run(s, Setup + "drag @BtnMaterialStream 20 240; drag @BtnShortcutColumn 70 200; drag @BtnMaterialStream 200 180"
                     + "; drag @BtnMaterialStream 200 320; drag @BtnEnergyStream 20 330; drag @BtnEnergyStream 200 250"
                     + "; drag @BtnMaterialStream 20 20; drag @BtnMixer 60 10; drag @BtnMaterialStream 120 20"
                     + "; drag @BtnSplitter 160 10; drag @BtnMaterialStream 230 10; drag @BtnMaterialStream 230 60"
@@ -194,7 +193,7 @@ namespace LanleFen.Tests
         {
             App(new string[0], s =>
             {
-                Run(s, Start + "drag @BtnOrificePlate 100 100\ncanvas 110 110 210 160");
+                Run(s, Setup + "drag @BtnOrificePlate 100 100\ncanvas 110 110 210 160");
                 Assert.Contains("@TextEditorTagText \"SEP-001\"", Run(s, "canvas 500 400\ncanvas 205 155\nscreen"));
                 Assert.DoesNotContain("@TextEditorTagText", Run(s, "canvas 500 400\ncanvas 105 105\nscreen"));
                 Run(s, "canvas 205 155\ntype @TextEditorTagText FLASH-1\ntap @btnClone\ncanvas 500 400\ncanvas 205 155");
@@ -221,7 +220,7 @@ namespace LanleFen.Tests
         {
             App(new string[0], s =>
             {
-                Run(s, Start + "drag @BtnMaterialStream 100 200\ndrag @BtnCustomCompoundProperties 40 20\ndrag @BtnAnimalFat 300 20");
+                Run(s, Setup + "drag @BtnMaterialStream 100 200\ndrag @BtnCustomCompoundProperties 40 20\ndrag @BtnAnimalFat 300 20");
                 Run(s, "canvas 50 28\ntap @btnEditText\ntype @textBox1 Feed data\ntype @textBox1 \nback");
                 Assert.Contains("clipboard: Feed data", Run(s, "tap @btnCopyText\nback"));
                 Run(s, "canvas 310 25\ntap @btnEditText\nselect @comboBox2 MSTR-001\ncheck Temperature\ntype @textBox1 Feed\nback");
@@ -240,7 +239,7 @@ namespace LanleFen.Tests
         {
             App(new string[0], s =>
             {
-                Run(s, "button positive\nbutton positive\ntap @BtnProperties\ncheck \"Use Context Menu for Object Editing\"\nback");
+                Run(s, "tap @BtnProperties\ncheck \"Use Context Menu for Object Editing\"\nback");
                 Run(s, Setup + "drag @BtnMaterialStream 60 100\ndrag @BtnOrificePlate 200 100\ndrag @BtnCustomCompoundProperties 40 20");
                 string menu = Run(s, "canvas 210 120 long\nscreen");
                 Assert.Contains("@txtCtxObjType \"SEP-001\"", menu);
@@ -265,7 +264,7 @@ namespace LanleFen.Tests
         {
             App(new string[0], s =>
             {
-                Run(s, Start + "drag @BtnMaterialStream 60 100\ndrag @BtnOrificePlate 200 100\ndrag @BtnMaterialStream 300 80\ndrag @BtnMaterialStream 300 180");
+                Run(s, Setup + "drag @BtnMaterialStream 60 100\ndrag @BtnOrificePlate 200 100\ndrag @BtnMaterialStream 300 80\ndrag @BtnMaterialStream 300 180");
                 string failed = Run(s, "tap @BtnSolve");
                 Assert.Contains("hud: Error solving object SEP-001.", failed);
                 string view = Run(s, "hud\nscreen");

@@ -58,17 +58,12 @@ namespace LanleFen.Tests
             return s;
         }
 
-        /// <summary>Starts the app on a new data folder with the given features owned, and runs the body.</summary>
+        /// <summary>Opens the app on a new data folder with the given features owned, runs the body and gives the features back.</summary>
         public static void App(string[] owned, Action<Session> body)
         {
-            foreach (var k in owned) CrossInAppBilling.MarkOwnedForTest(k);
             try
             {
-                using (var s = new Session(NewData()))
-                {
-                    s.Start();
-                    body(s);
-                }
+                using (var s = Open(NewData(), owned)) body(s);
             }
             finally
             {

@@ -16,8 +16,7 @@ namespace LanleFen.Tests
     /// </summary>
     public class ToolsTests
     {
-        const string Flowsheet = "button positive\nbutton positive\n" +
-            "tap @BtnCompounds\ntap Water\ntap Methane\nback\n" +
+        const string Flowsheet = "tap @BtnCompounds\ntap Water\ntap Methane\nback\n" +
             "tap @btnPPMgmt\nselect @propertypackagesspinner1 1\nback\n" +
             "tap @btnAddRemoveUO\ndrag @BtnMaterialStream 50 100\ndrag @BtnValve 200 100\ndrag @BtnMaterialStream 350 100\n" +
             "canvas 210 110\ntap @btnConnections\nselect Inlet MSTR-001\nselect Outlet MSTR-002\nback\n" +
