@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Android.App;
 using Device;
 using Xunit;
@@ -69,8 +70,8 @@ namespace LanleFen.Tests
             Assert.Contains("Data at the root level is invalid", err);
         });
 
-        /// <summary>J13, J16: "Open a Sample" lists every asset sample, each opens, passes the gate and solves;
-        /// the benchmark solves every sample and shows each one's time.</summary>
+        /// <summary>J13, J16: "Open a Sample" lists every asset sample, each opens, passes the gate and solves; an opened sample's
+        /// objects are selected at the points that screen lists and edited; the benchmark solves every sample and shows each one's time.</summary>
         [Fact]
         public void SamplesOpenSolveAndBenchmark() => App((data, s) =>
         {
@@ -87,6 +88,15 @@ namespace LanleFen.Tests
                 Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
                 Assert.All(Fs.SimulationObjects.Values, o => Assert.True(o.Calculated, o.GraphicObject.Tag));
             }
+
+            OpenSample(s, "MixingAndFlash.xml");
+            string canvas = Run(s, "screen");
+            string At(string tag) => "canvas " + string.Join(" ", Regex.Match(canvas, tag + @" \((\d+), (\d+)\)").Groups.Values.Skip(1));
+            Assert.Contains("@TextEditorTagText \"VALV-001\"", Run(s, At("VALV-001") + "\nscreen"));
+            Assert.Contains("@TextEditorTagText \"MSTR-001\"", Run(s, At("MSTR-001") + "\nscreen"));
+            Run(s, "tap @btnProperties\ntype \"Temperature (K)\" 350\ntap @btnSaveClose\nback");
+            Assert.Contains("solved successfully", Run(s, "tap @BtnSolve"));
+            Assert.Equal(350.0, (double)Fs.SimulationObjects.Values.First(o => o.GraphicObject.Tag == "MSTR-001").GetPropertyValue("PROP_MS_0"), 6);
 
             Run(s, "tap @BtnAbout\nbutton neutral\nbutton positive");
             string result = Run(s, "screen");

@@ -356,16 +356,17 @@ namespace Device
             return layout.GetChildAt(layout.ChildCount - 1);
         }
 
-        /// <summary>The canvas surface's zoom (its public fsurface's Zoom), 1 when unknown.</summary>
+        /// <summary>The canvas's surface: its public fsurface, else the first public field whose value has a Zoom; null when none.</summary>
+        private static object Surface(View canvas)
+        {
+            return Member(canvas, "fsurface") ?? canvas.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance)
+                .Select(f => f.GetValue(canvas)).FirstOrDefault(v => v != null && Member(v, "Zoom") != null);
+        }
+
+        /// <summary>The canvas surface's zoom, 1 when unknown.</summary>
         private static float Zoom(View canvas)
         {
-            object surface = Member(canvas, "fsurface");
-            if (surface == null)
-            {
-                // Another name for the surface: the first public field whose value has a Zoom.
-                surface = canvas.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance)
-                    .Select(f => f.GetValue(canvas)).FirstOrDefault(v => v != null && Member(v, "Zoom") != null);
-            }
+            object surface = Surface(canvas);
             object zoom = surface == null ? null : Member(surface, "Zoom");
             return zoom == null ? 1f : Convert.ToSingle(zoom, CultureInfo.InvariantCulture);
         }
@@ -548,8 +549,17 @@ namespace Device
                 case OxyPlot.Xamarin.Android.PlotView pv:
                     return pv.Model == null ? " (no chart)" : Quote(pv.Model.Title) + string.Concat(pv.Model.Series.Select(SeriesText));
                 default:
-                    return "";
+                    return Objects(view);
             }
+        }
+
+        /// <summary>A flowsheet canvas's objects: each one's tag and the drawing point at its centre, as "canvas X Y" takes it.</summary>
+        private static string Objects(View view)
+        {
+            if (!(Surface(view) is object surface) || !(Member(surface, "DrawingObjects") is System.Collections.IEnumerable objects)) return "";
+            int At(object o, string name) => Convert.ToInt32(Member(o, name), CultureInfo.InvariantCulture);
+            return string.Join(",", objects.Cast<object>().Select(o => " " + Member(o, "Tag") + " ("
+                + (At(o, "X") + At(o, "Width") / 2) + ", " + (At(o, "Y") + At(o, "Height") / 2) + ")"));
         }
 
         /// <summary>A chart series as the eye takes it in: title, points, first and last, and whether y only rises or only falls.</summary>
