@@ -52,6 +52,7 @@ namespace LanleFen
 
         void Initialize()
 		{
+            if (column == null) return;
 
 			var su = column.GetFlowsheet().FlowsheetOptions.SelectedUnitSystem;
 			var nf = column.GetFlowsheet().FlowsheetOptions.NumberFormat;
@@ -371,7 +372,7 @@ namespace LanleFen
 
             Code.Shared.CreateAndAddTextBoxRow(this, l.Id, "N0", "Maximum Number of Iterations", column.MaxIterations, (arg1, arg2, arg3) =>
             {
-                if (Code.Shared.IsValidDouble(arg3.Text)) column.MaxIterations = Int32.Parse(arg3.Text);
+                if (Code.Shared.IsValidDouble(arg3.Text)) column.MaxIterations = (int)Double.Parse(arg3.Text);
             });
 
             // Tolerances are unitless, shown in G6 with no conversion.

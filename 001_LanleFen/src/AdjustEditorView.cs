@@ -57,10 +57,11 @@ namespace LanleFen
 
         /// <summary>
         /// Reads adjust from the first lines on, so adjust must already be set. Only the
-        /// constructor taking an Adjust sets it.
+        /// constructor taking an Adjust sets it; the others build nothing.
         /// </summary>
         void Initialize()
         {
+            if (adjust == null) return;
 
             FocusableInTouchMode = true;
 

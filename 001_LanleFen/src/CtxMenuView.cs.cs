@@ -55,13 +55,13 @@ namespace LanleFen
 
 			AddView (view);
 
-			// The labels and click handlers are set only when a simulation object is selected.
-			// Otherwise the inflated layout is shown with empty labels and buttons that do
-			// nothing.
-			if (this.flowsheet.GetSelectedFlowsheetSimulationObject("") != null) {
+			// The labels and click handlers are set only when a flowsheet is given and a simulation
+			// object is selected. Otherwise the inflated layout is shown with empty labels and
+			// buttons that do nothing.
+			if (this.flowsheet?.GetSelectedFlowsheetSimulationObject("") != null) {
 
-				FindViewById<TextView> (Resource.Id.txtCtxObjType).Text = this.flowsheet.GetSelectedFlowsheetSimulationObject("").GraphicObject.Tag;
-				FindViewById<TextView> (Resource.Id.txtCtxObjTag).Text = this.flowsheet.GetSelectedFlowsheetSimulationObject("").GetDisplayName();
+				FindViewById<TextView> (Resource.Id.txtCtxObjTag).Text = this.flowsheet.GetSelectedFlowsheetSimulationObject("").GraphicObject.Tag;
+				FindViewById<TextView> (Resource.Id.txtCtxObjType).Text = this.flowsheet.GetSelectedFlowsheetSimulationObject("").GetDisplayName();
 
 				Button optConns = FindViewById<Button> (Resource.Id.btnOptConns);
 				Button optProps = FindViewById<Button> (Resource.Id.btnOptProps);

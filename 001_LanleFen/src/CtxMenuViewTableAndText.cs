@@ -37,6 +37,7 @@ namespace LanleFen
 		}
 
 		private void Initialize () {
+			if (this.flowsheet == null) return;
 
 			var view = View.Inflate(this.Context, Resource.Layout.layout_ctx_menu_tnt, null);
 

@@ -627,7 +627,7 @@ namespace LanleFen
             Shared.CreateAndAddTextBoxRow(this, linearLayoutH.Id, "N0", "Maximum Number of Iterations", column.MaxIterations, (arg1, arg2, arg3x) => {
                 if (Shared.IsValidDouble(arg3x.Text))
                 {
-                    column.MaxIterations = Int32.Parse(arg3x.Text);
+                    column.MaxIterations = (int)Double.Parse(arg3x.Text);
                 }
             });
             Shared.CreateAndAddTextBoxRow(this, linearLayoutH.Id, "G6", "Internal Loop Tolerance", column.InternalLoopTolerance, (arg1, arg2, arg3x) => {

@@ -57,6 +57,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
 
             FocusableInTouchMode = true;
 

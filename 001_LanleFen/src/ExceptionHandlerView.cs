@@ -42,6 +42,7 @@ namespace LanleFen
 
 		private void Initialize ()
 		{
+			if (ex == null) return;
 
 			// The rows below target the listentryerrorinfo id, so this layout is added before
 			// them.

@@ -46,6 +46,7 @@ namespace LanleFen
 
 		private void Initialize2()
 		{
+			if (fsurface == null) return;
 
 			renderer.fsurface = fsurface;
 

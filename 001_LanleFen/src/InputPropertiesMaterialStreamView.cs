@@ -396,10 +396,10 @@ namespace LanleFen
                     spinner1.ItemSelected += (sender, e) =>
                     {
                         // Flows are read when the basis is selected, so the boxes reflect the
-                        // stream's current stored flows.
+                        // stream's current stored flows, in display units as Save reads them.
                         double displayq, displayw;
-                        displayw = ms.Phases[0].Properties.massflow.GetValueOrDefault();
-                        displayq = ms.Phases[0].Properties.molarflow.GetValueOrDefault();
+                        displayw = SystemsOfUnits.UnitsConverter.ConvertFromSI(su.massflow, ms.Phases[0].Properties.massflow.GetValueOrDefault());
+                        displayq = SystemsOfUnits.UnitsConverter.ConvertFromSI(su.molarflow, ms.Phases[0].Properties.molarflow.GetValueOrDefault());
 
                         int idx = spinner1.SelectedItemPosition;
 

@@ -1223,7 +1223,7 @@ namespace LanleFen
                                
                                 if (sender.Text.IsValidDouble())
                                 {
-                                    obj.InternalLoopMaximumIterations = int.Parse(sender.Text);
+                                    obj.InternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1234,7 +1234,7 @@ namespace LanleFen
                                
                                 if (sender.Text.IsValidDouble())
                                 {
-                                    obj.ExternalLoopMaximumIterations = int.Parse(sender.Text);
+                                    obj.ExternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1583,7 +1583,7 @@ namespace LanleFen
                                
                                 if (sender.Text.IsValidDouble())
                                 {
-                                    obj.MaximumInternalIterations = int.Parse(sender.Text);
+                                    obj.MaximumInternalIterations = (int)sender.Text.ToDoubleFromCurrent();
                                 }
                             });
 

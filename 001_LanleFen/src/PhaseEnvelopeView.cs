@@ -34,6 +34,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
 
             var su = flowsheet.FlowsheetOptions.SelectedUnitSystem;
 
@@ -131,7 +132,7 @@ namespace LanleFen
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Use the custom initialization options if the generated curve for bubble points has invalid points.");
 
                 // The stored flash type changes only when this handler fires.
-                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, 0, (ob2, ev2, btn) =>
+                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.BubbleCurveInitialFlash), (ob2, ev2, btn) =>
                 {
                     EnvelopeOptions.BubbleCurveInitialFlash = fopts[btn.SelectedItemPosition];
                 });
@@ -181,7 +182,7 @@ namespace LanleFen
                 {
                     if (bnd.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveMaximumPoints = int.Parse(bnd.Text);
+                        EnvelopeOptions.BubbleCurveMaximumPoints = (int)bnd.Text.ToDoubleFromCurrent();
                     }
                 });
 
@@ -193,7 +194,7 @@ namespace LanleFen
                 });
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Use the custom initialization options if the generated curve for dew points has invalid points.");
 
-                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, 0, (ob2, ev2, btn) =>
+                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.DewCurveInitialFlash), (ob2, ev2, btn) =>
                 {
                     EnvelopeOptions.DewCurveInitialFlash = fopts[btn.SelectedItemPosition];
                 });
@@ -242,7 +243,7 @@ namespace LanleFen
                 {
                     if (bnd.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveMaximumPoints = int.Parse(bnd.Text);
+                        EnvelopeOptions.DewCurveMaximumPoints = (int)bnd.Text.ToDoubleFromCurrent();
                     }
                 });
 

@@ -49,6 +49,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (profile == null) return;
 
             this.FocusableInTouchMode = true;
             // Opening this editor always sets the profile status to Autoadjusted, before any

@@ -65,6 +65,7 @@ namespace LanleFen
 		/// </summary>
 		void Initialize()
 		{
+			if (flowsheet == null) return;
 			double val;
 
 			// Lets the layout itself hold focus in touch mode.
@@ -596,7 +597,7 @@ namespace LanleFen
 
 					var solutes = ppcim.SolutionDataList.Keys.ToList();
 
-					var compounds = ppcim.Flowsheet.SelectedCompounds.Keys.ToList();
+					var compounds = (ppcim.Flowsheet ?? flowsheet).SelectedCompounds.Keys.ToList();
 
 					// When the stored compound is not selected, the spinner starts at the first
 					// compound. The stored name changes only when the selection handler runs.

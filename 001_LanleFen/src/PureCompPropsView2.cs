@@ -450,7 +450,7 @@ namespace LanleFen
 
 						}
 						val1 += step; val0 += 1;
-					} while (val1 <= val3);
+					} while (val0 != 51);
 				}
 
 				cprop = this.compound;

@@ -81,7 +81,10 @@ namespace LanleFen.Tests
                 Assert.Contains("\\n1 " + Num(top, "Temperature").ToString("N4", CultureInfo.InvariantCulture) + " 160.0000 ", est);
                 Run(s, "back");
 
-                Run(s, "canvas 210 110\ntap @btnProperties\ntap Define Number of Stages\nscreen\nselect #1 14\nback");
+                // an iteration limit typed with a group separator and decimals is taken whole
+                Run(s, "canvas 210 110\ntap @btnProperties\ntype \"Maximum Number of Iterations\" 1,000.5\nback");
+                Assert.Contains("\"1,000\"", Run(s, "canvas 210 110\ntap @btnProperties\nscreen"));
+                Run(s, "tap Define Number of Stages\nscreen\nselect #1 14\nback");
                 Assert.Contains("\"Stage 12\"", Run(s, "tap Edit Stages\nscreen\nback"));
                 Run(s, "tap Define Number of Stages\nscreen\nselect #1 5\nback\ntap Edit Stages\nscreen\ntype #18 131325\ntap Interpolate Pressures");
                 string stages = Run(s, "screen");
@@ -136,6 +139,7 @@ namespace LanleFen.Tests
                     back
                     canvas 210 110
                     tap @btnProperties
+                    type ""Maximum Number of Iterations"" 200.5
                     tap Edit Stages
                     screen
                     type #6 1000000
@@ -148,6 +152,7 @@ namespace LanleFen.Tests
                 Assert.True(Num(bottom, "Molar Flow (Mixture) / Propane") > 0.95);
                 Assert.True(Num(top, "Mole Fraction (Mixture) / Methane") > 0.99);
                 Assert.Equal(30.0, Num(top, "Molar Flow") + Num(bottom, "Molar Flow"), 2);
+                Assert.Contains("\"200\"", Run(s, "canvas 210 110\ntap @btnProperties\nscreen"));
             });
         }
 

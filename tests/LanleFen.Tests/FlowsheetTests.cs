@@ -66,6 +66,14 @@ namespace LanleFen.Tests
                 Assert.True(Num(vap, "Mass Flow") > 0 && Num(liq, "Mass Flow") > 0);
                 Assert.Equal(3.0, Num(vap, "Mass Flow") + Num(liq, "Mass Flow"), 6);
                 Assert.Equal(Num(hot, "Molar Flow"), Num(vap, "Molar Flow") + Num(liq, "Molar Flow"), 3);
+
+                // in another unit system the flow bases show and keep the feed's flow in its units
+                Run(s, "tap @btnSettings; select @unitsystemspinner ENG; back");
+                foreach (var (basis, box) in new[] { ("Mass Flows", "Mass Flow (lb/h)"), ("Molar Flows", "Molar Flow (lbmol/h)") })
+                {
+                    double flow = Num(Run(s, "tap @BtnSolve; canvas 40 55; tap @btnProperties; screen"), box);
+                    Assert.Equal(flow, Num(Run(s, "select @spinner3 " + basis + "; tap @btnSaveClose; back; canvas 40 55; tap @btnProperties; screen; back"), box), 3);
+                }
             });
         }
 
@@ -242,7 +250,7 @@ namespace LanleFen.Tests
                 Run(s, "tap @BtnProperties\ncheck \"Use Context Menu for Object Editing\"\nback");
                 Run(s, Setup + "drag @BtnMaterialStream 60 100\ndrag @BtnOrificePlate 200 100\ndrag @BtnCustomCompoundProperties 40 20");
                 string menu = Run(s, "canvas 210 120 long\nscreen");
-                Assert.Contains("@txtCtxObjType \"SEP-001\"", menu);
+                Assert.Contains("@txtCtxObjTag \"SEP-001\"", menu);
                 Assert.Contains("@insidelayout [gone]", Run(s, "back\nscreen"));
                 Run(s, "canvas 210 120 long\ntap @btnOptConns\nselect \"Inlet 1\" MSTR-001\nback");
                 Assert.Contains("\"Object: SEP-001\"", Run(s, "canvas 210 120 long\ntap @btnOptProps\nscreen\nback"));

@@ -51,6 +51,14 @@ namespace LanleFen.Tests
                 Assert.Matches("PlotView \"Density\" \\| .*: 51 points .*y falling", Run(s, "screen"));
                 Run(s, "back\nback\nback\nback");
 
+                // a compound with no boiling point nor liquid heat capacity limits still charts its liquid heat capacity
+                string testane = Path.Combine(s.DataDir, "testane.json");
+                File.WriteAllText(testane, "{\"Name\":\"Testane\",\"Molar_Weight\":72.15,\"Critical_Temperature\":469.7,\"Critical_Pressure\":3370000}");
+                Run(s, "tap @BtnCompounds\ntap @btn_loadcompfromjson\npick " + testane + "\nbutton positive\ntap @BtnCompounds\ntap Testane\nback");
+                Properties(s, "Testane");
+                Assert.Contains("PlotView \"Heat Capacity\" | Heat Capacity (kJ/[kg.K]): 51 points", Run(s, "tap \"Heat Capacity\"\nscreen"));
+                Run(s, "back\nback\nback\nback");
+
                 Properties(s, "Benzene");
                 Run(s, "back");
                 string json = Path.Combine(s.DataDir, "export", "benzene.json");
@@ -130,6 +138,12 @@ namespace LanleFen.Tests
                 string crit = Run(s, "select \"Envelope Type\" Critical Point\ntap \"Build Envelope\"\nscreen");
                 Assert.Contains("PlotView @phasenvelope_plotView \"Critical Point\" | Critical Point (Kay): 1 points (579.96", crit);
                 Assert.Contains("Tc = 579.96 K", crit);
+
+                // settings: point limits typed with decimals are taken whole
+                Run(s, "tap \"Envelope Settings\"\nscreen\ntype #35 20.5\ntype #53 30.5\nbutton positive");
+                string set = Run(s, "tap \"Envelope Settings\"\nscreen");
+                Assert.Contains("#35 EditText \"20\"", set);
+                Assert.Contains("#53 EditText \"30\"", set);
             }
         }
     }

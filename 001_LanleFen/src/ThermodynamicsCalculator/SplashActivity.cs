@@ -32,7 +32,7 @@ namespace ThermodynamicsCalculator
             // continuation always sees it finish.
             Task startupWork = new Task(() =>
             {
-                Task.Delay(2000);
+                Task.Delay(2000).Wait();
 
                 AppDomain.CurrentDomain.UnhandledException += HandleExceptions;
             });

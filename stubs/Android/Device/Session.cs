@@ -44,9 +44,12 @@ namespace Device
             Directory.CreateDirectory(Path.Combine(DataDir, "Documents"));
             Phone.TakeLog();
             Phone.BeginCommand();
-            Phone.LaunchMainLauncher(Assembly.Load("LanleFen"));
+            var launcher = Phone.LaunchMainLauncher(Assembly.Load("LanleFen"));
             var sb = new StringBuilder();
             WaitIdle(sb, TimeSpan.FromTicks(IdleTimeout.Ticks * 2));
+            // a NoHistory launcher is a splash screen: the start ends when it has handed over
+            var end = DateTime.UtcNow + IdleTimeout;
+            while (launcher.GetCustomAttribute<ActivityAttribute>().NoHistory && Phone.TopActivity?.GetType() == launcher && DateTime.UtcNow < end) WaitIdle(sb, IdleTimeout);
             return sb.ToString();
         }
 
