@@ -74,16 +74,15 @@ namespace LanleFen
                 param.Weight = 1.0f;
                 chck.LayoutParameters = param;
                 chck.CheckedChange += delegate (object sender, CompoundButton.CheckedChangeEventArgs e) {
-					// This branches on whether the dictionary holds the compound, not on
-					// e.IsChecked. A compound added by typing a coefficient is removed by the next
-					// click on its box.
-					if (!EditedReaction.Components.ContainsKey(comp.Name))
+					// Checking adds the compound unless typing a coefficient already added it;
+					// unchecking removes it.
+					if (e.IsChecked && !EditedReaction.Components.ContainsKey(comp.Name))
 					{
 						// A newly checked compound starts at coefficient zero, which
 						// UpdateEquation skips, so it does not show until a coefficient is typed.
 						EditedReaction.Components.Add(comp.Name, new ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, 0.0f));
 					}
-					else
+					else if (!e.IsChecked)
 					{
 						EditedReaction.Components.Remove(comp.Name);
 					}

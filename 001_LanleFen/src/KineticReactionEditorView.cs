@@ -136,14 +136,13 @@ namespace LanleFen
                 cb.LayoutParameters = lp;
                 cb.CheckedChange += (sender, e) =>
                 {
-                    // Whether to add or remove is decided by membership in rx.Components, not by
-                    // the checkbox's checked state. A newly added entry starts with a zero
-                    // coefficient and zero orders.
-                    if (!rx.Components.ContainsKey(comp.Name))
+                    // Ticking adds the compound unless a typed number already added it; unticking
+                    // removes it. A newly added entry starts with a zero coefficient and zero orders.
+                    if (e.IsChecked && !rx.Components.ContainsKey(comp.Name))
                     {
                         rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, 0.0f));
                     }
-                    else
+                    else if (!e.IsChecked)
                     {
                         rx.Components.Remove(comp.Name);
                     }

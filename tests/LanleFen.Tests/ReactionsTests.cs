@@ -115,14 +115,16 @@ namespace LanleFen.Tests
                     "type #5 -1", "type #15 1");
                 Assert.Contains("CO + H2O --> CO2  [NOT OK, balance: -2.02]", Run(s, "screen"));
                 Run(s, "type #17 1");
+                Run(s, "check #4"); // ticking Water's box after its coefficient was typed keeps Water
                 var eqs = Run(s, "screen"); Assert.True(eqs.Contains("\"Stoichiometry: CO + H2O --> CO2 + H2  [OK, HR = -41,160.00 kJ/kmol_BC]\""), eqs);
                 Run(s, "button positive");
 
                 // kinetic: ethylene hydrogenation (rows: checkbox, coefficient, direct order, reverse order);
-                // a reverse order typed before the coefficient stays the reverse order
+                // a reverse order typed before the coefficient stays the reverse order; ticking H2's box after its
+                // coefficient was typed keeps H2
                 Do(s, "tap @btn_add_kin", "screen", "type @ControlKineticReactionEditor_txtName Hydrogenation", "type #37 -1",
                     "select @KineticReactionEditorLayout_BaseReactant Ethylene", "type #38 1", "type #29 -1", "type #30 1", "type #15 0.5",
-                    "type #13 1", "type @ControlKineticReactionEditor_txtDirectA 1000", "type @ControlKineticReactionEditor_txtDirectE 50000");
+                    "type #13 1", "check #28", "type @ControlKineticReactionEditor_txtDirectA 1000", "type @ControlKineticReactionEditor_txtDirectE 50000");
                 var kins = Run(s, "screen"); Assert.True(kins.Contains("\"Stoichiometry: C2H4 + H2 --> C2H6  [OK, HR = -136,330.00 kJ/kmol_BC]\""), kins);
                 Run(s, "button positive");
 
