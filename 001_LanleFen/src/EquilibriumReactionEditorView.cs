@@ -51,6 +51,7 @@ namespace LanleFen
 		{
 			this.FocusableInTouchMode = true;
 			this.AddView(View.Inflate(this.Context, Resource.Layout.eq_reacedit, null));
+			if (EditedReaction == null) return;
 
 			var txtName = FindViewById<EditText>(Resource.Id.reacedit_txtname);
 			txtName.Text = EditedReaction.Name;
@@ -234,8 +235,8 @@ namespace LanleFen
                     hpd += Math.Abs(st.StoichCoeff) * flowsheet.SelectedCompounds[st.CompName].IG_Enthalpy_of_Formation_25C * flowsheet.SelectedCompounds[st.CompName].Molar_Weight;
                 }
 			}
-			// eq now ends with at least "--> ", so removing two characters stays in range.
-			eq = eq.Remove(eq.Length - 2, 2);
+			// A trailing "+ " follows the last product; with no products eq ends with the arrow.
+			if (eq.EndsWith("+ ")) eq = eq.Remove(eq.Length - 2, 2);
 			if (EditedReaction.Components.ContainsKey(EditedReaction.BaseReactant))
 			{
 				// The heat is per unit of base reactant. For example, hpd − hrc = −483.6 with a

@@ -45,6 +45,7 @@ namespace LanleFen
             FocusableInTouchMode = true;
 
             AddView(Inflate(Context, Resource.Layout.Controls_Kineticreactioneditor, null));
+            if (rx == null) return;
 
             var txtName = FindViewById<EditText>(Resource.Id.ControlKineticReactionEditor_txtName);
             txtName.Text = rx.Name;
@@ -487,9 +488,9 @@ namespace LanleFen
                     DHp += Math.Abs(comp.StoichCoeff) * flowsheet.SelectedCompounds[comp.CompName].IG_Enthalpy_of_Formation_25C * flowsheet.SelectedCompounds[comp.CompName].Molar_Weight;
                 }
             }
-            // The text always ends with "--> " or "+ " here, so it is at least four characters
-            // long and the removal cannot go out of range.
-            text = text.Remove(text.Length - 2, 2);
+            // The text ends with "+ " after the last product, or with "--> " when there are no
+            // products, which stays whole.
+            if (text.EndsWith("+ ")) text = text.Remove(text.Length - 2, 2);
             // The heat is computed only when BaseReactant names an entry in Components; otherwise
             // ReactionHeat keeps its previous value. Dividing by the base reactant's |coefficient|
             // puts it per unit of base reactant. For example, DHp - DHr = -480 with a base

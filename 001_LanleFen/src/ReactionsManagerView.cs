@@ -61,6 +61,7 @@ namespace LanleFen
 
             FocusableInTouchMode = true;
             AddView(View.Inflate(Context, Resource.Layout.ReactionsManagerLayout, null));
+            if (flowsheet == null) return;
 
             // Ensures a set keyed "DefaultSet" exists. The add handlers and CreateReactionsList
             // index that key directly and would throw KeyNotFoundException without it.
@@ -355,7 +356,7 @@ namespace LanleFen
                     builder.SetNegativeButton("No", (s0, e0) => { });
                     builder.SetPositiveButton("Yes", (s0, e0) => {
                         flowsheet.Reactions.Remove(rx.ID);
-                        flowsheet.ReactionSets["DefaultSet"].Reactions.Remove(rx.ID);
+                        foreach (var rs in flowsheet.ReactionSets.Values) rs.Reactions.Remove(rx.ID);
                         CreateReactionsList();
                     });
 
