@@ -51,6 +51,7 @@ namespace LanleFen
 		{
 			this.FocusableInTouchMode = true;
 			this.AddView(View.Inflate(this.Context, Resource.Layout.eq_reacedit, null));
+			if (EditedReaction == null) return;
 
 			var txtName = FindViewById<EditText>(Resource.Id.reacedit_txtname);
 			txtName.Text = EditedReaction.Name;
@@ -74,16 +75,15 @@ namespace LanleFen
                 param.Weight = 1.0f;
                 chck.LayoutParameters = param;
                 chck.CheckedChange += delegate (object sender, CompoundButton.CheckedChangeEventArgs e) {
-					// This branches on whether the dictionary holds the compound, not on
-					// e.IsChecked. A compound added by typing a coefficient is removed by the next
-					// click on its box.
-					if (!EditedReaction.Components.ContainsKey(comp.Name))
+					// Checking adds the compound unless typing a coefficient already added it;
+					// unchecking removes it.
+					if (e.IsChecked && !EditedReaction.Components.ContainsKey(comp.Name))
 					{
 						// A newly checked compound starts at coefficient zero, which
 						// UpdateEquation skips, so it does not show until a coefficient is typed.
 						EditedReaction.Components.Add(comp.Name, new ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, 0.0f));
 					}
-					else
+					else if (!e.IsChecked)
 					{
 						EditedReaction.Components.Remove(comp.Name);
 					}
@@ -235,8 +235,8 @@ namespace LanleFen
                     hpd += Math.Abs(st.StoichCoeff) * flowsheet.SelectedCompounds[st.CompName].IG_Enthalpy_of_Formation_25C * flowsheet.SelectedCompounds[st.CompName].Molar_Weight;
                 }
 			}
-			// eq now ends with at least "--> ", so removing two characters stays in range.
-			eq = eq.Remove(eq.Length - 2, 2);
+			// A trailing "+ " follows the last product; with no products eq ends with the arrow.
+			if (eq.EndsWith("+ ")) eq = eq.Remove(eq.Length - 2, 2);
 			if (EditedReaction.Components.ContainsKey(EditedReaction.BaseReactant))
 			{
 				// The heat is per unit of base reactant. For example, hpd − hrc = −483.6 with a

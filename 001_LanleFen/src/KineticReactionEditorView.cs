@@ -45,6 +45,7 @@ namespace LanleFen
             FocusableInTouchMode = true;
 
             AddView(Inflate(Context, Resource.Layout.Controls_Kineticreactioneditor, null));
+            if (rx == null) return;
 
             var txtName = FindViewById<EditText>(Resource.Id.ControlKineticReactionEditor_txtName);
             txtName.Text = rx.Name;
@@ -136,14 +137,13 @@ namespace LanleFen
                 cb.LayoutParameters = lp;
                 cb.CheckedChange += (sender, e) =>
                 {
-                    // Whether to add or remove is decided by membership in rx.Components, not by
-                    // the checkbox's checked state. A newly added entry starts with a zero
-                    // coefficient and zero orders.
-                    if (!rx.Components.ContainsKey(comp.Name))
+                    // Ticking adds the compound unless a typed number already added it; unticking
+                    // removes it. A newly added entry starts with a zero coefficient and zero orders.
+                    if (e.IsChecked && !rx.Components.ContainsKey(comp.Name))
                     {
                         rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, 0.0f));
                     }
-                    else
+                    else if (!e.IsChecked)
                     {
                         rx.Components.Remove(comp.Name);
                     }
@@ -488,9 +488,9 @@ namespace LanleFen
                     DHp += Math.Abs(comp.StoichCoeff) * flowsheet.SelectedCompounds[comp.CompName].IG_Enthalpy_of_Formation_25C * flowsheet.SelectedCompounds[comp.CompName].Molar_Weight;
                 }
             }
-            // The text always ends with "--> " or "+ " here, so it is at least four characters
-            // long and the removal cannot go out of range.
-            text = text.Remove(text.Length - 2, 2);
+            // The text ends with "+ " after the last product, or with "--> " when there are no
+            // products, which stays whole.
+            if (text.EndsWith("+ ")) text = text.Remove(text.Length - 2, 2);
             // The heat is computed only when BaseReactant names an entry in Components; otherwise
             // ReactionHeat keeps its previous value. Dividing by the base reactant's |coefficient|
             // puts it per unit of base reactant. For example, DHp - DHr = -480 with a base
