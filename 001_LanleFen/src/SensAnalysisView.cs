@@ -158,10 +158,13 @@ namespace LanleFen
 				var iv1ll = PortableSharedClasses.SystemsOfUnits.UnitsConverter.ConvertToSI (mycase.iv1.unit, mycase.iv1.lowerlimit.GetValueOrDefault ());
 				var iv1ul = PortableSharedClasses.SystemsOfUnits.UnitsConverter.ConvertToSI (mycase.iv1.unit, mycase.iv1.upperlimit.GetValueOrDefault ());
 				// Number of intervals, not points. For example, points 5, limits 300 and 400 gives
-				// 300, 325, 350, 375, 400.
+				// 300, 325, 350, 375, 400; one point gives 300 alone.
 				var iv1np = mycase.iv1.points - 1;
 				var iv1id = mycase.iv1.objectID;
 				var iv1prop = mycase.iv1.propID;
+				// The dependent variables as the run starts, so rows added or removed meanwhile
+				// leave its columns alone.
+				var depvars = mycase.depvariables.Values.ToList ();
 				// Cleared in the continuation whether the sweep succeeds or fails.
 				flowsheet.supressmessages = true;
 				((MainActivity)Context).RunOnUiThread(() => {
@@ -171,14 +174,15 @@ namespace LanleFen
 					((MainActivity)this.Context).SolveFlowsheet(true);	
 					// The starting value is taken after a solve and written back after the sweep.
 					var iv1val0 = (double)(flowsheet.SimulationObjects [iv1id].GetPropertyValue (iv1prop));
+					try {
 					for(int i=0; i<=iv1np; i++){
-						var iv1val = iv1ll + i * (iv1ul - iv1ll) / iv1np;
+						var iv1val = iv1ll + i * (iv1ul - iv1ll) / Math.Max (iv1np, 1);
 						flowsheet.SimulationObjects [iv1id].SetPropertyValue (iv1prop, iv1val);		
 						((MainActivity)this.Context).SolveFlowsheet(true);
 						var dresults = new List<double>();
-						// Column order follows depvariables.Values. The header, table and unit
-						// lookups enumerate it the same way.
-						foreach (var dependentvariable in mycase.depvariables.Values) {
+						// Column order follows depvars. The header, table and unit lookups use
+						// it the same way.
+						foreach (var dependentvariable in depvars) {
 							dependentvariable.currentvalue = (double)(flowsheet.SimulationObjects [dependentvariable.objectID].GetPropertyValue (dependentvariable.propID));
 							dresults.Add (dependentvariable.currentvalue);
 						}
@@ -188,8 +192,10 @@ namespace LanleFen
 					// earlier results.
 					mycase.results = new List<double[]>();
 					foreach(var res in results) mycase.results.Add (res.ToArray ());
+					} finally {
 					flowsheet.SimulationObjects [iv1id].SetPropertyValue (iv1prop, iv1val0);	//restore before continuing
 					((MainActivity)this.Context).SolveFlowsheet(true);
+					}
 				}).ContinueWith ((t) => {
 					flowsheet.supressmessages = false;
 					// The continuation runs off the UI thread, so toasts and views are posted with
@@ -205,7 +211,7 @@ namespace LanleFen
 							var str = new System.Text.StringBuilder();
 							//header
 							str.Append (mycase.iv1.objectTAG + " " + flowsheet.GetTranslatedString(mycase.iv1.propID) + " (" + mycase.iv1.unit + ")");
-							foreach(var depvar in mycase.depvariables.Values){
+							foreach(var depvar in depvars){
 								str.Append ("; " + flowsheet.SimulationObjects[depvar.objectID].GraphicObject.Tag + " " + flowsheet.GetTranslatedString(depvar.propID) + " (" + depvar.unit + ")");
 							}
 							str.Append (Environment.NewLine);
@@ -215,14 +221,14 @@ namespace LanleFen
 							var data = new double[iv1np + 1][];
 							for(int i = 0; i < iv1np + 1; i++){
 								data[i] = new double[mycase.results[i].Length + 1];
-								data[i][0] = iv1ll +(double)i*(iv1ul-iv1ll)/(double)iv1np;
+								data[i][0] = iv1ll +(double)i*(iv1ul-iv1ll)/(double)Math.Max (iv1np, 1);
 								data[i][0] = UnitsConverter.ConvertFromSI(mycase.iv1.unit, data[i][0]);
 								str.Append (data[i][0].ToString(nf));
 
 								for(int j = 0; j < mycase.results[i].Length; j++){
-									// ElementAt(j) matches results column j because both come from
-									// the same Values enumeration.
-									data[i][j+1] = UnitsConverter.ConvertFromSI (mycase.depvariables.Values.ElementAt(j).unit, mycase.results[i][j]);
+									// depvars[j] matches results column j because both come from
+									// the same list.
+									data[i][j+1] = UnitsConverter.ConvertFromSI (depvars[j].unit, mycase.results[i][j]);
 									str.Append ("; " + data[i][j+1].ToString(nf));
 								}
 								str.Append (Environment.NewLine);
