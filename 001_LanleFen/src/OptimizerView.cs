@@ -131,7 +131,9 @@ namespace LanleFen
             {
                 var newiv = new OPTVariable();
                 newiv.id = new Random().Next().ToString();
-                newiv.name = "var" + mycase.variables.Count.ToString();
+                var n = mycase.variables.Count;
+                while (mycase.variables.Values.Any(v => v.name == "var" + n.ToString())) n += 1;
+                newiv.name = "var" + n.ToString();
                 mycase.variables.Add(newiv.id, newiv);
                 AddVariable(newiv, varcontainer, objlist);
             });
@@ -633,8 +635,8 @@ namespace LanleFen
         /// <summary>
         /// This is a penalty for CON variables, added to the objective before any sign flip. A
         /// value outside its bounds adds 1e6 per unit of violation. Otherwise the
-        /// inverse-distance terms apply. For example, with bounds 0..10 and value 2: 1/2 + 1/(2 -
-        /// 10) = 0.375, then scaled by r. An unset limit counts as 0.
+        /// inverse-distance terms apply. For example, with bounds 0..10 and value 2: 1/2 + 1/(10 -
+        /// 2) = 0.625, then scaled by r. An unset limit counts as 0.
         /// </summary>
         double ReturnPenaltyValue()
         {
@@ -659,7 +661,7 @@ namespace LanleFen
                 }
                 else
                 {
-                    sum += (1 / rlow + 1 / rhigh);
+                    sum += (1 / rlow + 1 / (v.upperlimit.GetValueOrDefault() - v.currentvalue));
                 }
             }
 
