@@ -440,7 +440,7 @@ namespace LanleFen
 			if (flowsheet.SimulationObjects.ContainsKey(newiv.ExportedObjectID))
 			{
 				var obj = flowsheet.SimulationObjects[newiv.ExportedObjectID];
-				proplist = obj.GetProperties(PropertyType.ALL).ToList();
+				proplist = obj.GetProperties(PropertyType.WR).ToList();
 				proplist.Insert(0, "");
 				proplist2 = proplist.Select(x => flowsheet.GetTranslatedString(x)).ToList();
 				index2 = proplist.IndexOf(newiv.ExportedObjectProperty);
