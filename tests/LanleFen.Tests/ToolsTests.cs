@@ -64,6 +64,12 @@ namespace LanleFen.Tests
                 Assert.StartsWith("VALV-001 Pressure Drop (Pa); MSTR-002 Temperature (K)", lines[0]);
                 Run(s, "back\nback\nback");
                 Assert.Equal(t1, Num(Outlet(s), "Temperature"), 3);
+
+                // One point is the lower limit alone; a run that fails on an unset dependent variable restores the drop still.
+                r = Run(s, "tap @btnTools\ntap @btnSensAnalysis\ntype @iv1_entry3 1\ntap @btnRunAnalysis\nscreen\nback\ntap @imageButtonAddDepVar\ntap @btnRunAnalysis\nback\nback");
+                Assert.Contains("1 points (0, 350)", r);
+                Assert.Contains("toast: Error", r);
+                Assert.Equal(t1, Num(Outlet(s), "Temperature"), 3);
             });
         }
 
@@ -81,12 +87,17 @@ namespace LanleFen.Tests
                 string o = Run(s, "back\nback") + Outlet(s);
                 Assert.Equal(340.0, Num(o, "Temperature"), 1);
                 Assert.Contains("Current object: VALV-001", Run(s, "tap @BtnSolve"));
+
+                // A CON on the vapour fraction (0..0.56): its barrier keeps the optimum inside, a little warmer, not on the bound (336.9 K).
+                Run(s, "tap @btnTools\ntap @btnOptimizer\nscreen\ntap #15\nscreen\ntype #68 VF\nselect #70 CON\nselect #73 MSTR-002\nselect #75 Vapor Phase Mole Fraction\n" +
+                    "type #79 0\ntype #81 0.56\nselect #91 Simplex (Bounded)\ntap RUN OPTIMIZATION\nback\nback");
+                Assert.InRange(Num(Outlet(s), "Temperature"), 340.0, 342.0);
             });
         }
 
         /// <summary>
         /// Minimising the outlet temperature alone drives the drop to its 4 bar bound (vapour
-        /// fraction 0.575); a CON on the vapour fraction (0..0.56) holds it at 0.56, also with a
+        /// fraction 0.575); a CON on the vapour fraction (0..0.56, barrier multiplier 0.001) holds it at 0.56, also with a
         /// gradient method, for which a violation under one unit used to go unpunished. Maximising
         /// the vapour fraction with the drop bounded to 3 bar ends at that bound.
         /// </summary>
@@ -97,7 +108,7 @@ namespace LanleFen.Tests
             {
                 Run(s, Optimizer + "tap #15\nscreen\ntype #45 T\nselect #47 DEP\nselect #50 MSTR-002\nselect #52 Temperature\n" +
                     "tap #15\nscreen\ntype #68 VF\nselect #70 CON\nselect #73 MSTR-002\nselect #75 Vapor Phase Mole Fraction\ntype #79 0\ntype #81 0.56\n" +
-                    "select #91 LBFGS (Bounded)\ntap RUN OPTIMIZATION\nback\nback");
+                    "select #91 LBFGS (Bounded)\ntype #95 0.001\ntap RUN OPTIMIZATION\nback\nback");
                 string o = Outlet(s);
                 Assert.InRange(Num(o, "Vapor Phase Mole Fraction"), 0.555, 0.5600);
                 Assert.True(Num(o, "Pressure") > 150000);
