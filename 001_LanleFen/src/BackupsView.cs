@@ -66,11 +66,11 @@ namespace LanleFen
 					if (dialog != null) dialog.Dismiss ();
 					try {
 						using (var stream = File.OpenRead (sample)) {
-							var pdialog = MyProgressDialog.Show (this.Context, "Loading Flowsheet/Simulation Data", "Please Wait...", true);
-							ma.flowsheet.Reset ();
 							// The file is fully parsed here, before the task starts, so the stream
 							// can close at the end of the using block.
 							var xdoc = XDocument.Load (stream);
+							var pdialog = MyProgressDialog.Show (this.Context, "Loading Flowsheet/Simulation Data", "Please Wait...", true);
+							ma.flowsheet.Reset ();
 							// Errors inside the task never reach the catch below; the continuation
 							// runs even when the task faults, so the progress dialog is still
 							// dismissed.
@@ -82,6 +82,8 @@ namespace LanleFen
 								((MainActivity)this.Context).RunOnUiThread (() => {
 									if (pdialog != null)
 										pdialog.Dismiss ();
+									if (t.Exception != null)
+										new AndroidX.AppCompat.App.AlertDialog.Builder (Context).SetMessage (t.Exception.ToString ()).SetIcon (2131230840).SetTitle ("Error").SetPositiveButton ("OK", (sender2, e2) => { }).Create ().Show ();
 									// Fits the drawing to 95% of the view, e.g. 1000×800 px gives
 									// 950×760.
 									ma.surface.ZoomAll ((int)(ma.fview.Width * 0.95f), (int)(ma.fview.Height * 0.95f));

@@ -59,12 +59,12 @@ namespace LanleFen
 					if (dialog != null) dialog.Dismiss();
 					try {
 						using (Stream s = mc.Assets.Open(sample)){
-							var pdialog = MyProgressDialog.Show(Context,"Loading Flowsheet Data","Please Wait...",true);			
-							mc.flowsheet.Reset();
 							// The XML is parsed here, inside the using block. The background task
 							// only gets the parsed document, so it never reads the stream after
 							// disposal.
 							var xdoc = XDocument.Load(s);
+							var pdialog = MyProgressDialog.Show(Context,"Loading Flowsheet Data","Please Wait...",true);			
+							mc.flowsheet.Reset();
 							// Exceptions thrown in this task do not reach the catch below. The
 							// continuation runs either way, so the progress dialog is still
 							// dismissed.
@@ -82,6 +82,7 @@ namespace LanleFen
 									}
 									catch{
 									}
+									if (t.Exception != null) new AlertDialog.Builder(this.Context).SetMessage(t.Exception.ToString()).SetIcon(Android.Resource.Drawable.IcDialogAlert).SetTitle("Error").SetPositiveButton("OK", (sender2, e2) => { }).Create().Show();
 									// Fits the drawing into 95% of the view's width and height.
 									mc.surface.ZoomAll((int)(mc.fview.Width*0.95f),(int)(mc.fview.Height*0.95f));
 									mc.surface.ZoomAll((int)(mc.fview.Width*0.95f),(int)(mc.fview.Height*0.95f));	
