@@ -59,6 +59,8 @@ namespace LanleFen {
 
         string backupfolder = "";
 
+        System.Timers.Timer backuptimer;
+
         int runs;
 
         bool dontbother;
@@ -731,7 +733,7 @@ namespace LanleFen {
                     veh.dialog = builder.Create();
                     veh.dialog.Show();
                 }
-                var t = new System.Timers.Timer(2 * 60 * 1000);
+                var t = backuptimer = new System.Timers.Timer(2 * 60 * 1000);
                 t.Start();
                 t.Elapsed += (sender, e) =>
                 {
@@ -843,6 +845,7 @@ namespace LanleFen {
 
         protected override void OnDestroy()
         {
+            if (IsFinishing && backuptimer != null) backuptimer.Dispose();
             PurgeBackupFolder();
             base.OnDestroy();
         }
@@ -946,11 +949,11 @@ namespace LanleFen {
                     using (stream)
                     {
 
+                        var xdoc = XDocument.Load(stream);
+
                         var dialog = MyProgressDialog.Show(this, "Loading Flowsheet Data", "Please Wait...", true);
 
                         flowsheet.Reset();
-
-                        var xdoc = XDocument.Load(stream);
 
                         var task = Task.Factory.StartNew(() =>
                         {
@@ -990,6 +993,16 @@ namespace LanleFen {
                             RunOnUiThread(() =>
                             {
                                 if (dialog != null) dialog.Dismiss();
+                                if (t.Exception != null)
+                                {
+                                    var builder2 = new AlertDialog.Builder(this);
+                                    builder2.SetMessage(t.Exception.Message.ToString());
+                                    builder2.SetIcon(Resource.Drawable.Icon);
+                                    builder2.SetTitle("Error");
+                                    builder2.SetPositiveButton("OK", (sender, e) => {
+                                    });
+                                    builder2.Create().Show();
+                                }
                                 if (flowsheet.SimulationObjects.Count > 0)
                                 {
                                     surface.ZoomAll((int)(fview.Width * 0.95f), (int)(fview.Height * 0.95f));

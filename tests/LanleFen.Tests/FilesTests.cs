@@ -68,6 +68,9 @@ namespace LanleFen.Tests
             string err = Run(s, "screen");
             Assert.Contains("dialog: Error", err);
             Assert.Contains("Data at the root level is invalid", err);
+            Assert.StartsWith("activity: MainActivity", Run(s, "button positive\nscreen"));
+            File.WriteAllText(Path.Combine(data, "odd.xml"), "<Flowsheet><SimulationObjects><SimulationObject Type=\"Nope\"/></SimulationObjects></Flowsheet>");
+            Assert.Contains("Unknown object type Nope.", Run(s, "tap @BtnLoad\nbutton positive\npick " + Path.Combine(data, "odd.xml") + "\nscreen"));
         });
 
         /// <summary>J13, J16: "Open a Sample" lists every asset sample, each opens, passes the gate and solves; an opened sample's
@@ -157,6 +160,15 @@ namespace LanleFen.Tests
                     Assert.Equal(before, State());
                     Run(s, "back\nbutton negative");
                     Assert.Empty(Directory.GetFiles(folder));
+                }
+                foreach (var bad in new[] { "not xml", "<Flowsheet><SimulationObjects><SimulationObject Type=\"Nope\"/></SimulationObjects></Flowsheet>" })
+                {
+                    File.WriteAllText(Path.Combine(folder, "bad"), bad);
+                    using (var s = Open(data))
+                    {
+                        Assert.Contains("dialog: Error", Run(s, "tap bad\nscreen"));
+                        Assert.StartsWith("activity: MainActivity", Run(s, "button positive\nscreen"));
+                    }
                 }
             }
             finally
