@@ -262,7 +262,8 @@ namespace LanleFen
             try
             {
                 // The continuation runs on a thread-pool thread, so the try/catch around this call
-                // only sees exceptions raised while starting the pick. Xamarin.Essentials returns
+                // only sees exceptions raised while starting the pick; the continuation's own are
+                // shown by the one chained after it. Xamarin.Essentials returns
                 // a null result when the user cancels, which ends the load silently.
                 FilePicker.PickAsync(opts).ContinueWith((tc) =>
                 {
@@ -294,10 +295,15 @@ namespace LanleFen
                             }
                             catch (Exception ex)
                             {
-                                new AlertDialog.Builder(this.Context).SetMessage(ex.ToString()).SetIcon(2131230840).SetTitle("Error")
-                                .SetPositiveButton("OK", (sender, e) =>
-                                {
-                                }).Show();
+                                MainThread.BeginInvokeOnMainThread(() => {
+                                    if (dialog != null)
+                                        dialog.Dismiss();
+                                    new AlertDialog.Builder(this.Context).SetMessage(ex.ToString()).SetIcon(2131230840).SetTitle("Error")
+                                    .SetPositiveButton("OK", (sender, e) =>
+                                    {
+                                    }).Show();
+                                });
+                                return;
                             }
 
                             // The parsing and merging run on a background task. The counter is
@@ -363,6 +369,17 @@ namespace LanleFen
                                 }
                             });
                         }
+                    }
+                }).ContinueWith((t2) =>
+                {
+                    if (t2.Exception != null)
+                    {
+                        MainThread.BeginInvokeOnMainThread(() => {
+                            new AlertDialog.Builder(this.Context).SetMessage(t2.Exception.Message.ToString()).SetIcon(2131230840).SetTitle("Error")
+                            .SetPositiveButton("OK", (sender2, e2) =>
+                            {
+                            }).Show();
+                        });
                     }
                 });
             }

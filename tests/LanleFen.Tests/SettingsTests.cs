@@ -135,6 +135,12 @@ namespace LanleFen.Tests
             try
             {
                 ChangeAndRestart(data);
+                System.IO.File.WriteAllText(System.IO.Path.Combine(data, "comps.xml"), "<compounds><compound");
+                using (var s = Open(data))
+                {
+                    Assert.Contains("dialog: Error", Run(s, "tap @BtnProperties\ntap \"Load XML Compound Database\"\npick " + System.IO.Path.Combine(data, "comps.xml") + "\nscreen"));
+                    Assert.Contains("#1 PortableGlobalSettingsView", Run(s, "button positive\nscreen"));
+                }
             }
             finally
             {
