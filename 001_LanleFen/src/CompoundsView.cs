@@ -302,7 +302,7 @@ namespace LanleFen
         /// <summary>
         /// Lets the user pick a JSON file and adds the compound it describes to AvailableCompounds.
         /// The catch covers only exceptions raised while starting the picker. Failures inside the
-        /// continuations stay in those tasks.
+        /// continuations stay in those tasks, except a file that fails to deserialize, which shows an error.
         /// </summary>
         void LoadCompoundFromJSON()
         {
@@ -340,8 +340,11 @@ namespace LanleFen
                                 return JsonConvert.DeserializeObject<ConstantProperties>(jsonstring);
                             }).ContinueWith(t =>
                             {
-                                // A file holding JSON null deserializes to null and is skipped.
-                                if (t.Result != null)
+                                // A file holding JSON null deserializes to null and is skipped; one that fails to
+                                // deserialize shows the error.
+                                if (t.Exception != null)
+                                    ((Activity)this.Context).RunOnUiThread(() => { var alert = new AlertDialog.Builder(this.Context); alert.SetMessage(t.Exception.Message.ToString()); alert.SetIcon(Resource.Drawable.ic_warning_black_24dp); alert.SetTitle("Error"); alert.SetPositiveButton("OK", (sender, e) => { }); alert.Create().Show(); });
+                                else if (t.Result != null)
                                 {
                                     // A compound whose Name already exists is dropped without a
                                     // message, and the existing entry is kept.
