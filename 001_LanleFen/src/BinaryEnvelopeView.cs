@@ -55,6 +55,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
             FocusableInTouchMode = true;
             AddView(View.Inflate(this.Context, Resource.Layout.content_binary_envelope, null));
 

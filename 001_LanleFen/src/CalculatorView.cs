@@ -65,6 +65,7 @@ namespace LanleFen
 
 		private void Initialize()
 		{
+			if (flowsheet == null) return;
 
 			this.FocusableInTouchMode = true;
 

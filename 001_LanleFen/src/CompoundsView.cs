@@ -148,6 +148,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
             this.FocusableInTouchMode = true;
             this.AddView(Android.Views.View.Inflate(this.Context, Resource.Layout.compoundsview, null));
 

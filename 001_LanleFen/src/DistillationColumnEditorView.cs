@@ -50,6 +50,7 @@ namespace LanleFen
         /// </summary>
         void Initialize()
         {
+            if (column == null) return;
 
             FocusableInTouchMode = true;
             LayoutParameters = new LayoutParams(WindowManagerLayoutParams.MatchParent, WindowManagerLayoutParams.WrapContent, 1.0f);

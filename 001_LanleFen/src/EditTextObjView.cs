@@ -54,6 +54,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (textobj == null) return;
 
             FocusableInTouchMode = true;
 

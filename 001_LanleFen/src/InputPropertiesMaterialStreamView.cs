@@ -57,6 +57,7 @@ namespace LanleFen
 
         private void Initialize()
         {
+            if (MatStream == null) return;
 
             this.FocusableInTouchMode = true;
     

@@ -69,6 +69,7 @@ namespace LanleFen
         /// </summary>
         private void Initialize()
         {
+            if (SimObject == null) return;
             FocusableInTouchMode = true;
             AddView(Inflate(Context, Resource.Layout.opv, null));
 

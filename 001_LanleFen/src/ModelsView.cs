@@ -63,6 +63,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
             this.FocusableInTouchMode = true;
             this.AddView(Android.Views.View.Inflate(this.Context, Resource.Layout.modelsview, null));
 

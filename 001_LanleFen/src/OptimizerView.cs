@@ -65,6 +65,7 @@ namespace LanleFen
         /// </summary>
         void Initialize()
         {
+            if (flowsheet == null) return;
 
             this.FocusableInTouchMode = true;
 

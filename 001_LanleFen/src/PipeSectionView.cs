@@ -42,6 +42,7 @@ namespace LanleFen
 
 		void Initialize()
 		{
+			if (section == null) return;
 			this.FocusableInTouchMode = true;
 			this.Orientation = Orientation.Vertical;
 

@@ -51,6 +51,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (profile == null) return;
 
             this.FocusableInTouchMode = true;
 

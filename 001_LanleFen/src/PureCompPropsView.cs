@@ -56,6 +56,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
 
             FocusableInTouchMode = true;
 

@@ -62,6 +62,7 @@ namespace LanleFen
 		/// </summary>
 		private void Initialize()
 		{
+			if (compound == null) return;
 
 			this.FocusableInTouchMode = true;
 

@@ -53,6 +53,7 @@ namespace LanleFen
 
 		void Initialize ()
 		{
+			if (flowsheet == null) return;
 			FocusableInTouchMode = true;
 			this.AddView (View.Inflate (this.Context, Resource.Layout.sensanalysis, null));
 			// Created once and stored on the flowsheet, so a reopened dialog shows the previous

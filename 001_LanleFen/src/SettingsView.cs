@@ -57,6 +57,7 @@ namespace LanleFen
 
         private void Initialize()
         {
+            if (flowsheet == null) return;
             this.FocusableInTouchMode = true;
             this.AddView(View.Inflate(this.Context, Resource.Layout.settings_content, null));
 

@@ -53,6 +53,7 @@ namespace LanleFen
 
         private void Initialize()
         {
+            if (SimObject == null) return;
 
             FocusableInTouchMode = true;
 

@@ -63,6 +63,7 @@ namespace LanleFen
 
         void Initialize()
         {
+            if (flowsheet == null) return;
 
             FocusableInTouchMode = true;
 

@@ -49,6 +49,7 @@ namespace LanleFen
 
         private void Initialize()
         {
+            if (flowsheet == null) return;
 
             FocusableInTouchMode = true;
 

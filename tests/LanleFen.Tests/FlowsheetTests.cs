@@ -109,6 +109,7 @@ namespace LanleFen.Tests
                         Assert.Contains("toast: Error: Please add at least one Reaction Set to continue using the Reactor.", editor);
                     }
                     if (i == 1) Run(s, "type \"Heat Flow (W)\" 2500");
+                    if (buttons[i] == "BtnGibbsReactor") Run(s, "type \"Maximum Iterations\" 50.5");
                     if (editor.Contains("dialog:")) Run(s, "back");
                 }
                 Assert.Equal(2500, Num(Run(s, "canvas 120 15\ntap @btnProperties\nscreen\nback"), "Heat Flow (W)"));

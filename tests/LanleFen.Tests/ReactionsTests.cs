@@ -268,6 +268,12 @@ namespace LanleFen.Tests
                 Do(s, "canvas 105 105", "tap @btnProperties", "type \"Pressure (Pa)\" 5000000", "tap @btnSaveClose", "back");
                 Property(s, 310, "Calculation Mode", "Outlet Temperature");
                 Property(s, 310, "Outlet Temperature (K)", "500");
+                // iteration limits typed with decimals are taken whole
+                Property(s, 310, "Maximum Internal Iterations", "50.5");
+                Property(s, 310, "Maximum External Iterations", "50.5");
+                Do(s, "canvas 310 110", "tap @btnProperties");
+                Assert.Equal(2, Regex.Matches(Run(s, "screen"), "EditText \"50.0000\"").Count);
+                Run(s, "back");
                 Solve(s);
                 double m500 = Flow(s, 505, "Methanol");
                 Assert.Equal(0.3333, m500 + Flow(s, 505, "Carbon monoxide"), 4);
