@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "15.0.0.0"), _
  Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
 Friend Class Properties
