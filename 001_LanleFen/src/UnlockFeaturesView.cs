@@ -91,9 +91,9 @@ namespace LanleFen
 
                     // These child indexes follow views_purchasable_item; changing that layout's
                     // nesting breaks these casts.
-                    var tvname = (TextView)((LinearLayout)((LinearLayout)((LinearLayout)itemctner).GetChildAt(0)).GetChildAt(1)).GetChildAt(0);
-                    var promotext = (TextView)((LinearLayout)((LinearLayout)((LinearLayout)itemctner).GetChildAt(0)).GetChildAt(1)).GetChildAt(1);
-                    var buybtn = (Button)((LinearLayout)((LinearLayout)itemctner).GetChildAt(0)).GetChildAt(2);
+                    var tvname = (TextView)((LinearLayout)((LinearLayout)itemctner.GetChildAt(0)).GetChildAt(1)).GetChildAt(0);
+                    var promotext = (TextView)((LinearLayout)((LinearLayout)itemctner.GetChildAt(0)).GetChildAt(1)).GetChildAt(1);
+                    var buybtn = (Button)((LinearLayout)itemctner.GetChildAt(0)).GetChildAt(2);
 
                     tvname.Text = p.Name;
                     promotext.Text = p.Description;
