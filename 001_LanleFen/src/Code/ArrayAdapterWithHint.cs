@@ -15,7 +15,7 @@ namespace LanleFen.Code
     /// </summary>
     class ArrayAdapterWithHint : ArrayAdapter<string>
     {
-        public ArrayAdapterWithHint(Context ct, int i1, int i2, List<string> values) : base(ct, i1, i2, values)
+        public ArrayAdapterWithHint(Context context, int resource, int textViewResourceId, List<string> values) : base(context, resource, textViewResourceId, values)
         {
 
         }
