@@ -728,10 +728,10 @@ namespace LanleFen {
                 if (Directory.GetFiles(backupfolder).Count() > 0)
                 {
                     var builder = new AlertDialog.Builder(this);
-                    var veh = new BackupsView(this);
-                    builder.SetView(veh);
-                    veh.dialog = builder.Create();
-                    veh.dialog.Show();
+                    var backupsView = new BackupsView(this);
+                    builder.SetView(backupsView);
+                    backupsView.dialog = builder.Create();
+                    backupsView.dialog.Show();
                 }
                 var t = backuptimer = new System.Timers.Timer(2 * 60 * 1000);
                 t.Start();
@@ -1104,10 +1104,10 @@ namespace LanleFen {
                 builder.SetNeutralButton("Open a Sample", (s0, e0) => {
                     //Load sample
                     var builder2 = new AlertDialog.Builder(this);
-                    var veh = new SamplesView(this);
-                    builder2.SetView(veh);
-                    veh.dialog = builder2.Create();
-                    veh.dialog.Show();
+                    var samplesView = new SamplesView(this);
+                    builder2.SetView(samplesView);
+                    samplesView.dialog = builder2.Create();
+                    samplesView.dialog.Show();
                 });
                 if (Visible)
                 {
@@ -1143,8 +1143,8 @@ namespace LanleFen {
 
             btnAbout.Click += (sender, e) => {
                 var builder2 = new AlertDialog.Builder(this);
-                var veh = new AboutView(this);
-                builder2.SetView(veh);
+                var aboutView = new AboutView(this);
+                builder2.SetView(aboutView);
                 builder2.SetNeutralButton("Benchmark Device", (s1, e1) =>
                 {
                     var builder = new AlertDialog.Builder(this);
@@ -1484,8 +1484,8 @@ namespace LanleFen {
 
             btnSettings.Click += (sender, e) => {
                 var builder2 = new AlertDialog.Builder(this);
-                var veh = new SettingsView(this, flowsheet);
-                builder2.SetView(veh);
+                var settingsView = new SettingsView(this, flowsheet);
+                builder2.SetView(settingsView);
                 if (Visible)
                 {
                     builder2.Create().Show();
@@ -1494,16 +1494,16 @@ namespace LanleFen {
 
             btnCompounds.Click += (sender, e) => {
                 var builder = new AlertDialog.Builder(this);
-                var veh = new CompoundsView(this, flowsheet);
-                builder.SetView(veh);
-                veh.dialog = builder.Create();
-                veh.dialog.Show();
+                var compoundsView = new CompoundsView(this, flowsheet);
+                builder.SetView(compoundsView);
+                compoundsView.dialog = builder.Create();
+                compoundsView.dialog.Show();
             };
 
             btnPPMgmt.Click += (sender, e) => {
                 var builder = new AlertDialog.Builder(this);
-                var veh = new ModelsView(this, flowsheet);
-                builder.SetView(veh);
+                var modelsView = new ModelsView(this, flowsheet);
+                builder.SetView(modelsView);
                 if (Visible)
                 {
                     builder.Create().Show();
@@ -1512,8 +1512,8 @@ namespace LanleFen {
 
             btnReactionSetsManager.Click += (sender, e) => {
                 var builder = new AlertDialog.Builder(this);
-                var veh = new ReactionsManagerView(this, flowsheet);
-                builder.SetView(veh);
+                var reactionsView = new ReactionsManagerView(this, flowsheet);
+                builder.SetView(reactionsView);
                 if (Visible)
                 {
                     builder.Create().Show();
@@ -1522,8 +1522,8 @@ namespace LanleFen {
 
             btnTools.Click += (sender, e) => {
                 var builder = new AlertDialog.Builder(this);
-                var veh = new ToolsView(this, flowsheet);
-                builder.SetView(veh);
+                var toolsView = new ToolsView(this, flowsheet);
+                builder.SetView(toolsView);
                 if (Visible)
                 {
                     builder.Create().Show();
@@ -1532,8 +1532,8 @@ namespace LanleFen {
 
             btnUtilities.Click += (sender, e) => {
                 var builder = new AlertDialog.Builder(this);
-                var veh = new UtilitiesView(this, flowsheet);
-                builder.SetView(veh);
+                var utilitiesView = new UtilitiesView(this, flowsheet);
+                builder.SetView(utilitiesView);
                 if (Visible)
                 {
                     builder.Create().Show();
