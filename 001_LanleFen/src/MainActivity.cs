@@ -1362,19 +1362,19 @@ namespace LanleFen {
             }
         }
 
-        public void HandleException(Exception ex2, string message)
+        public void HandleException(Exception ex, string message)
         {
             Snackbar snackbar = Snackbar.Make(fview, message, 5000);
             snackbar.SetAction("More Info", (obj2) => {
-                CreateExceptionAlertDialog(ex2);
+                CreateExceptionAlertDialog(ex);
             });
             snackbar.Show();
         }
 
-        public void CreateExceptionAlertDialog(Exception ex2)
+        public void CreateExceptionAlertDialog(Exception ex)
         {
             var builder = new AlertDialog.Builder(this);
-            builder.SetView(new ExceptionHandlerView(this, ex2));
+            builder.SetView(new ExceptionHandlerView(this, ex));
             builder.SetNeutralButton("Send Error Report", (s1, e1) =>
             {
                 var dialog = new AlertDialog.Builder(this);
@@ -1399,7 +1399,7 @@ namespace LanleFen {
                     intent.PutExtra(Intent.ExtraEmail, new string[] { to });
                     intent.PutExtra(Intent.ExtraStream, Android.Net.Uri.Parse("file://" + path));
                     intent.PutExtra(Intent.ExtraSubject, "DWSIM for Android error event");
-                    intent.PutExtra(Intent.ExtraText, "Please put additional info here if you think it could help further.\n\n" + ex2.ToString());
+                    intent.PutExtra(Intent.ExtraText, "Please put additional info here if you think it could help further.\n\n" + ex.ToString());
                     StartActivityForResult(Intent.CreateChooser(intent, "Send e-mail..."), 200);
                 });
                 dialog.SetNegativeButton("No", (s22, e22) =>
