@@ -170,7 +170,7 @@ namespace LanleFen
                 li = Code.Shared.CreateAndAddLabelAndButtonRow(this, tbl, rset.Name, Resource.Drawable.recalc_flowsheet, (a1, a2) =>
                 {
                     var mynewpopup1 = new BlankView(Context!);
-                    int popupTbl = 2131296259;
+                    int popupTbl = Resource.Id.blankviewlayout;
                     var dl = new AlertDialog.Builder(Context!);
                     dl.SetView(mynewpopup1);
                     var dialog = dl.Create();
