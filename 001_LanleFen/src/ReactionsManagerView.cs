@@ -291,11 +291,11 @@ namespace LanleFen
                 };
 
                 var lp = new LinearLayout.LayoutParams(px, px) { Width = px, Height = px, Gravity = GravityFlags.Right };
-                var btnEditPressure = new ImageButton(Context) { LayoutParameters = lp };
-                btnEditPressure.SetImageResource(Resource.Drawable.recalc_flowsheet);
-                btnEditPressure.SetBackgroundColor(Color.Transparent);
-                btnEditPressure.SetScaleType(ImageView.ScaleType.FitCenter);
-                btnEditPressure.Click += (sender, e) =>
+                var btnEdit = new ImageButton(Context) { LayoutParameters = lp };
+                btnEdit.SetImageResource(Resource.Drawable.recalc_flowsheet);
+                btnEdit.SetBackgroundColor(Color.Transparent);
+                btnEdit.SetScaleType(ImageView.ScaleType.FitCenter);
+                btnEdit.Click += (sender, e) =>
                 {
                     var builder = new AlertDialog.Builder(this.Context);
 
@@ -370,7 +370,7 @@ namespace LanleFen
                 ll.Orientation = Orientation.Horizontal;
 
                 ll.AddView(txtName);
-                ll.AddView(btnEditPressure);
+                ll.AddView(btnEdit);
                 ll.AddView(btnRemove);
                 tbl.AddView(ll);
 
