@@ -180,13 +180,13 @@ namespace LanleFen
                     // other code looks it up by the "DefaultSet" key.
                     if (rset.ID != "DefaultSet")
                     {
-                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Name", rset.Name, (obj, e, sender) =>
+                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Name", rset.Name, (obj, e, box) =>
                         {
-                            rset.Name = sender.Text;
+                            rset.Name = box.Text;
                         });
-                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Description", rset.Description, (obj, e, sender) =>
+                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Description", rset.Description, (obj, e, box) =>
                         {
-                            rset.Description = sender.Text;
+                            rset.Description = box.Text;
                         });
                     }
 
