@@ -644,11 +644,11 @@ namespace LanleFen
 
             var r = mycase.barriermultiplier;
 
-            var dependents = mycase.variables.Values.Where(x2 => x2.type == OPTVariableType.CON).ToList();
+            var constraints = mycase.variables.Values.Where(x2 => x2.type == OPTVariableType.CON).ToList();
 
             double sum = 0.0;
 
-            foreach (var v in dependents)
+            foreach (var v in constraints)
             {
                 var rlow = v.currentvalue - v.lowerlimit.GetValueOrDefault();
                 var rhigh = v.currentvalue - v.upperlimit.GetValueOrDefault();
