@@ -251,7 +251,7 @@ namespace LanleFen
                     {
                         proplist = obj.GetProperties(PropertyType.RO_RW).ToList();
                     }
-                    // The blank head keeps proplist (raw ids, stored at 268) and proplist2
+                    // The blank head keeps proplist (raw ids, stored in propID) and proplist2
                     // (translated, shown) index-aligned with the spinner.
                     proplist.Insert(0, "");
                     proplist2 = proplist.Select(x => flowsheet.GetTranslatedString(x)).ToList();
