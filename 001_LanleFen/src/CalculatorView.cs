@@ -164,18 +164,18 @@ namespace LanleFen
 			eecontainer.Orientation = Orientation.Vertical;
 			eecontainer.LayoutParameters = p;
 
-			foreach (var newiv in fsheet.MobileSpreadsheet.ExportedExpressions.Values)
+			foreach (var newee in fsheet.MobileSpreadsheet.ExportedExpressions.Values)
 			{
-				AddExportedExpression((ExportedExpression)newiv, eecontainer, objs);
+				AddExportedExpression((ExportedExpression)newee, eecontainer, objs);
 			}
 
 			Shared.CreateAndAddLabelAndButtonRow(this, idcont, "Exported Expressions", Resource.Drawable.plus, (s, re2) =>
 			{
-				var newiv = new ExportedExpression();
-				newiv.ID = new Random().Next().ToString();
-				newiv.Name = "eexpr" + fsheet.MobileSpreadsheet.ExportedExpressions.Count.ToString();
-				fsheet.MobileSpreadsheet.ExportedExpressions.Add(newiv.ID, newiv);
-				AddExportedExpression(newiv, eecontainer, objs);
+				var newee = new ExportedExpression();
+				newee.ID = new Random().Next().ToString();
+				newee.Name = "eexpr" + fsheet.MobileSpreadsheet.ExportedExpressions.Count.ToString();
+				fsheet.MobileSpreadsheet.ExportedExpressions.Add(newee.ID, newee);
+				AddExportedExpression(newee, eecontainer, objs);
 			});
 
 			Shared.CreateAndAddDescriptionRow(this, idcont, "Exported expressions are math expressions which use imported variables and simple expression results to produce a number which can be exported back to the flowsheet as an object property.");
@@ -292,7 +292,7 @@ namespace LanleFen
 
 		}
 
-		private void AddSimpleExpression(SimpleExpression newse, LinearLayout ivcontainer)
+		private void AddSimpleExpression(SimpleExpression newse, LinearLayout secontainer)
 		{
 
 			var fsheet = (Flowsheet)flowsheet;
@@ -304,30 +304,30 @@ namespace LanleFen
 
 			container.Id = new Random().Next() + fsheet.MobileSpreadsheet.SimpleExpressions.Count + 1;
 
-			ivcontainer.AddView(container);
+			secontainer.AddView(container);
 
 			LinearLayout.LayoutParams p = new LinearLayout.LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent);
 			p.SetMargins(3, 3, 3, 3);
 
 			container.LayoutParameters = p;
 
-			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(ivcontainer, container.Id, "Simple Expression", Resource.Drawable.delete_icon1, (o, re2) =>
+			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(secontainer, container.Id, "Simple Expression", Resource.Drawable.delete_icon1, (o, re2) =>
 			{
 			})).GetChildAt(1))).Click += (sender2, e2) => {
 
 				ms.SimpleExpressions.Remove(newse.ID);
-				ivcontainer.RemoveView(container);
+				secontainer.RemoveView(container);
 
 			};
 
-			Shared.CreateAndAddStringEditorRow(ivcontainer, container.Id, "Name", newse.Name, (o, e, re1) =>
+			Shared.CreateAndAddStringEditorRow(secontainer, container.Id, "Name", newse.Name, (o, e, re1) =>
 			{
 				newse.Name = re1.Text;
 			});
 
-			Shared.CreateAndAddRegularLabelBoxRow(ivcontainer, container.Id, "Expression:");
+			Shared.CreateAndAddRegularLabelBoxRow(secontainer, container.Id, "Expression:");
 
-			Shared.CreateAndAddFullTextBoxRow(ivcontainer, container.Id, newse.Expression, (o, e, re1) =>
+			Shared.CreateAndAddFullTextBoxRow(secontainer, container.Id, newse.Expression, (o, e, re1) =>
 			{
 				newse.Expression = re1.Text;
 			});
@@ -348,7 +348,7 @@ namespace LanleFen
 				resstring = "Error: " + ex.Message;
 			}
 
-			Shared.CreateAndAddButtonRow(ivcontainer, container.Id, "Evaluate Expression", (o, e, re1) =>
+			Shared.CreateAndAddButtonRow(secontainer, container.Id, "Evaluate Expression", (o, e, re1) =>
 			{
 
 				try
@@ -367,7 +367,7 @@ namespace LanleFen
 
 			});
 
-			etresult = Shared.CreateAndAddFullTextBoxRow(ivcontainer, container.Id, resstring, (o, e, re1) =>
+			etresult = Shared.CreateAndAddFullTextBoxRow(secontainer, container.Id, resstring, (o, e, re1) =>
 			{
 
 			});
@@ -377,7 +377,7 @@ namespace LanleFen
 
 		}
 
-		private void AddExportedExpression(ExportedExpression newiv, LinearLayout ivcontainer, List<string> objs)
+		private void AddExportedExpression(ExportedExpression newee, LinearLayout eecontainer, List<string> objs)
 		{
 			var fsheet = (Flowsheet)flowsheet;
 			var su = flowsheet.FlowsheetOptions.SelectedUnitSystem;
@@ -391,40 +391,40 @@ namespace LanleFen
 
 			container.Id = new Random().Next() + fsheet.MobileSpreadsheet.ExportedExpressions.Count + 1;
 
-			ivcontainer.AddView(container);
+			eecontainer.AddView(container);
 
 			LinearLayout.LayoutParams p = new LinearLayout.LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent);
 			p.SetMargins(3, 3, 3, 3);
 
 			container.LayoutParameters = p;
 
-			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(ivcontainer, container.Id, "Exported Expression", Resource.Drawable.delete_icon1, (o, re2) =>
+			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(eecontainer, container.Id, "Exported Expression", Resource.Drawable.delete_icon1, (o, re2) =>
 			{
 			})).GetChildAt(1))).Click += (sender2, e2) => {
 
-				fsheet.MobileSpreadsheet.ExportedExpressions.Remove(newiv.ID);
-				ivcontainer.RemoveView(container);
+				fsheet.MobileSpreadsheet.ExportedExpressions.Remove(newee.ID);
+				eecontainer.RemoveView(container);
 
 			};
 
-			Shared.CreateAndAddStringEditorRow(ivcontainer, container.Id, "Name", newiv.Name, (o, e, re1) =>
+			Shared.CreateAndAddStringEditorRow(eecontainer, container.Id, "Name", newee.Name, (o, e, re1) =>
 			{
-				newiv.Name = re1.Text;
+				newee.Name = re1.Text;
 			});
 
 			Spinner spinprop = null;
 			int index = 0;
-			if (flowsheet.SimulationObjects.ContainsKey(newiv.ExportedObjectID))
+			if (flowsheet.SimulationObjects.ContainsKey(newee.ExportedObjectID))
 			{
-				index = objs.IndexOf(flowsheet.SimulationObjects[newiv.ExportedObjectID].GraphicObject.Tag);
+				index = objs.IndexOf(flowsheet.SimulationObjects[newee.ExportedObjectID].GraphicObject.Tag);
 			}
 
-			Shared.CreateAndAddSpinnerRow(ivcontainer, container.Id, "Object", objs, index, (o, e, re1) =>
+			Shared.CreateAndAddSpinnerRow(eecontainer, container.Id, "Object", objs, index, (o, e, re1) =>
 			{
 				if (re1.SelectedItemPosition > 0)
 				{
 					var obj = flowsheet.GetFlowsheetSimulationObject(objs[re1.SelectedItemPosition]);
-					newiv.ExportedObjectID = obj.Name;
+					newee.ExportedObjectID = obj.Name;
 					proplist = obj.GetProperties(PropertyType.WR).ToList();
 					proplist.Insert(0, "");
 					proplist2 = proplist.Select(x => flowsheet.GetTranslatedString(x)).ToList();
@@ -438,32 +438,32 @@ namespace LanleFen
 			});
 
 			int index2 = 0;
-			if (flowsheet.SimulationObjects.ContainsKey(newiv.ExportedObjectID))
+			if (flowsheet.SimulationObjects.ContainsKey(newee.ExportedObjectID))
 			{
-				var obj = flowsheet.SimulationObjects[newiv.ExportedObjectID];
+				var obj = flowsheet.SimulationObjects[newee.ExportedObjectID];
 				proplist = obj.GetProperties(PropertyType.WR).ToList();
 				proplist.Insert(0, "");
 				proplist2 = proplist.Select(x => flowsheet.GetTranslatedString(x)).ToList();
-				index2 = proplist.IndexOf(newiv.ExportedObjectProperty);
+				index2 = proplist.IndexOf(newee.ExportedObjectProperty);
 			}
 
-			spinprop = Shared.CreateAndAddSpinnerRow(ivcontainer, container.Id, "Property", proplist2,
+			spinprop = Shared.CreateAndAddSpinnerRow(eecontainer, container.Id, "Property", proplist2,
 				index2, (o, e, re1) =>
 			{
 				if (spinprop.SelectedItemPosition > 0)
 				{
 					// The export unit is recorded in the flowsheet's selected unit system when a
 					// property is picked; the unit rows below can change it afterwards.
-					newiv.ExportedObjectProperty = proplist[re1.SelectedItemPosition];
-					newiv.ExportedPropertyUnit = fsheet.SimulationObjects[newiv.ExportedObjectID].GetPropertyUnit(newiv.ExportedObjectProperty, su);
+					newee.ExportedObjectProperty = proplist[re1.SelectedItemPosition];
+					newee.ExportedPropertyUnit = fsheet.SimulationObjects[newee.ExportedObjectID].GetPropertyUnit(newee.ExportedObjectProperty, su);
 				}
 			});
 
-			Shared.CreateAndAddRegularLabelBoxRow(ivcontainer, container.Id, "Expression:");
+			Shared.CreateAndAddRegularLabelBoxRow(eecontainer, container.Id, "Expression:");
 
-			Shared.CreateAndAddFullTextBoxRow(ivcontainer, container.Id, newiv.Expression, (o, e, re1) =>
+			Shared.CreateAndAddFullTextBoxRow(eecontainer, container.Id, newee.Expression, (o, e, re1) =>
 			{
-				newiv.Expression = re1.Text;
+				newee.Expression = re1.Text;
 			});
 
 
@@ -472,19 +472,19 @@ namespace LanleFen
 			string resstring = "";
 			try
 			{
-				resstring = fsheet.MobileSpreadsheet.EvaluateExportedExpression(newiv.ID).ToString(numberformat);
+				resstring = fsheet.MobileSpreadsheet.EvaluateExportedExpression(newee.ID).ToString(numberformat);
 			}
 			catch (Exception ex)
 			{
 				resstring = "Error: " + ex.Message;
 			}
 
-			Shared.CreateAndAddButtonRow(ivcontainer, container.Id, "Evaluate Expression", (o, e, re1) =>
+			Shared.CreateAndAddButtonRow(eecontainer, container.Id, "Evaluate Expression", (o, e, re1) =>
 			{
 
 				try
 				{
-					resstring = fsheet.MobileSpreadsheet.EvaluateExportedExpression(newiv.ID).ToString(numberformat);
+					resstring = fsheet.MobileSpreadsheet.EvaluateExportedExpression(newee.ID).ToString(numberformat);
 				}
 				catch (Exception ex)
 				{
@@ -495,7 +495,7 @@ namespace LanleFen
 					
 			});
 
-			etresult = Shared.CreateAndAddFullTextBoxRow(ivcontainer, container.Id, resstring, (o, e, re1) =>
+			etresult = Shared.CreateAndAddFullTextBoxRow(eecontainer, container.Id, resstring, (o, e, re1) =>
 			{
 
 			});
@@ -507,14 +507,14 @@ namespace LanleFen
 			var unittypes = Enum.GetNames(typeof(PortableInterfaces.Enums.UnitOfMeasure)).ToList();
 			var uvalues = Enum.GetValues(typeof(PortableInterfaces.Enums.UnitOfMeasure));
 
-			Shared.CreateAndAddSpinnerRow(ivcontainer, container.Id, "Exported Unit Type", unittypes, unittypes.IndexOf(newiv.ExportedPropertyUnitType.ToString()), (o, e, re1) =>
+			Shared.CreateAndAddSpinnerRow(eecontainer, container.Id, "Exported Unit Type", unittypes, unittypes.IndexOf(newee.ExportedPropertyUnitType.ToString()), (o, e, re1) =>
 			{
 			   ((Android.App.Activity)Context).RunOnUiThread(() =>
 			   {
 				   // Enum.GetNames and Enum.GetValues return members in the same order, so the
 				   // selected position in the names list indexes the matching enum value.
-				   newiv.ExportedPropertyUnitType = (PortableInterfaces.Enums.UnitOfMeasure)uvalues.GetValue(re1.SelectedItemPosition);
-				   var units = su.GetUnitSet(newiv.ExportedPropertyUnitType);
+				   newee.ExportedPropertyUnitType = (PortableInterfaces.Enums.UnitOfMeasure)uvalues.GetValue(re1.SelectedItemPosition);
+				   var units = su.GetUnitSet(newee.ExportedPropertyUnitType);
 				   // The unit-value spinner sits inside a row layout, so the row, which is the
 				   // spinner's parent, is removed from its own parent before a row for the new
 				   // unit type is added.
@@ -523,21 +523,21 @@ namespace LanleFen
 				   container2.RemoveView(linear);
 				   // spinner2 is reassigned to the new spinner so that the next unit-type change
 				   // removes this row rather than the one already removed.
-				   spinner2 = Shared.CreateAndAddSpinnerRow(ivcontainer, container.Id, "Exported Unit Value", units, units.IndexOf(newiv.ExportedPropertyUnit), (o2, e2, re2) =>
+				   spinner2 = Shared.CreateAndAddSpinnerRow(eecontainer, container.Id, "Exported Unit Value", units, units.IndexOf(newee.ExportedPropertyUnit), (o2, e2, re2) =>
 				   {
 					   // Each rebuilt spinner captures its own units list, so positions map into
 					   // the unit set of the type chosen when the row was built.
-					   newiv.ExportedPropertyUnit = units[re2.SelectedItemPosition];
+					   newee.ExportedPropertyUnit = units[re2.SelectedItemPosition];
 				   });
 			   });
 			});
 
 			// Builds the initial unit-value row for the stored unit type; the unit-type handler
 			// above replaces this row when the type changes.
-			var units2 = su.GetUnitSet(newiv.ExportedPropertyUnitType);
-			spinner2 = Shared.CreateAndAddSpinnerRow(ivcontainer, container.Id, "Exported Unit Value", units2, units2.IndexOf(newiv.ExportedPropertyUnit), (o, e, re1) =>
+			var units2 = su.GetUnitSet(newee.ExportedPropertyUnitType);
+			spinner2 = Shared.CreateAndAddSpinnerRow(eecontainer, container.Id, "Exported Unit Value", units2, units2.IndexOf(newee.ExportedPropertyUnit), (o, e, re1) =>
 			{
-				newiv.ExportedPropertyUnit = units2[re1.SelectedItemPosition];
+				newee.ExportedPropertyUnit = units2[re1.SelectedItemPosition];
 			});
 
 		}
