@@ -115,7 +115,7 @@ namespace LanleFen
 
 			foreach(var newiv in fsheet.MobileSpreadsheet.ImportedVariables.Values)
 			{
-				AddImportedVariable((ImportedVariable)newiv, ivcontainer, objs);
+				AddImportedVariable(newiv, ivcontainer, objs);
 			}
 
 			Shared.CreateAndAddLabelAndButtonRow(this, idcont, "Imported Variables", Resource.Drawable.plus, (s, re2) =>
@@ -142,7 +142,7 @@ namespace LanleFen
 
 			foreach (var newse in fsheet.MobileSpreadsheet.SimpleExpressions.Values)
 			{
-				AddSimpleExpression((SimpleExpression)newse, secontainer);
+				AddSimpleExpression(newse, secontainer);
 			}
 
 			Shared.CreateAndAddLabelAndButtonRow(this, idcont, "Simple Expressions", Resource.Drawable.plus, (s, re2) =>
@@ -166,7 +166,7 @@ namespace LanleFen
 
 			foreach (var newee in fsheet.MobileSpreadsheet.ExportedExpressions.Values)
 			{
-				AddExportedExpression((ExportedExpression)newee, eecontainer, objs);
+				AddExportedExpression(newee, eecontainer, objs);
 			}
 
 			Shared.CreateAndAddLabelAndButtonRow(this, idcont, "Exported Expressions", Resource.Drawable.plus, (s, re2) =>
