@@ -207,9 +207,9 @@ namespace LanleFen
 
 			container.LayoutParameters = p;
 
-			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(ivcontainer, container.Id, "Variable", Resource.Drawable.delete_icon1, (o, re2) =>
+			((ImageButton)Shared.CreateAndAddLabelAndButtonRow(ivcontainer, container.Id, "Variable", Resource.Drawable.delete_icon1, (o, re2) =>
 			{
-			})).GetChildAt(1))).Click += (sender2, e2) => {
+			}).GetChildAt(1)).Click += (sender2, e2) => {
 
 				// Removes the variable from the spreadsheet model as well as from the screen, so
 				// the deletion persists beyond this view.
@@ -311,9 +311,9 @@ namespace LanleFen
 
 			container.LayoutParameters = p;
 
-			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(secontainer, container.Id, "Simple Expression", Resource.Drawable.delete_icon1, (o, re2) =>
+			((ImageButton)Shared.CreateAndAddLabelAndButtonRow(secontainer, container.Id, "Simple Expression", Resource.Drawable.delete_icon1, (o, re2) =>
 			{
-			})).GetChildAt(1))).Click += (sender2, e2) => {
+			}).GetChildAt(1)).Click += (sender2, e2) => {
 
 				ms.SimpleExpressions.Remove(newse.ID);
 				secontainer.RemoveView(container);
@@ -398,9 +398,9 @@ namespace LanleFen
 
 			container.LayoutParameters = p;
 
-			((View)((ImageButton)((ViewGroup)Shared.CreateAndAddLabelAndButtonRow(eecontainer, container.Id, "Exported Expression", Resource.Drawable.delete_icon1, (o, re2) =>
+			((ImageButton)Shared.CreateAndAddLabelAndButtonRow(eecontainer, container.Id, "Exported Expression", Resource.Drawable.delete_icon1, (o, re2) =>
 			{
-			})).GetChildAt(1))).Click += (sender2, e2) => {
+			}).GetChildAt(1)).Click += (sender2, e2) => {
 
 				fsheet.MobileSpreadsheet.ExportedExpressions.Remove(newee.ID);
 				eecontainer.RemoveView(container);
