@@ -222,7 +222,7 @@ namespace LanleFen
 							var data = new double[iv1np + 1][];
 							for(int i = 0; i < iv1np + 1; i++){
 								data[i] = new double[mycase.results[i].Length + 1];
-								data[i][0] = iv1ll +(double)i*(iv1ul-iv1ll)/(double)Math.Max (iv1np, 1);
+								data[i][0] = iv1ll +i*(iv1ul-iv1ll)/Math.Max (iv1np, 1);
 								data[i][0] = UnitsConverter.ConvertFromSI(mycase.iv1.unit, data[i][0]);
 								str.Append (data[i][0].ToString(nf));
 
