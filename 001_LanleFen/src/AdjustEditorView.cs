@@ -200,7 +200,7 @@ namespace LanleFen
                     obj2.AdjustVarType = PortableInterfaces.Enums.AdjustVarType.Controlled;
 
                     adjust.ControlledObject =  (PortableDTL.SimulationObjects_BaseClass)adjust.GetFlowsheet().SimulationObjects[adjust.ControlledObjectData.ID];
-                    ((PortableFlowsheetDrawing.GraphicObjects.Shapes.AdjustGraphic)adjust.GraphicObject).ConnectedToCv = (PortableFlowsheetDrawing.GraphicObjects.GraphicObject)((PortableDTL.SimulationObjects_BaseClass)adjust.ControlledObject).GraphicObject;
+                    ((PortableFlowsheetDrawing.GraphicObjects.Shapes.AdjustGraphic)adjust.GraphicObject).ConnectedToCv = adjust.ControlledObject.GraphicObject;
 
                     proplist2 = adjust.GetFlowsheet().GetFlowsheetSimulationObject(objlist[e.Position]).GetProperties(PortableInterfaces.Enums.PropertyType.ALL).ToList();
                     proplist2.Insert(0, "");
