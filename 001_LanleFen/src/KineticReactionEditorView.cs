@@ -185,58 +185,58 @@ namespace LanleFen
                         sc.SetTextColor(Android.Graphics.Color.Red);
                     }
                 };
-                var sc2 = new EditText(Context) { Text = rx.Components.ContainsKey(comp.Name) ? rx.Components[comp.Name].DirectOrder.ToString() : 0.0f.ToString() };
-                sc2.SetSingleLine(true);
-                sc2.LayoutParameters = lp2;
-                sc2.SetTextSize(ComplexUnitType.Dip, 11);
-                sc2.Gravity = GravityFlags.Bottom | GravityFlags.Right;
-                sc2.InputType = Android.Text.InputTypes.NumberFlagDecimal | Android.Text.InputTypes.NumberFlagSigned;
-                sc2.TextChanged += (sender, e) =>
+                var txtDirectOrder = new EditText(Context) { Text = rx.Components.ContainsKey(comp.Name) ? rx.Components[comp.Name].DirectOrder.ToString() : 0.0f.ToString() };
+                txtDirectOrder.SetSingleLine(true);
+                txtDirectOrder.LayoutParameters = lp2;
+                txtDirectOrder.SetTextSize(ComplexUnitType.Dip, 11);
+                txtDirectOrder.Gravity = GravityFlags.Bottom | GravityFlags.Right;
+                txtDirectOrder.InputType = Android.Text.InputTypes.NumberFlagDecimal | Android.Text.InputTypes.NumberFlagSigned;
+                txtDirectOrder.TextChanged += (sender, e) =>
                 {
                     double val = 0.0;
                     if (double.TryParse(e.Text.ToString(), out val))
                     {
-                        sc2.SetTextColor(Android.Graphics.Color.White);
+                        txtDirectOrder.SetTextColor(Android.Graphics.Color.White);
                         if (!rx.Components.ContainsKey(comp.Name))
                         {
-                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, double.Parse(sc2.Text), 0.0f));
+                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, double.Parse(txtDirectOrder.Text), 0.0f));
                         }
                         else
                         {
-                            rx.Components[comp.Name].DirectOrder = double.Parse(sc2.Text);
+                            rx.Components[comp.Name].DirectOrder = double.Parse(txtDirectOrder.Text);
                         }
                         UpdateEquation();
                     }
                     else
                     {
-                        sc2.SetTextColor(Android.Graphics.Color.Red);
+                        txtDirectOrder.SetTextColor(Android.Graphics.Color.Red);
                     }
                 };
-                var sc3 = new EditText(Context) { Text = rx.Components.ContainsKey(comp.Name) ? rx.Components[comp.Name].ReverseOrder.ToString() : 0.0f.ToString() };
-                sc3.SetSingleLine(true);
-                sc3.LayoutParameters = lp2;
-                sc3.SetTextSize(ComplexUnitType.Dip, 11);
-                sc3.Gravity = GravityFlags.Bottom | GravityFlags.Right;
-                sc3.InputType = Android.Text.InputTypes.NumberFlagDecimal | Android.Text.InputTypes.NumberFlagSigned;
-                sc3.TextChanged += (sender, e) =>
+                var txtReverseOrder = new EditText(Context) { Text = rx.Components.ContainsKey(comp.Name) ? rx.Components[comp.Name].ReverseOrder.ToString() : 0.0f.ToString() };
+                txtReverseOrder.SetSingleLine(true);
+                txtReverseOrder.LayoutParameters = lp2;
+                txtReverseOrder.SetTextSize(ComplexUnitType.Dip, 11);
+                txtReverseOrder.Gravity = GravityFlags.Bottom | GravityFlags.Right;
+                txtReverseOrder.InputType = Android.Text.InputTypes.NumberFlagDecimal | Android.Text.InputTypes.NumberFlagSigned;
+                txtReverseOrder.TextChanged += (sender, e) =>
                 {
                     double val = 0.0;
                     if (double.TryParse(e.Text.ToString(), out val))
                     {
-                        sc3.SetTextColor(Android.Graphics.Color.White);
+                        txtReverseOrder.SetTextColor(Android.Graphics.Color.White);
                         if (!rx.Components.ContainsKey(comp.Name))
                         {
-                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, double.Parse(sc3.Text)));
+                            rx.Components.Add(comp.Name, new PortableSharedClasses.BaseClasses.ReactionStoichBase(comp.Name, 0.0f, false, 0.0f, double.Parse(txtReverseOrder.Text)));
                         }
                         else
                         {
-                            rx.Components[comp.Name].ReverseOrder = double.Parse(sc3.Text);
+                            rx.Components[comp.Name].ReverseOrder = double.Parse(txtReverseOrder.Text);
                         }
                         UpdateEquation();
                     }
                     else
                     {
-                        sc3.SetTextColor(Android.Graphics.Color.Red);
+                        txtReverseOrder.SetTextColor(Android.Graphics.Color.Red);
                     }
                 };
                 // Each compound row holds the checkbox and three number boxes: coefficient, direct
@@ -245,8 +245,8 @@ namespace LanleFen
                 var ll2 = new LinearLayout(Context) { Orientation = Android.Widget.Orientation.Horizontal };
                 ll2.AddView(cb);
                 ll2.AddView(sc);
-                ll2.AddView(sc2);
-                ll2.AddView(sc3);
+                ll2.AddView(txtDirectOrder);
+                ll2.AddView(txtReverseOrder);
                 ll2.LayoutParameters = lp4;
                 FindViewById<LinearLayout>(Resource.Id.KineticReactionEditorLayout_StoichView).AddView(ll2);
             }
