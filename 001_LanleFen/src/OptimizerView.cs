@@ -251,7 +251,7 @@ namespace LanleFen
                     {
                         proplist = obj.GetProperties(PropertyType.RO_RW).ToList();
                     }
-                    // The blank head keeps proplist (raw ids, stored at 268) and proplist2
+                    // The blank head keeps proplist (raw ids, stored in propID) and proplist2
                     // (translated, shown) index-aligned with the spinner.
                     proplist.Insert(0, "");
                     proplist2 = proplist.Select(x => flowsheet.GetTranslatedString(x)).ToList();
@@ -644,11 +644,11 @@ namespace LanleFen
 
             var r = mycase.barriermultiplier;
 
-            var dependents = mycase.variables.Values.Where(x2 => x2.type == OPTVariableType.CON).ToList();
+            var constraints = mycase.variables.Values.Where(x2 => x2.type == OPTVariableType.CON).ToList();
 
             double sum = 0.0;
 
-            foreach (var v in dependents)
+            foreach (var v in constraints)
             {
                 var rlow = v.currentvalue - v.lowerlimit.GetValueOrDefault();
                 var rhigh = v.currentvalue - v.upperlimit.GetValueOrDefault();

@@ -170,7 +170,7 @@ namespace LanleFen
                 li = Code.Shared.CreateAndAddLabelAndButtonRow(this, tbl, rset.Name, Resource.Drawable.recalc_flowsheet, (a1, a2) =>
                 {
                     var mynewpopup1 = new BlankView(Context!);
-                    int popupTbl = 2131296259;
+                    int popupTbl = Resource.Id.blankviewlayout;
                     var dl = new AlertDialog.Builder(Context!);
                     dl.SetView(mynewpopup1);
                     var dialog = dl.Create();
@@ -180,13 +180,13 @@ namespace LanleFen
                     // other code looks it up by the "DefaultSet" key.
                     if (rset.ID != "DefaultSet")
                     {
-                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Name", rset.Name, (obj, e, sender) =>
+                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Name", rset.Name, (obj, e, box) =>
                         {
-                            rset.Name = sender.Text;
+                            rset.Name = box.Text;
                         });
-                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Description", rset.Description, (obj, e, sender) =>
+                        Code.Shared.CreateAndAddStringEditorRow(mynewpopup1, popupTbl, "Description", rset.Description, (obj, e, box) =>
                         {
-                            rset.Description = sender.Text;
+                            rset.Description = box.Text;
                         });
                     }
 
@@ -291,11 +291,11 @@ namespace LanleFen
                 };
 
                 var lp = new LinearLayout.LayoutParams(px, px) { Width = px, Height = px, Gravity = GravityFlags.Right };
-                var btnEditPressure = new ImageButton(Context) { LayoutParameters = lp };
-                btnEditPressure.SetImageResource(Resource.Drawable.recalc_flowsheet);
-                btnEditPressure.SetBackgroundColor(Color.Transparent);
-                btnEditPressure.SetScaleType(ImageView.ScaleType.FitCenter);
-                btnEditPressure.Click += (sender, e) =>
+                var btnEdit = new ImageButton(Context) { LayoutParameters = lp };
+                btnEdit.SetImageResource(Resource.Drawable.recalc_flowsheet);
+                btnEdit.SetBackgroundColor(Color.Transparent);
+                btnEdit.SetScaleType(ImageView.ScaleType.FitCenter);
+                btnEdit.Click += (sender, e) =>
                 {
                     var builder = new AlertDialog.Builder(this.Context);
 
@@ -370,7 +370,7 @@ namespace LanleFen
                 ll.Orientation = Orientation.Horizontal;
 
                 ll.AddView(txtName);
-                ll.AddView(btnEditPressure);
+                ll.AddView(btnEdit);
                 ll.AddView(btnRemove);
                 tbl.AddView(ll);
 
