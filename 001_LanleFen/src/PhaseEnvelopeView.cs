@@ -55,8 +55,8 @@ namespace LanleFen
             // proceeds when the position is above 0.
             mslist.Insert(0, "");
 
-            var spinnerMS = Shared.CreateAndAddSpinnerRow(this, 2131296727, "Material Stream", mslist, 0, (ob, ev, sp) => { });
-            var spinnerPE = Shared.CreateAndAddSpinnerRow(this, 2131296727, "Envelope Type", Resources.GetStringArray(Resource.Array.phenvtypes), 0, (ob, ev, sp) => { });
+            var spinnerMS = Shared.CreateAndAddSpinnerRow(this, Resource.Id.llmain, "Material Stream", mslist, 0, (ob, ev, sp) => { });
+            var spinnerPE = Shared.CreateAndAddSpinnerRow(this, Resource.Id.llmain, "Envelope Type", Resources.GetStringArray(Resource.Array.phenvtypes), 0, (ob, ev, sp) => { });
 
             var prefs = Context.GetSharedPreferences("prefs.txt", Android.Content.FileCreationMode.Private);
             // The font size is stored as a string, with "8" when absent. float.Parse below uses
@@ -73,7 +73,7 @@ namespace LanleFen
 
             PortableDTL.DTL.SimulationObjects.PropertyPackages.PhaseEnvelopeOptions EnvelopeOptions = new PortableDTL.DTL.SimulationObjects.PropertyPackages.PhaseEnvelopeOptions();
 
-            Shared.CreateAndAddButtonRow(this, 2131296727, "Envelope Settings", (ob, ev, b) =>
+            Shared.CreateAndAddButtonRow(this, Resource.Id.llmain, "Envelope Settings", (ob, ev, b) =>
             {
 
                 ScrollView sview = new ScrollView(Context);
@@ -265,7 +265,7 @@ namespace LanleFen
 
             // The row is created with an empty handler. The real build handler is attached through
             // Click below.
-            var btnBuild = Shared.CreateAndAddButtonRow(this, 2131296727, "Build Envelope", (ob, ev, btn) => { });
+            var btnBuild = Shared.CreateAndAddButtonRow(this, Resource.Id.llmain, "Build Envelope", (ob, ev, btn) => { });
 
             btnBuild.Click += (sender, e) =>
             {
