@@ -328,7 +328,7 @@ namespace LanleFen
                     }
 
                     PortableDTL.Calculator.CalculationResults results = null;
-                    var temp = MyProgressDialog.Show(Context, "Building Phase Envelope", "Please Wait...", true);
+                    var dialog = MyProgressDialog.Show(Context, "Building Phase Envelope", "Please Wait...", true);
                     // Calculate runs off the UI thread so the progress dialog stays responsive.
                     // The continuation runs on a pool thread, so all view changes go through
                     // RunOnUiThread, which requires this view to be hosted in a MainActivity.
@@ -343,7 +343,7 @@ namespace LanleFen
                         {
                             // The progress dialog is dismissed before the outcome is handled,
                             // whether the result succeeded or not.
-                            if (temp != null) temp.Dismiss();
+                            if (dialog != null) dialog.Dismiss();
                             // Errors from the calculation are read from ExceptionResult, and its
                             // message is shown in place of the report.
                             if (results.ExceptionResult == null)
