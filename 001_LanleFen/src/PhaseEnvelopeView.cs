@@ -94,13 +94,13 @@ namespace LanleFen
                 });
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Includes a Quality Line in the chart (TP only).");
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Quality Value", EnvelopeOptions.QualityValue, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Quality Value", EnvelopeOptions.QualityValue, (ob2, ev2, box) =>
                 {
                     // Text that is not a valid number is ignored, and the previous value stays in
                     // effect.
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.QualityValue = bnd.Text.ToDoubleFromCurrent();
+                        EnvelopeOptions.QualityValue = box.Text.ToDoubleFromCurrent();
                     }
                 });
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Vapor Phase Mole Fraction for Quality Line, between 0.0 and 1.0.");
@@ -132,57 +132,57 @@ namespace LanleFen
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Use the custom initialization options if the generated curve for bubble points has invalid points.");
 
                 // The stored flash type changes only when this handler fires.
-                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.BubbleCurveInitialFlash), (ob2, ev2, btn) =>
+                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.BubbleCurveInitialFlash), (ob2, ev2, sp) =>
                 {
-                    EnvelopeOptions.BubbleCurveInitialFlash = fopts[btn.SelectedItemPosition];
+                    EnvelopeOptions.BubbleCurveInitialFlash = fopts[sp.SelectedItemPosition];
                 });
 
                 // Values are typed in the flowsheet's unit system and stored in SI.
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Pressure (" + su.pressure + ")", EnvelopeOptions.BubbleCurveInitialPressure, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Pressure (" + su.pressure + ")", EnvelopeOptions.BubbleCurveInitialPressure, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveInitialPressure = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.pressure);
+                        EnvelopeOptions.BubbleCurveInitialPressure = box.Text.ToDoubleFromCurrent().ConvertToSI(su.pressure);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Temperature (" + su.temperature + ")", EnvelopeOptions.BubbleCurveInitialTemperature, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Temperature (" + su.temperature + ")", EnvelopeOptions.BubbleCurveInitialTemperature, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveInitialTemperature = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
+                        EnvelopeOptions.BubbleCurveInitialTemperature = box.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Maximum Temperature (" + su.temperature + ")", EnvelopeOptions.BubbleCurveMaximumTemperature, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Maximum Temperature (" + su.temperature + ")", EnvelopeOptions.BubbleCurveMaximumTemperature, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveMaximumTemperature = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
+                        EnvelopeOptions.BubbleCurveMaximumTemperature = box.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Pressure Step (" + su.deltaP + ")", EnvelopeOptions.BubbleCurveDeltaP, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Pressure Step (" + su.deltaP + ")", EnvelopeOptions.BubbleCurveDeltaP, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveDeltaP = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaP);
+                        EnvelopeOptions.BubbleCurveDeltaP = box.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaP);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Temperature Step (" + su.deltaT + ")", EnvelopeOptions.BubbleCurveDeltaT, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Temperature Step (" + su.deltaT + ")", EnvelopeOptions.BubbleCurveDeltaT, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveDeltaT = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaT);
+                        EnvelopeOptions.BubbleCurveDeltaT = box.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaT);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "N0", "Maximum Points", EnvelopeOptions.BubbleCurveMaximumPoints, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "N0", "Maximum Points", EnvelopeOptions.BubbleCurveMaximumPoints, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.BubbleCurveMaximumPoints = (int)bnd.Text.ToDoubleFromCurrent();
+                        EnvelopeOptions.BubbleCurveMaximumPoints = (int)box.Text.ToDoubleFromCurrent();
                     }
                 });
 
@@ -194,56 +194,56 @@ namespace LanleFen
                 });
                 Shared.CreateAndAddDescriptionRow(vwc, vwc.Id, "Use the custom initialization options if the generated curve for dew points has invalid points.");
 
-                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.DewCurveInitialFlash), (ob2, ev2, btn) =>
+                Shared.CreateAndAddSpinnerRow(vwc, vwc.Id, "Initial Flash", fopts, Array.IndexOf(fopts, EnvelopeOptions.DewCurveInitialFlash), (ob2, ev2, sp) =>
                 {
-                    EnvelopeOptions.DewCurveInitialFlash = fopts[btn.SelectedItemPosition];
+                    EnvelopeOptions.DewCurveInitialFlash = fopts[sp.SelectedItemPosition];
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Pressure (" + su.pressure + ")", EnvelopeOptions.DewCurveInitialPressure, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Pressure (" + su.pressure + ")", EnvelopeOptions.DewCurveInitialPressure, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveInitialPressure = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.pressure);
+                        EnvelopeOptions.DewCurveInitialPressure = box.Text.ToDoubleFromCurrent().ConvertToSI(su.pressure);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Temperature (" + su.temperature + ")", EnvelopeOptions.DewCurveInitialTemperature, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Initial Temperature (" + su.temperature + ")", EnvelopeOptions.DewCurveInitialTemperature, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveInitialTemperature = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
+                        EnvelopeOptions.DewCurveInitialTemperature = box.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Maximum Temperature (" + su.temperature + ")", EnvelopeOptions.DewCurveMaximumTemperature, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Maximum Temperature (" + su.temperature + ")", EnvelopeOptions.DewCurveMaximumTemperature, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveMaximumTemperature = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
+                        EnvelopeOptions.DewCurveMaximumTemperature = box.Text.ToDoubleFromCurrent().ConvertToSI(su.temperature);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Pressure Step (" + su.deltaP + ")", EnvelopeOptions.DewCurveDeltaP, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Pressure Step (" + su.deltaP + ")", EnvelopeOptions.DewCurveDeltaP, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveDeltaP = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaP);
+                        EnvelopeOptions.DewCurveDeltaP = box.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaP);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Temperature Step (" + su.deltaT + ")", EnvelopeOptions.DewCurveDeltaT, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "G6", "Temperature Step (" + su.deltaT + ")", EnvelopeOptions.DewCurveDeltaT, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveDeltaT = bnd.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaT);
+                        EnvelopeOptions.DewCurveDeltaT = box.Text.ToDoubleFromCurrent().ConvertToSI(su.deltaT);
                     }
                 });
 
-                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "N0", "Maximum Points", EnvelopeOptions.DewCurveMaximumPoints, (ob2, ev2, bnd) =>
+                Shared.CreateAndAddTextBoxRow(vwc, vwc.Id, "N0", "Maximum Points", EnvelopeOptions.DewCurveMaximumPoints, (ob2, ev2, box) =>
                 {
-                    if (bnd.Text.IsValidDouble())
+                    if (box.Text.IsValidDouble())
                     {
-                        EnvelopeOptions.DewCurveMaximumPoints = (int)bnd.Text.ToDoubleFromCurrent();
+                        EnvelopeOptions.DewCurveMaximumPoints = (int)box.Text.ToDoubleFromCurrent();
                     }
                 });
 
