@@ -60,7 +60,7 @@ namespace LanleFen
             AddView(View.Inflate(this.Context, Resource.Layout.content_binary_envelope, null));
 
             Unit su = flowsheet.FlowsheetOptions.SelectedUnitSystem;
-            string d = flowsheet.FlowsheetOptions.NumberFormat;
+            string nf = flowsheet.FlowsheetOptions.NumberFormat;
 
             var complist = flowsheet.SelectedCompounds.Values.Select(x2 => x2.Name).ToList();
             // A "touch to select..." entry at position 0 (as in the envelope types array) keeps
@@ -86,12 +86,12 @@ namespace LanleFen
             var fontsize = Context.GetSharedPreferences("prefs.txt", FileCreationMode.Private).GetString("fontsize1", "8");
 
             var tval = Shared.CreateAndAddTextBoxRow(
-                this, Resource.Id.linearLayout1, d,
+                this, Resource.Id.linearLayout1, nf,
                 "Temperature (" + su.temperature + ")",
                 UnitsConverter.ConvertFromSI(su.temperature, 298.15f), (a1, a2, a3) => { });
 
             var pval = Shared.CreateAndAddTextBoxRow(
-                this, Resource.Id.linearLayout1, d,
+                this, Resource.Id.linearLayout1, nf,
                 "Pressure (" + su.pressure + ")",
                 UnitsConverter.ConvertFromSI(su.pressure, 101325), (a1, a2, a3) => { });
 
@@ -134,9 +134,9 @@ namespace LanleFen
                     builder.Create().Show();
                 });
 
-            // Left empty here; the build logic is attached to ms.Click below, after txtResults and
+            // Left empty here; the build logic is attached to btnBuild.Click below, after txtResults and
             // calc exist.
-            var ms = Shared.CreateAndAddButtonRow(
+            var btnBuild = Shared.CreateAndAddButtonRow(
                 this, Resource.Id.linearLayout1, "Build Envelope", (arg1, arg2, arg3) =>
                 {
 
@@ -149,7 +149,7 @@ namespace LanleFen
             // options and type.
             var calc = new PortableDTL.Calculator.Calculation();
 
-            ms.Click += new EventHandler((sender, e) =>
+            btnBuild.Click += new EventHandler((sender, e) =>
             {
 
                 if (spinnerPE.SelectedItem.ToString() != "touch to select..." &&
