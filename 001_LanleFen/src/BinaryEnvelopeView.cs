@@ -250,15 +250,15 @@ namespace LanleFen
                                 if (results.PlotModels.Count > 0)
                                 {
                                     var pw = FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
-                                    pw.Model = (OxyPlot.PlotModel)results.PlotModels.FirstOrDefault();
+                                    pw.Model = results.PlotModels.FirstOrDefault();
                                     pw.SetBackgroundColor(Color.White);
                                     // ChartScale is a percentage, so 150 scales chart items by
                                     // 1.5.
-                                    PortableDTL.OxyPlot.ScaleChartItems(pw.Model, (double)SharedOptions.ChartScale / 100.0);
+                                    PortableDTL.OxyPlot.ScaleChartItems(pw.Model, SharedOptions.ChartScale / 100.0);
                                     // Click handling on the plot is turned off when the chart is
                                     // set to zoomable.
-                                    pw.Clickable = !(bool)SharedOptions.ChartZoomable;
-                                    pw.LongClickable = !(bool)SharedOptions.ChartZoomable;
+                                    pw.Clickable = !SharedOptions.ChartZoomable;
+                                    pw.LongClickable = !SharedOptions.ChartZoomable;
                                     Shared.ConfigureColors(pw);
                                     pw.InvalidatePlot(true);
 
@@ -309,7 +309,7 @@ namespace LanleFen
 
             FindViewById<Button>(Resource.Id.content_calc_button_saveplot_img).Click += new EventHandler((sender, e) =>
             {
-                var plotview = (View)FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
+                var plotview = FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
                 string filePathIMG = System.IO.Path.Combine(Android.OS.Environment.GetExternalStoragePublicDirectory(Android.OS.Environment.DirectoryPictures).AbsolutePath,
                     "welnolio_binary_chart_" + DateTime.UtcNow.ToString("yyyy_MM_dd_HH_mm_ss") + ".png");
                 // The drawing cache yields a bitmap of the plot as currently rendered.
