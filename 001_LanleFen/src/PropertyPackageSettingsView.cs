@@ -73,12 +73,12 @@ namespace LanleFen
 
 			AddView(View.Inflate(Context, Resource.Layout.dialog_pp_settings, null));
 
-			// compnames and cascolors come from the same Values enumeration, so position i refers
+			// compnames and casnumbers come from the same Values enumeration, so position i refers
 			// to the same compound in both lists.
 			var compnames = flowsheet.SelectedCompounds.Values.Select(x => x.Name).ToList();
 			// Standard .NET number format with four decimals, used for the model parameter rows.
 			var def = "N4";
-			var cascolors = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList(); ;
+			var casnumbers = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList(); ;
 			int i = 0;
 
 			if (pp.Name == "PC-SAFT")
@@ -111,7 +111,7 @@ namespace LanleFen
 
 				// i advances on every pass, including skipped ones, so compnames[i] stays paired
 				// with casno.
-				foreach (var casno in cascolors)
+				foreach (var casno in casnumbers)
 				{
 					if (!pcs.CompoundParameters.ContainsKey(casno))
 					{
@@ -130,7 +130,7 @@ namespace LanleFen
 				// dictionary but get no rows.
 				foreach (var par in pcs.CompoundParameters.Values)
 				{
-					if (cascolors.Contains(par.casno))
+					if (casnumbers.Contains(par.casno))
 					{
 						this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, FirstCharToUpper(par.compound));
 
@@ -160,7 +160,7 @@ namespace LanleFen
 
 				foreach (var par in pcs.CompoundParameters.Values)
 				{
-					if (cascolors.Contains(par.casno))
+					if (casnumbers.Contains(par.casno))
 					{
 						this.CreateAndAddRegularLabelBoxRow(Resource.Drawable.peng_robinson, FirstCharToUpper(par.compound));
 
