@@ -338,25 +338,25 @@ namespace LanleFen
 					break;
 				case "Peng-Robinson (PR)":
 
-					var proodinteractionParameters = ((PengRobinsonPropertyPackage)pp).m_pr.InteractionParameters;
+					var prInteractionParameters = ((PengRobinsonPropertyPackage)pp).m_pr.InteractionParameters;
 
 					this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, "Interaction Parameters");
 
 					foreach (var comp in compnames)
 					{
-						if (!proodinteractionParameters.ContainsKey(comp))
-							proodinteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
+						if (!prInteractionParameters.ContainsKey(comp))
+							prInteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
 						foreach (var comp2 in compnames)
 						{
 							if (comp != comp2)
 							{
-								if (!proodinteractionParameters[comp].ContainsKey(comp2))
+								if (!prInteractionParameters[comp].ContainsKey(comp2))
 								{
-									if (proodinteractionParameters.ContainsKey(comp2))
+									if (prInteractionParameters.ContainsKey(comp2))
 									{
-										if (!proodinteractionParameters[comp2].ContainsKey(comp))
+										if (!prInteractionParameters[comp2].ContainsKey(comp))
 										{
-											proodinteractionParameters[comp].Add(comp2, new PR_IPData());
+											prInteractionParameters[comp].Add(comp2, new PR_IPData());
 										}
 									}
 								}
@@ -370,9 +370,9 @@ namespace LanleFen
 						{
 							if (comp != comp2)
 							{
-								if (proodinteractionParameters[comp].ContainsKey(comp2))
+								if (prInteractionParameters[comp].ContainsKey(comp2))
 								{
-									var ip = proodinteractionParameters[comp][comp2];
+									var ip = prInteractionParameters[comp][comp2];
 
 									this.CreateAndAddTextBoxRow(Resource.Drawable.peng_robinson, def, comp + "/" + comp2, ip.kij, delegate (object arg1, Android.Text.TextChangedEventArgs arg2, EditText arg3)
 									{
@@ -454,25 +454,25 @@ namespace LanleFen
 
 				case "Soave-Redlich-Kwong (SRK)":
 
-					var sroodinteractionParameters = ((SoaveRedlichKwongPropertyPackage)pp).m_pr.InteractionParameters;
+					var srkInteractionParameters = ((SoaveRedlichKwongPropertyPackage)pp).m_pr.InteractionParameters;
 
 					this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, "Interaction Parameters");
 
 					foreach (var comp in compnames)
 					{
-						if (!sroodinteractionParameters.ContainsKey(comp))
-							sroodinteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
+						if (!srkInteractionParameters.ContainsKey(comp))
+							srkInteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
 						foreach (var comp2 in compnames)
 						{
 							if (comp != comp2)
 							{
-								if (!sroodinteractionParameters[comp].ContainsKey(comp2))
+								if (!srkInteractionParameters[comp].ContainsKey(comp2))
 								{
-									if (sroodinteractionParameters.ContainsKey(comp2))
+									if (srkInteractionParameters.ContainsKey(comp2))
 									{
-										if (!sroodinteractionParameters[comp2].ContainsKey(comp))
+										if (!srkInteractionParameters[comp2].ContainsKey(comp))
 										{
-											sroodinteractionParameters[comp].Add(comp2, new PR_IPData());
+											srkInteractionParameters[comp].Add(comp2, new PR_IPData());
 										}
 									}
 								}
@@ -486,9 +486,9 @@ namespace LanleFen
 						{
 							if (comp != comp2)
 							{
-								if (sroodinteractionParameters[comp].ContainsKey(comp2))
+								if (srkInteractionParameters[comp].ContainsKey(comp2))
 								{
-									var ip = sroodinteractionParameters[comp][comp2];
+									var ip = srkInteractionParameters[comp][comp2];
 
 									this.CreateAndAddTextBoxRow(Resource.Drawable.peng_robinson, def, comp + "/" + comp2, ip.kij, delegate (object arg1, Android.Text.TextChangedEventArgs arg2, EditText arg3)
 									{
