@@ -78,7 +78,7 @@ namespace LanleFen
 			var compnames = flowsheet.SelectedCompounds.Values.Select(x => x.Name).ToList();
 			// Standard .NET number format with four decimals, used for the model parameter rows.
 			var def = "N4";
-			var casnumbers = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList(); ;
+			var casnumbers = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList();
 			int i = 0;
 
 			if (pp.Name == "PC-SAFT")
