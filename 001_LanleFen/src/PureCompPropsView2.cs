@@ -289,15 +289,15 @@ namespace LanleFen
 			// through the checks inside.
 			if (!compound.IsBlackOil)
 			{
-				double val1 = 0, val2, val3, val4, step;
-				double val0 = 0;
+				double T = 0, Tmin, Tmax, step;
+				double npoints = 0;
 
-				val2 = 200.0;
-				val3 = 1500.0;
+				Tmin = 200.0;
+				Tmax = 1500.0;
 
 				// Every sweep uses 50 intervals, so 51 points. Here step = (1500 - 200) / 50 = 26
 				// K, and 200 + 50 * 26 lands exactly on 1500, so this loop yields 51 points.
-				step = (val3 - val2) / 50; val1 = val2;
+				step = (Tmax - Tmin) / 50; T = Tmin;
 				vxCp.Clear();
 				vyCp.Clear();
 
@@ -312,8 +312,8 @@ namespace LanleFen
 						{
 							// All bounds are in kelvin (SI). Both the temperature and the property
 							// are converted into the flowsheet's unit system only when stored.
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_CPi(compound.Name, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_CPi(compound.Name, T));
 							vxCp.Add(v0);
 							vyCp.Add(v1);
 
@@ -322,8 +322,8 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step;
-					} while (val1 <= val3);
+						T += step;
+					} while (T <= Tmax);
 				}
 
 				// Each block below reloads the compound and recomputes its own range before
@@ -332,17 +332,17 @@ namespace LanleFen
 
 				if (cprop.Vapor_Viscosity_Tmin != 0.0)
 				{
-					val2 = 0.6 * cprop.Vapor_Viscosity_Tmin;
-					val3 = cprop.Vapor_Viscosity_Tmax;
+					Tmin = 0.6 * cprop.Vapor_Viscosity_Tmin;
+					Tmax = cprop.Vapor_Viscosity_Tmax;
 				}
 				else
 				{
-					val2 = 0.6 * cprop.Critical_Temperature;
-					val3 = cprop.Critical_Temperature;
+					Tmin = 0.6 * cprop.Critical_Temperature;
+					Tmax = cprop.Critical_Temperature;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxVapVisc.Clear();
 				vyVapVisc.Clear();
 
@@ -352,8 +352,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, pp.AUX_VAPVISCi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, pp.AUX_VAPVISCi(this.compound, T));
 							vxVapVisc.Add(v0);
 							vyVapVisc.Add(v1);
 
@@ -362,28 +362,28 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Vapor_Thermal_Conductivity_Tmin;
-				val3 = cprop.Vapor_Thermal_Conductivity_Tmax;
+				Tmin = cprop.Vapor_Thermal_Conductivity_Tmin;
+				Tmax = cprop.Vapor_Thermal_Conductivity_Tmax;
 
 				// A zero bound means not stored. The sweep then runs from the normal boiling point
 				// up to Tc.
-				if (val2 == 0.0)
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.Normal_Boiling_Point;
+					Tmin = cprop.Normal_Boiling_Point;
 				}
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
-					val3 = cprop.Critical_Temperature;
+					Tmax = cprop.Critical_Temperature;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxVapThCond.Clear();
 				vyVapThCond.Clear();
 
@@ -393,10 +393,10 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
 							// Evaluated at a fixed 101325 Pa, so the curve shows temperature
 							// dependence at atmospheric pressure only.
-							var v1 = UnitsConverter.ConvertFromSI(units.thermalConductivity, pp.AUX_VAPTHERMCONDi(this.compound, val1, 101325));
+							var v1 = UnitsConverter.ConvertFromSI(units.thermalConductivity, pp.AUX_VAPTHERMCONDi(this.compound, T, 101325));
 							vxVapThCond.Add(v0);
 							vyVapThCond.Add(v1);
 
@@ -405,32 +405,32 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Liquid_Heat_Capacity_Tmin;
-				val3 = cprop.Liquid_Heat_Capacity_Tmax;
+				Tmin = cprop.Liquid_Heat_Capacity_Tmin;
+				Tmax = cprop.Liquid_Heat_Capacity_Tmax;
 				// A zero bound means not stored. The lower bound falls back to the fusion
 				// temperature, then to 0.6 Tb. With Tb = 373.15 K and no fusion temperature, the
 				// range is 223.89 K to 372.42 K (0.99 Tb).
-				if (val2 == 0.0)
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.TemperatureOfFusion;
+					Tmin = cprop.TemperatureOfFusion;
 				}
-				if (val2 == 0)
+				if (Tmin == 0)
 				{
-					val2 = cprop.Normal_Boiling_Point * 0.6;
+					Tmin = cprop.Normal_Boiling_Point * 0.6;
 				}
-				if (val3 == 0)
+				if (Tmax == 0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.99;
+					Tmax = cprop.Normal_Boiling_Point * 0.99;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxLiqCp.Clear();
 				vyLiqCp.Clear();
 
@@ -440,8 +440,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_LIQ_Cpi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_LIQ_Cpi(this.compound, T));
 							vxLiqCp.Add(v0);
 							vyLiqCp.Add(v1);
 
@@ -450,27 +450,27 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.HVap_TMIN;
-				val3 = cprop.HVap_TMAX;
-				if (val2 == 0.0)
+				Tmin = cprop.HVap_TMIN;
+				Tmax = cprop.HVap_TMAX;
+				if (Tmin == 0.0)
 				{
-					val2 = 0.6 * cprop.Critical_Temperature;
+					Tmin = 0.6 * cprop.Critical_Temperature;
 				}
 
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
 					// Stops just short of Tc. With Tc = 647.1 K the upper bound is 646.45 K.
-					val3 = cprop.Critical_Temperature * 0.999;
+					Tmax = cprop.Critical_Temperature * 0.999;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxDHvap.Clear();
 				vyDHvap.Clear();
 
@@ -480,8 +480,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.enthalpy, (double)pp.AUX_HVAPi(compound.Name, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.enthalpy, (double)pp.AUX_HVAPi(compound.Name, T));
 							vxDHvap.Add(v0);
 							vyDHvap.Add(v1);
 
@@ -490,28 +490,28 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Vapor_Pressure_TMIN;
-				val3 = cprop.Vapor_Pressure_TMAX;
-				if (val2 == 0.0)
+				Tmin = cprop.Vapor_Pressure_TMIN;
+				Tmax = cprop.Vapor_Pressure_TMAX;
+				if (Tmin == 0.0)
 				{
 					// Without stored limits the sweep spans 0.4 Tc to Tc. With Tc = 647.1 K that
 					// is 258.84 K to 647.1 K.
-					val2 = 0.4 * cprop.Critical_Temperature;
+					Tmin = 0.4 * cprop.Critical_Temperature;
 				}
 
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
-					val3 = cprop.Critical_Temperature;
+					Tmax = cprop.Critical_Temperature;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxPvap.Clear();
 				vyPvap.Clear();
 
@@ -521,8 +521,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.pressure, (double)pp.AUX_PVAPi(compound.Name, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.pressure, (double)pp.AUX_PVAPi(compound.Name, T));
 							vxPvap.Add(v0);
 							vyPvap.Add(v1);
 
@@ -531,32 +531,32 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Surface_Tension_Tmin;
-				val3 = cprop.Surface_Tension_Tmax;
-				if (val2 == 0.0)
+				Tmin = cprop.Surface_Tension_Tmin;
+				Tmax = cprop.Surface_Tension_Tmax;
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.TemperatureOfFusion;
+					Tmin = cprop.TemperatureOfFusion;
 				}
 				// Checked after the fusion-temperature fallback, so 0.6 Tb is used only when both
 				// Tmin and the fusion temperature are zero. With Tb = 373.15 K the range is 223.89
 				// K to 372.78 K.
-				if (val2 == 0)
+				if (Tmin == 0)
 				{
-					val2 = cprop.Normal_Boiling_Point * 0.6;
+					Tmin = cprop.Normal_Boiling_Point * 0.6;
 				}
-				if (val3 == 0)
+				if (Tmax == 0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.999;
+					Tmax = cprop.Normal_Boiling_Point * 0.999;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxSurfTens.Clear();
 				vySurfTens.Clear();
 
@@ -566,8 +566,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.surfaceTension, pp.AUX_SURFTi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.surfaceTension, pp.AUX_SURFTi(this.compound, T));
 							vxSurfTens.Add(v0);
 							vySurfTens.Add(v1);
 
@@ -576,18 +576,18 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
 				// The liquid viscosity range uses no stored limits and always spans 0.6 Tc to Tc,
 				// evaluated at 101325 Pa.
-				val2 = 0.6 * cprop.Critical_Temperature;
-				val3 = cprop.Critical_Temperature;
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				Tmin = 0.6 * cprop.Critical_Temperature;
+				Tmax = cprop.Critical_Temperature;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxVisc.Clear();
 				vyVisc.Clear();
 
@@ -597,8 +597,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, (double)pp.AUX_LIQVISCi(compound.Name, val1, 101325));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, (double)pp.AUX_LIQVISCi(compound.Name, T, 101325));
 							vxVisc.Add(v0);
 							vyVisc.Add(v1);
 
@@ -607,29 +607,29 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Liquid_Density_Tmin;
-				val3 = cprop.Liquid_Density_Tmax;
-				if (val2 == 0.0)
+				Tmin = cprop.Liquid_Density_Tmin;
+				Tmax = cprop.Liquid_Density_Tmax;
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.TemperatureOfFusion;
+					Tmin = cprop.TemperatureOfFusion;
 				}
-				if (val2 == 0)
+				if (Tmin == 0)
 				{
-					val2 = cprop.Normal_Boiling_Point * 0.6;
+					Tmin = cprop.Normal_Boiling_Point * 0.6;
 				}
-				if (val3 == 0)
+				if (Tmax == 0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.999;
+					Tmax = cprop.Normal_Boiling_Point * 0.999;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxLD.Clear();
 				vyLD.Clear();
 
@@ -639,8 +639,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.density, pp.AUX_LIQDENSi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.density, pp.AUX_LIQDENSi(this.compound, T));
 							vxLD.Add(v0);
 							vyLD.Add(v1);
 
@@ -649,31 +649,31 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
 				// Same fallback chain as liquid density: the lower bound uses Tmin, then the
 				// fusion temperature, then 0.6 Tb, and the upper bound uses Tmax or else 0.999 Tb.
-				val2 = cprop.Liquid_Thermal_Conductivity_Tmin;
-				val3 = cprop.Liquid_Thermal_Conductivity_Tmax;
-				if (val2 == 0.0)
+				Tmin = cprop.Liquid_Thermal_Conductivity_Tmin;
+				Tmax = cprop.Liquid_Thermal_Conductivity_Tmax;
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.TemperatureOfFusion;
+					Tmin = cprop.TemperatureOfFusion;
 				}
-				if (val2 == 0.0)
+				if (Tmin == 0.0)
 				{
-					val2 = cprop.Normal_Boiling_Point * 0.6;
+					Tmin = cprop.Normal_Boiling_Point * 0.6;
 				}
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.999;
+					Tmax = cprop.Normal_Boiling_Point * 0.999;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxLiqThCond.Clear();
 				vyLiqThCond.Clear();
 
@@ -683,8 +683,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.thermalConductivity, pp.AUX_LIQTHERMCONDi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.thermalConductivity, pp.AUX_LIQTHERMCONDi(this.compound, T));
 							vxLiqThCond.Add(v0);
 							vyLiqThCond.Add(v1);
 
@@ -693,33 +693,33 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
 
-				val2 = cprop.Solid_Density_Tmin;
-				val3 = cprop.Solid_Density_Tmax;
-				if (val2 == 0.0)
+				Tmin = cprop.Solid_Density_Tmin;
+				Tmax = cprop.Solid_Density_Tmax;
+				if (Tmin == 0.0)
 				{
 					// A zero Tmin means no range is stored, so the solid sweep starts at a fixed
 					// 50 K.
-					val2 = 50;
+					Tmin = 50;
 				}
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
-					val3 = cprop.TemperatureOfFusion;
+					Tmax = cprop.TemperatureOfFusion;
 				}
 				// A zero fusion temperature overrides the upper bound even when Solid_Density_Tmax
 				// is set. With Tb = 400 K the sweep runs from 50 K to 120 K.
 				if (cprop.TemperatureOfFusion == 0.0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.3;
+					Tmax = cprop.Normal_Boiling_Point * 0.3;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxSD.Clear();
 				vySD.Clear();
 
@@ -729,8 +729,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.density, pp.AUX_SOLIDDENSi(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.density, pp.AUX_SOLIDDENSi(this.compound, T));
 							vxSD.Add(v0);
 							vySD.Add(v1);
 
@@ -739,8 +739,8 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 
 				cprop = this.compound;
@@ -748,23 +748,23 @@ namespace LanleFen
 				// Same range rules as solid density: the lower bound defaults to 50 K, and the
 				// upper bound uses the fusion temperature, or 0.3 Tb when no fusion temperature is
 				// stored.
-				val2 = cprop.Solid_Heat_Capacity_Tmin;
-				val3 = cprop.Solid_Heat_Capacity_Tmax;
-				if (val2 == 0.0)
+				Tmin = cprop.Solid_Heat_Capacity_Tmin;
+				Tmax = cprop.Solid_Heat_Capacity_Tmax;
+				if (Tmin == 0.0)
 				{
-					val2 = 50;
+					Tmin = 50;
 				}
-				if (val3 == 0.0)
+				if (Tmax == 0.0)
 				{
-					val3 = cprop.TemperatureOfFusion;
+					Tmax = cprop.TemperatureOfFusion;
 				}
 				if (cprop.TemperatureOfFusion == 0.0)
 				{
-					val3 = cprop.Normal_Boiling_Point * 0.3;
+					Tmax = cprop.Normal_Boiling_Point * 0.3;
 				}
 
-				step = (val3 - val2) / 50; val1 = val2;
-				val0 = 0;
+				step = (Tmax - Tmin) / 50; T = Tmin;
+				npoints = 0;
 				vxSCP.Clear();
 				vySCP.Clear();
 
@@ -774,8 +774,8 @@ namespace LanleFen
 					{
 						try
 						{
-							var v0 = UnitsConverter.ConvertFromSI(units.temperature, val1);
-							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_SolidHeatCapacity(this.compound, val1));
+							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
+							var v1 = UnitsConverter.ConvertFromSI(units.heatCapacityCp, pp.AUX_SolidHeatCapacity(this.compound, T));
 							vxSCP.Add(v0);
 							vySCP.Add(v1);
 
@@ -784,8 +784,8 @@ namespace LanleFen
 						{
 
 						}
-						val1 += step; val0 += 1;
-					} while (val0 != 51);
+						T += step; npoints += 1;
+					} while (npoints != 51);
 				}
 			}
 		}
