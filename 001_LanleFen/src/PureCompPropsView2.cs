@@ -481,7 +481,7 @@ namespace LanleFen
 						try
 						{
 							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
-							var v1 = UnitsConverter.ConvertFromSI(units.enthalpy, (double)pp.AUX_HVAPi(compound.Name, T));
+							var v1 = UnitsConverter.ConvertFromSI(units.enthalpy, pp.AUX_HVAPi(compound.Name, T));
 							vxDHvap.Add(v0);
 							vyDHvap.Add(v1);
 
@@ -522,7 +522,7 @@ namespace LanleFen
 						try
 						{
 							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
-							var v1 = UnitsConverter.ConvertFromSI(units.pressure, (double)pp.AUX_PVAPi(compound.Name, T));
+							var v1 = UnitsConverter.ConvertFromSI(units.pressure, pp.AUX_PVAPi(compound.Name, T));
 							vxPvap.Add(v0);
 							vyPvap.Add(v1);
 
@@ -598,7 +598,7 @@ namespace LanleFen
 						try
 						{
 							var v0 = UnitsConverter.ConvertFromSI(units.temperature, T);
-							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, (double)pp.AUX_LIQVISCi(compound.Name, T, 101325));
+							var v1 = UnitsConverter.ConvertFromSI(units.viscosity, pp.AUX_LIQVISCi(compound.Name, T, 101325));
 							vxVisc.Add(v0);
 							vyVisc.Add(v1);
 
