@@ -191,10 +191,10 @@ namespace LanleFen
                 }
                 var builder = new AlertDialog.Builder(this.Context);
                 // Throws unless flowsheet is the concrete Flowsheet type.
-                var compsview = new CompoundCreatorView(this.Context, (Flowsheet)flowsheet);
-                builder.SetView(compsview);
+                var creatorview = new CompoundCreatorView(this.Context, (Flowsheet)flowsheet);
+                builder.SetView(creatorview);
                 var creatordialog = builder.Create();
-                compsview.dialog = creatordialog;
+                creatorview.dialog = creatordialog;
                 creatordialog.Show();
             };
 
