@@ -60,7 +60,7 @@ namespace LanleFen
             AddView(View.Inflate(this.Context, Resource.Layout.content_binary_envelope, null));
 
             Unit su = flowsheet.FlowsheetOptions.SelectedUnitSystem;
-            string d = flowsheet.FlowsheetOptions.NumberFormat;
+            string nf = flowsheet.FlowsheetOptions.NumberFormat;
 
             var complist = flowsheet.SelectedCompounds.Values.Select(x2 => x2.Name).ToList();
             // A "touch to select..." entry at position 0 (as in the envelope types array) keeps
@@ -86,12 +86,12 @@ namespace LanleFen
             var fontsize = Context.GetSharedPreferences("prefs.txt", FileCreationMode.Private).GetString("fontsize1", "8");
 
             var tval = Shared.CreateAndAddTextBoxRow(
-                this, Resource.Id.linearLayout1, d,
+                this, Resource.Id.linearLayout1, nf,
                 "Temperature (" + su.temperature + ")",
                 UnitsConverter.ConvertFromSI(su.temperature, 298.15f), (a1, a2, a3) => { });
 
             var pval = Shared.CreateAndAddTextBoxRow(
-                this, Resource.Id.linearLayout1, d,
+                this, Resource.Id.linearLayout1, nf,
                 "Pressure (" + su.pressure + ")",
                 UnitsConverter.ConvertFromSI(su.pressure, 101325), (a1, a2, a3) => { });
 
@@ -134,9 +134,9 @@ namespace LanleFen
                     builder.Create().Show();
                 });
 
-            // Left empty here; the build logic is attached to ms.Click below, after txtResults and
+            // Left empty here; the build logic is attached to btnBuild.Click below, after txtResults and
             // calc exist.
-            var ms = Shared.CreateAndAddButtonRow(
+            var btnBuild = Shared.CreateAndAddButtonRow(
                 this, Resource.Id.linearLayout1, "Build Envelope", (arg1, arg2, arg3) =>
                 {
 
@@ -149,7 +149,7 @@ namespace LanleFen
             // options and type.
             var calc = new PortableDTL.Calculator.Calculation();
 
-            ms.Click += new EventHandler((sender, e) =>
+            btnBuild.Click += new EventHandler((sender, e) =>
             {
 
                 if (spinnerPE.SelectedItem.ToString() != "touch to select..." &&
@@ -250,15 +250,15 @@ namespace LanleFen
                                 if (results.PlotModels.Count > 0)
                                 {
                                     var pw = FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
-                                    pw.Model = (OxyPlot.PlotModel)results.PlotModels.FirstOrDefault();
+                                    pw.Model = results.PlotModels.FirstOrDefault();
                                     pw.SetBackgroundColor(Color.White);
                                     // ChartScale is a percentage, so 150 scales chart items by
                                     // 1.5.
-                                    PortableDTL.OxyPlot.ScaleChartItems(pw.Model, (double)SharedOptions.ChartScale / 100.0);
+                                    PortableDTL.OxyPlot.ScaleChartItems(pw.Model, SharedOptions.ChartScale / 100.0);
                                     // Click handling on the plot is turned off when the chart is
                                     // set to zoomable.
-                                    pw.Clickable = !(bool)SharedOptions.ChartZoomable;
-                                    pw.LongClickable = !(bool)SharedOptions.ChartZoomable;
+                                    pw.Clickable = !SharedOptions.ChartZoomable;
+                                    pw.LongClickable = !SharedOptions.ChartZoomable;
                                     Shared.ConfigureColors(pw);
                                     pw.InvalidatePlot(true);
 
@@ -309,7 +309,7 @@ namespace LanleFen
 
             FindViewById<Button>(Resource.Id.content_calc_button_saveplot_img).Click += new EventHandler((sender, e) =>
             {
-                var plotview = (View)FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
+                var plotview = FindViewById<OxyPlot.Xamarin.Android.PlotView>(Resource.Id.PlotView1);
                 string filePathIMG = System.IO.Path.Combine(Android.OS.Environment.GetExternalStoragePublicDirectory(Android.OS.Environment.DirectoryPictures).AbsolutePath,
                     "welnolio_binary_chart_" + DateTime.UtcNow.ToString("yyyy_MM_dd_HH_mm_ss") + ".png");
                 // The drawing cache yields a bitmap of the plot as currently rendered.

@@ -73,12 +73,12 @@ namespace LanleFen
 
 			AddView(View.Inflate(Context, Resource.Layout.dialog_pp_settings, null));
 
-			// compnames and cascolors come from the same Values enumeration, so position i refers
+			// compnames and casnumbers come from the same Values enumeration, so position i refers
 			// to the same compound in both lists.
 			var compnames = flowsheet.SelectedCompounds.Values.Select(x => x.Name).ToList();
 			// Standard .NET number format with four decimals, used for the model parameter rows.
 			var def = "N4";
-			var cascolors = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList(); ;
+			var casnumbers = flowsheet.SelectedCompounds.Values.Select(x => x.CAS_Number).ToList();
 			int i = 0;
 
 			if (pp.Name == "PC-SAFT")
@@ -111,7 +111,7 @@ namespace LanleFen
 
 				// i advances on every pass, including skipped ones, so compnames[i] stays paired
 				// with casno.
-				foreach (var casno in cascolors)
+				foreach (var casno in casnumbers)
 				{
 					if (!pcs.CompoundParameters.ContainsKey(casno))
 					{
@@ -130,7 +130,7 @@ namespace LanleFen
 				// dictionary but get no rows.
 				foreach (var par in pcs.CompoundParameters.Values)
 				{
-					if (cascolors.Contains(par.casno))
+					if (casnumbers.Contains(par.casno))
 					{
 						this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, FirstCharToUpper(par.compound));
 
@@ -160,7 +160,7 @@ namespace LanleFen
 
 				foreach (var par in pcs.CompoundParameters.Values)
 				{
-					if (cascolors.Contains(par.casno))
+					if (casnumbers.Contains(par.casno))
 					{
 						this.CreateAndAddRegularLabelBoxRow(Resource.Drawable.peng_robinson, FirstCharToUpper(par.compound));
 
@@ -338,25 +338,25 @@ namespace LanleFen
 					break;
 				case "Peng-Robinson (PR)":
 
-					var proodinteractionParameters = ((PengRobinsonPropertyPackage)pp).m_pr.InteractionParameters;
+					var prInteractionParameters = ((PengRobinsonPropertyPackage)pp).m_pr.InteractionParameters;
 
 					this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, "Interaction Parameters");
 
 					foreach (var comp in compnames)
 					{
-						if (!proodinteractionParameters.ContainsKey(comp))
-							proodinteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
+						if (!prInteractionParameters.ContainsKey(comp))
+							prInteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
 						foreach (var comp2 in compnames)
 						{
 							if (comp != comp2)
 							{
-								if (!proodinteractionParameters[comp].ContainsKey(comp2))
+								if (!prInteractionParameters[comp].ContainsKey(comp2))
 								{
-									if (proodinteractionParameters.ContainsKey(comp2))
+									if (prInteractionParameters.ContainsKey(comp2))
 									{
-										if (!proodinteractionParameters[comp2].ContainsKey(comp))
+										if (!prInteractionParameters[comp2].ContainsKey(comp))
 										{
-											proodinteractionParameters[comp].Add(comp2, new PR_IPData());
+											prInteractionParameters[comp].Add(comp2, new PR_IPData());
 										}
 									}
 								}
@@ -370,9 +370,9 @@ namespace LanleFen
 						{
 							if (comp != comp2)
 							{
-								if (proodinteractionParameters[comp].ContainsKey(comp2))
+								if (prInteractionParameters[comp].ContainsKey(comp2))
 								{
-									var ip = proodinteractionParameters[comp][comp2];
+									var ip = prInteractionParameters[comp][comp2];
 
 									this.CreateAndAddTextBoxRow(Resource.Drawable.peng_robinson, def, comp + "/" + comp2, ip.kij, delegate (object arg1, Android.Text.TextChangedEventArgs arg2, EditText arg3)
 									{
@@ -454,25 +454,25 @@ namespace LanleFen
 
 				case "Soave-Redlich-Kwong (SRK)":
 
-					var sroodinteractionParameters = ((SoaveRedlichKwongPropertyPackage)pp).m_pr.InteractionParameters;
+					var srkInteractionParameters = ((SoaveRedlichKwongPropertyPackage)pp).m_pr.InteractionParameters;
 
 					this.CreateAndAddLabelBoxRow(Resource.Drawable.peng_robinson, "Interaction Parameters");
 
 					foreach (var comp in compnames)
 					{
-						if (!sroodinteractionParameters.ContainsKey(comp))
-							sroodinteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
+						if (!srkInteractionParameters.ContainsKey(comp))
+							srkInteractionParameters.Add(comp, new Dictionary<string, PR_IPData>());
 						foreach (var comp2 in compnames)
 						{
 							if (comp != comp2)
 							{
-								if (!sroodinteractionParameters[comp].ContainsKey(comp2))
+								if (!srkInteractionParameters[comp].ContainsKey(comp2))
 								{
-									if (sroodinteractionParameters.ContainsKey(comp2))
+									if (srkInteractionParameters.ContainsKey(comp2))
 									{
-										if (!sroodinteractionParameters[comp2].ContainsKey(comp))
+										if (!srkInteractionParameters[comp2].ContainsKey(comp))
 										{
-											sroodinteractionParameters[comp].Add(comp2, new PR_IPData());
+											srkInteractionParameters[comp].Add(comp2, new PR_IPData());
 										}
 									}
 								}
@@ -486,9 +486,9 @@ namespace LanleFen
 						{
 							if (comp != comp2)
 							{
-								if (sroodinteractionParameters[comp].ContainsKey(comp2))
+								if (srkInteractionParameters[comp].ContainsKey(comp2))
 								{
-									var ip = sroodinteractionParameters[comp][comp2];
+									var ip = srkInteractionParameters[comp][comp2];
 
 									this.CreateAndAddTextBoxRow(Resource.Drawable.peng_robinson, def, comp + "/" + comp2, ip.kij, delegate (object arg1, Android.Text.TextChangedEventArgs arg2, EditText arg3)
 									{
