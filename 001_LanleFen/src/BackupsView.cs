@@ -83,7 +83,7 @@ namespace LanleFen
 									if (pdialog != null)
 										pdialog.Dismiss ();
 									if (t.Exception != null)
-										new AndroidX.AppCompat.App.AlertDialog.Builder (Context).SetMessage (t.Exception.ToString ()).SetIcon (2131230840).SetTitle ("Error").SetPositiveButton ("OK", (sender2, e2) => { }).Create ().Show ();
+										new AndroidX.AppCompat.App.AlertDialog.Builder (Context).SetMessage (t.Exception.ToString ()).SetIcon (Resource.Drawable.dialog_icon).SetTitle ("Error").SetPositiveButton ("OK", (sender2, e2) => { }).Create ().Show ();
 									// Fits the drawing to 95% of the view, e.g. 1000×800 px gives
 									// 950×760.
 									ma.surface.ZoomAll ((int)(ma.fview.Width * 0.95f), (int)(ma.fview.Height * 0.95f));
@@ -94,7 +94,7 @@ namespace LanleFen
 					} catch (System.Exception ex) {
 						var alert = new AndroidX.AppCompat.App.AlertDialog.Builder (Context);
 						alert.SetMessage (ex.ToString ());
-						alert.SetIcon (2131230840);
+						alert.SetIcon (Resource.Drawable.dialog_icon);
 						alert.SetTitle ("Error");
 						alert.SetPositiveButton ("OK", (sender2, e2) => {
 						});

@@ -43,9 +43,9 @@ namespace LanleFen
         {
             this.FocusableInTouchMode = true;
 
-            this.AddView(Inflate(Context, 2131492929, null));
+            this.AddView(Inflate(Context, Resource.Layout.settings_global, null));
 
-            int pad = 2131296721;
+            int pad = Resource.Id.globalsettingslayout;
             
             // The "prefs.txt" file and its keys are shared with the compound loader below. Any key
             // renamed here must match wherever it is read.
@@ -76,7 +76,7 @@ namespace LanleFen
             // renderer options
 
             var renderidx = prefs.GetInt("renderer", 0);
-            var availrends = Resources.GetStringArray(2130903068);
+            var availrends = Resources.GetStringArray(Resource.Array.renderers_array);
 
             Shared.CreateAndAddLabelBoxRow(this, pad, "PFD DESIGNER");
             var cbdm = Shared.CreateAndAddCheckBoxRow(this, pad, "Dark Mode", PortableGlobalSettings.Settings.DarkMode, (s, e1, control) => { });
@@ -88,7 +88,7 @@ namespace LanleFen
                 // still needs a restart, as the dialog says.
                 PortableGlobalSettings.Settings.DarkMode = cbdm.Checked;
                 editor.Apply();
-                new AlertDialog.Builder(this.Context).SetTitle("DWSIM").SetIcon(2131230840).SetMessage("Enabling/Disabling Dark Mode will be fully effective on the next application startup.")
+                new AlertDialog.Builder(this.Context).SetTitle("DWSIM").SetIcon(Resource.Drawable.dialog_icon).SetMessage("Enabling/Disabling Dark Mode will be fully effective on the next application startup.")
                 .SetPositiveButton("OK", (sender2, e2) =>
                 {                        
                 }).Show();
@@ -106,7 +106,7 @@ namespace LanleFen
                     var editor = prefs.Edit();
                     editor.PutInt("renderer", spinner1.SelectedItemPosition);
                     editor.Apply();
-                    new AlertDialog.Builder(this.Context).SetTitle("DWSIM").SetIcon(2131230840).SetMessage("Changes to the Flowsheet Renderer will be effective on the next application startup.")
+                    new AlertDialog.Builder(this.Context).SetTitle("DWSIM").SetIcon(Resource.Drawable.dialog_icon).SetMessage("Changes to the Flowsheet Renderer will be effective on the next application startup.")
                     .SetPositiveButton("OK", (sender2, e2) =>
                     {
                     }).Show();
@@ -136,7 +136,7 @@ namespace LanleFen
 
             // editor options
 
-            string[] fontsizes = Resources.GetStringArray(2130903053);
+            string[] fontsizes = Resources.GetStringArray(Resource.Array.fontsizes_array);
             // These stored sizes are strings and are only preselected if they match an entry of
             // fontsizes exactly. With no match, Array.IndexOf gives -1.
             var editorfont1 = prefs.GetString("fontsize1", "8");
@@ -298,7 +298,7 @@ namespace LanleFen
                                 MainThread.BeginInvokeOnMainThread(() => {
                                     if (dialog != null)
                                         dialog.Dismiss();
-                                    new AlertDialog.Builder(this.Context).SetMessage(ex.ToString()).SetIcon(2131230840).SetTitle("Error")
+                                    new AlertDialog.Builder(this.Context).SetMessage(ex.ToString()).SetIcon(Resource.Drawable.dialog_icon).SetTitle("Error")
                                     .SetPositiveButton("OK", (sender, e) =>
                                     {
                                     }).Show();
@@ -361,7 +361,7 @@ namespace LanleFen
                                 else
                                 {
                                     MainThread.BeginInvokeOnMainThread(() => {
-                                        new AlertDialog.Builder(this.Context).SetMessage(t.Exception.ToString()).SetIcon(2131230840).SetTitle("Error")
+                                        new AlertDialog.Builder(this.Context).SetMessage(t.Exception.ToString()).SetIcon(Resource.Drawable.dialog_icon).SetTitle("Error")
                                         .SetPositiveButton("OK", (sender, e) =>
                                         {
                                         }).Show();
@@ -375,7 +375,7 @@ namespace LanleFen
                     if (t2.Exception != null)
                     {
                         MainThread.BeginInvokeOnMainThread(() => {
-                            new AlertDialog.Builder(this.Context).SetMessage(t2.Exception.Message.ToString()).SetIcon(2131230840).SetTitle("Error")
+                            new AlertDialog.Builder(this.Context).SetMessage(t2.Exception.Message.ToString()).SetIcon(Resource.Drawable.dialog_icon).SetTitle("Error")
                             .SetPositiveButton("OK", (sender2, e2) =>
                             {
                             }).Show();
@@ -386,7 +386,7 @@ namespace LanleFen
             catch (Exception ex)
             {
                 MainThread.BeginInvokeOnMainThread(() => {
-                    new AlertDialog.Builder(this.Context).SetMessage(ex.Message.ToString()).SetIcon(2131230840).SetTitle("Error")
+                    new AlertDialog.Builder(this.Context).SetMessage(ex.Message.ToString()).SetIcon(Resource.Drawable.dialog_icon).SetTitle("Error")
                     .SetPositiveButton("OK", (sender2, e2) =>
                     {
                     }).Show();
