@@ -45,7 +45,7 @@ namespace LanleFen
 
             this.AddView(Inflate(Context, Resource.Layout.settings_global, null));
 
-            int pad = Resource.Id.globalsettingslayout;
+            int parentId = Resource.Id.globalsettingslayout;
             
             // The "prefs.txt" file and its keys are shared with the compound loader below. Any key
             // renamed here must match wherever it is read.
@@ -53,24 +53,24 @@ namespace LanleFen
 
             //Analytics
             
-            Shared.CreateAndAddLabelBoxRow(this, pad, "USAGE/CRASH ANALYTICS REPORTING");
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "USAGE/CRASH ANALYTICS REPORTING");
             // The row callback is empty, and saving is done through CheckedChange instead. The
             // same pattern is used for every checkbox on this screen.
-            var cban = Shared.CreateAndAddCheckBoxRow(this, pad, "Enable Usage/Crash Analytics Reporting", prefs.GetBoolean("enableanalytics", false), (s, e1, control) => { });
+            var cban = Shared.CreateAndAddCheckBoxRow(this, parentId, "Enable Usage/Crash Analytics Reporting", prefs.GetBoolean("enableanalytics", false), (s, e1, control) => { });
             cban.CheckedChange += (sender, e) =>
             {
                 var editor = prefs.Edit();
                 editor.PutBoolean("enableanalytics", cban.Checked);
                 editor.Apply();
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "DWSIM Simulator can send usage analytics and error data (crash reports) automatically to the developer, so he can fix bugs faster and optimize the app for your device. No personal data which may identify you is collected whatsoever.");
-            Shared.CreateAndAddStringEditorRow(this, pad, "Contact e-mail (optional)", prefs.GetString("useremail", ""), (s, e1, control) =>
+            Shared.CreateAndAddDescriptionRow(this, parentId, "DWSIM Simulator can send usage analytics and error data (crash reports) automatically to the developer, so he can fix bugs faster and optimize the app for your device. No personal data which may identify you is collected whatsoever.");
+            Shared.CreateAndAddStringEditorRow(this, parentId, "Contact e-mail (optional)", prefs.GetString("useremail", ""), (s, e1, control) =>
             {
                 var editor = prefs.Edit();
                 editor.PutString("useremail", control.Text);
                 editor.Apply();
             });
-            Shared.CreateAndAddDescriptionRow(this, pad, "You can (optionally) inform an e-mail so the developer can contact you to get more information about abnormal app crashes and other issues.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "You can (optionally) inform an e-mail so the developer can contact you to get more information about abnormal app crashes and other issues.");
             
 
             // renderer options
@@ -78,8 +78,8 @@ namespace LanleFen
             var renderidx = prefs.GetInt("renderer", 0);
             var availrends = Resources.GetStringArray(Resource.Array.renderers_array);
 
-            Shared.CreateAndAddLabelBoxRow(this, pad, "PFD DESIGNER");
-            var cbdm = Shared.CreateAndAddCheckBoxRow(this, pad, "Dark Mode", PortableGlobalSettings.Settings.DarkMode, (s, e1, control) => { });
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "PFD DESIGNER");
+            var cbdm = Shared.CreateAndAddCheckBoxRow(this, parentId, "Dark Mode", PortableGlobalSettings.Settings.DarkMode, (s, e1, control) => { });
             cbdm.CheckedChange += (sender, e) =>
             {
                 var editor = prefs.Edit();
@@ -93,7 +93,7 @@ namespace LanleFen
                 {                        
                 }).Show();
             };          
-            var spinner1 = Shared.CreateAndAddSpinnerRow(this, pad, "Flowsheet Renderer", availrends, renderidx, (s, e, control) => { });
+            var spinner1 = Shared.CreateAndAddSpinnerRow(this, parentId, "Flowsheet Renderer", availrends, renderidx, (s, e, control) => { });
             spinner1.SetSelection(renderidx);
             // Spinner selection events fire once when the row is first laid out with its initial
             // position. This flag swallows that first event, so opening the screen neither
@@ -113,9 +113,9 @@ namespace LanleFen
                 }
                 loaded = true;
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Select the flowsheet renderer. 'Hardware (OpenGL)' is generally faster on newer devices.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Select the flowsheet renderer. 'Hardware (OpenGL)' is generally faster on newer devices.");
 
-            var cbpfdaa = Shared.CreateAndAddCheckBoxRow(this, pad, "Flowsheet Anti-Aliasing", prefs.GetBoolean("PFD_AA", true), (s, e1, control) => { });
+            var cbpfdaa = Shared.CreateAndAddCheckBoxRow(this, parentId, "Flowsheet Anti-Aliasing", prefs.GetBoolean("PFD_AA", true), (s, e1, control) => { });
             cbpfdaa.CheckedChange += (sender, e) =>
             {
                 PortableGlobalSettings.Settings.DrawingAntiAlias = cbpfdaa.Checked;
@@ -123,16 +123,16 @@ namespace LanleFen
                 editor.PutBoolean("PFD_AA", cbpfdaa.Checked);
                 editor.Apply();
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Enables edge smoothing on flowsheet objects and texts. May have an impact on PFD responsiveness.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Enables edge smoothing on flowsheet objects and texts. May have an impact on PFD responsiveness.");
 
-            var cbctxmenu = Shared.CreateAndAddCheckBoxRow(this, pad, "Use Context Menu for Object Editing", prefs.GetBoolean("ShowContextMenu", false), (s, e1, control) => { });
+            var cbctxmenu = Shared.CreateAndAddCheckBoxRow(this, parentId, "Use Context Menu for Object Editing", prefs.GetBoolean("ShowContextMenu", false), (s, e1, control) => { });
             cbctxmenu.CheckedChange += (sender, e) =>
             {
                 var editor = prefs.Edit();
                 editor.PutBoolean("ShowContextMenu", cbctxmenu.Checked);
                 editor.Apply();
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Displays a context menu to edit objects when you do a long touch gesture instead of showing the panel on the bottom of the screen.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Displays a context menu to edit objects when you do a long touch gesture instead of showing the panel on the bottom of the screen.");
 
             // editor options
 
@@ -142,8 +142,8 @@ namespace LanleFen
             var editorfont1 = prefs.GetString("fontsize1", "8");
             var editorfont2 = prefs.GetString("fontsize2", "14");
 
-            Shared.CreateAndAddLabelBoxRow(this, pad, "EDITORS");
-            var reportfont = Shared.CreateAndAddSpinnerRow(this, pad, "Text Report Font Size", fontsizes, Array.IndexOf(fontsizes, editorfont1), (s, e, control) => { });
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "EDITORS");
+            var reportfont = Shared.CreateAndAddSpinnerRow(this, parentId, "Text Report Font Size", fontsizes, Array.IndexOf(fontsizes, editorfont1), (s, e, control) => { });
             reportfont.SetSelection(Array.IndexOf(fontsizes, editorfont1));
             reportfont.ItemSelected += (sender, e) =>
             {
@@ -155,8 +155,8 @@ namespace LanleFen
                     editor.Apply();
                 }
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Select the size of the text on result reports.");
-            var labelfont = Shared.CreateAndAddSpinnerRow(this, pad, "Label Font Size", fontsizes, Array.IndexOf(fontsizes, editorfont2), (s, e, control) => { });
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Select the size of the text on result reports.");
+            var labelfont = Shared.CreateAndAddSpinnerRow(this, parentId, "Label Font Size", fontsizes, Array.IndexOf(fontsizes, editorfont2), (s, e, control) => { });
             labelfont.SetSelection(Array.IndexOf(fontsizes, editorfont2));
             labelfont.ItemSelected += (sender, e) =>
             {
@@ -167,14 +167,14 @@ namespace LanleFen
                     editor.Apply();
                 }
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Select the size of the labels on general editors.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Select the size of the labels on general editors.");
 
             // chart options 
 
-            Shared.CreateAndAddLabelBoxRow(this, pad, "CHARTS");
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "CHARTS");
             // The initial state comes from SharedOptions.ChartZoomable rather than prefs. Changes
             // are written under "CHARTS_Z" and applied to SharedOptions together.
-            var cbzc = Shared.CreateAndAddCheckBoxRow(this, pad, "Enable Chart Zooming/Scrolling", SharedOptions.ChartZoomable, (s, e1, control) => { });
+            var cbzc = Shared.CreateAndAddCheckBoxRow(this, parentId, "Enable Chart Zooming/Scrolling", SharedOptions.ChartZoomable, (s, e1, control) => { });
             cbzc.CheckedChange += (sender, e) =>
             {
                 var editor = prefs.Edit();
@@ -182,8 +182,8 @@ namespace LanleFen
                 SharedOptions.ChartZoomable = cbzc.Checked;
                 editor.Apply();
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Enables pinch-to-zoom and axis scrolling on charts.");
-            Shared.CreateAndAddButtonRow(this, pad, "DEFINE CHART SCALING", (s, e, control) =>
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Enables pinch-to-zoom and axis scrolling on charts.");
+            Shared.CreateAndAddButtonRow(this, parentId, "DEFINE CHART SCALING", (s, e, control) =>
             {
                 var npicker = new NumberPicker(this.Context);
                 npicker.SetBackgroundColor(Color.ParseColor("#ff353c51"));
@@ -202,17 +202,17 @@ namespace LanleFen
                 };
                 new AlertDialog.Builder(this.Context).SetView(npicker).Show();
             });
-            Shared.CreateAndAddDescriptionRow(this, pad, "Defines the display scale of charts (default is 100%).");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Defines the display scale of charts (default is 100%).");
 
             // user compounds
 
-            Shared.CreateAndAddLabelBoxRow(this, pad, "USER-DEFINED COMPOUNDS");
-            Shared.CreateAndAddButtonRow(this, pad, "Load XML Compound Database", (s, e, control) =>
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "USER-DEFINED COMPOUNDS");
+            Shared.CreateAndAddButtonRow(this, parentId, "Load XML Compound Database", (s, e, control) =>
             {
                 LoadCompoundsFromXML();
             });
-            Shared.CreateAndAddDescriptionRow(this, pad, "Load XML compound database files, allowing the compounds on these databases to be used on any simulation on this device.");
-            Shared.CreateAndAddButtonRow(this, pad, "Clear User Compounds", (s, e, control) =>
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Load XML compound database files, allowing the compounds on these databases to be used on any simulation on this device.");
+            Shared.CreateAndAddButtonRow(this, parentId, "Clear User Compounds", (s, e, control) =>
             {
                 // An empty dictionary is serialized so "usercomps" still holds valid JSON. The
                 // in-memory usercomps and the flowsheet are left untouched, which is why the
@@ -228,18 +228,18 @@ namespace LanleFen
                     }).Show();
                 });
             });
-            Shared.CreateAndAddDescriptionRow(this, pad, "Remove all previously loaded user compounds from the data storage.");
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Remove all previously loaded user compounds from the data storage.");
 
-            Shared.CreateAndAddLabelBoxRow(this, pad, "BACKUP/RECOVERY");
-            var cbbk = Shared.CreateAndAddCheckBoxRow(this, pad, "Enable Backup/Recovery copies", prefs.GetBoolean("enablebackup", true), (s, e1, control) => { });
+            Shared.CreateAndAddLabelBoxRow(this, parentId, "BACKUP/RECOVERY");
+            var cbbk = Shared.CreateAndAddCheckBoxRow(this, parentId, "Enable Backup/Recovery copies", prefs.GetBoolean("enablebackup", true), (s, e1, control) => { });
             cbbk.CheckedChange += (sender, e) =>
             {
                 var editor = prefs.Edit();
                 editor.PutBoolean("enablebackup", cbbk.Checked);
                 editor.Apply();
             };
-            Shared.CreateAndAddDescriptionRow(this, pad, "Enables saving of a backup copy for later recovery of the current simulation to avoid data loss on abnormal terminations.");
-            Shared.CreateAndAddButtonRow(this, pad, "Purge Backup Folder", (s, e, control) =>
+            Shared.CreateAndAddDescriptionRow(this, parentId, "Enables saving of a backup copy for later recovery of the current simulation to avoid data loss on abnormal terminations.");
+            Shared.CreateAndAddButtonRow(this, parentId, "Purge Backup Folder", (s, e, control) =>
             {
                 ((MainActivity)this.Context).PurgeBackupFolder();
             });
