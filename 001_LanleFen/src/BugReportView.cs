@@ -47,14 +47,14 @@ namespace LanleFen
 
             AddView(View.Inflate(Context, Resource.Layout.BugReport, null));
 
-            int result_id = Resource.Id.Layout_Bug_Report;
+            int parentId = Resource.Id.Layout_Bug_Report;
 
             var crashfolder = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), "crashes");
             // Create the folder up front so the GetFiles calls below and in the handlers never hit
             // a missing directory.
             if (!Directory.Exists(crashfolder)) Directory.CreateDirectory(crashfolder);
 
-            Code.Shared.CreateAndAddButtonRow(this, result_id, "REPORT A BUG", delegate
+            Code.Shared.CreateAndAddButtonRow(this, parentId, "REPORT A BUG", delegate
             {
                 // This view must be hosted by MainActivity, because the chooser is started through
                 // that cast.
@@ -85,13 +85,13 @@ namespace LanleFen
             // Deleting the files does not remove these rows.
             if (Directory.GetFiles(crashfolder).Count() > 0)
             {
-                Code.Shared.CreateAndAddLabelBoxRow(this, result_id, "Crash Reports");
-                Code.Shared.CreateAndAddDescriptionRow(this, result_id, "You have crash reports saved during previous crash events. You can include them on the e-mail body for additional diagnostics.");
-                var check = Code.Shared.CreateAndAddCheckBoxRow(this, result_id, "Include Crash Reports", sendcrash, (s, e, cb) =>
+                Code.Shared.CreateAndAddLabelBoxRow(this, parentId, "Crash Reports");
+                Code.Shared.CreateAndAddDescriptionRow(this, parentId, "You have crash reports saved during previous crash events. You can include them on the e-mail body for additional diagnostics.");
+                var check = Code.Shared.CreateAndAddCheckBoxRow(this, parentId, "Include Crash Reports", sendcrash, (s, e, cb) =>
                 {
                     sendcrash = cb.Checked;
                 });
-                Code.Shared.CreateAndAddButtonRow(this, result_id, "DELETE CRASH REPORTS", delegate
+                Code.Shared.CreateAndAddButtonRow(this, parentId, "DELETE CRASH REPORTS", delegate
                 {
                     Toast.MakeText(Context, "Removing Crash Report Files...", ToastLength.Long).Show();
                     foreach (string file in Directory.GetFiles(crashfolder).ToList())
