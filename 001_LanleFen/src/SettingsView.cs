@@ -4,7 +4,6 @@ using Android.Content;
 using Android.Views;
 using Android.Widget;
 using Org.W3c.Dom;
-using Android.Content;
 using LanleFen.Code;
 using PortableInterfaces;
 using Newtonsoft.Json;
