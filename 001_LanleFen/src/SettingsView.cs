@@ -85,19 +85,19 @@ namespace LanleFen
 
             var btnEdit = FindViewById<ImageButton>(Resource.Id.btnEdit);
 
-            var chk1 = FindViewById<CheckBox>(Resource.Id.chkGrid);
-            chk1.Checked = flowsheet.FlowsheetOptions.FlowsheetDisplayGrid;
-            chk1.CheckedChange += (sender, e) =>
+            var chkGrid = FindViewById<CheckBox>(Resource.Id.chkGrid);
+            chkGrid.Checked = flowsheet.FlowsheetOptions.FlowsheetDisplayGrid;
+            chkGrid.CheckedChange += (sender, e) =>
             {
-                flowsheet.FlowsheetOptions.FlowsheetDisplayGrid = chk1.Checked;
-                ((GraphicsSurface)flowsheet.GetSurface()).ShowGrid = chk1.Checked;
+                flowsheet.FlowsheetOptions.FlowsheetDisplayGrid = chkGrid.Checked;
+                ((GraphicsSurface)flowsheet.GetSurface()).ShowGrid = chkGrid.Checked;
             };
-            var chk2 = FindViewById<CheckBox>(Resource.Id.chkSnap);
-            chk2.Checked = flowsheet.FlowsheetOptions.FlowsheetSnapToGrid;
-            chk2.CheckedChange += (sender, e) =>
+            var chkSnap = FindViewById<CheckBox>(Resource.Id.chkSnap);
+            chkSnap.Checked = flowsheet.FlowsheetOptions.FlowsheetSnapToGrid;
+            chkSnap.CheckedChange += (sender, e) =>
             {
-                flowsheet.FlowsheetOptions.FlowsheetSnapToGrid = chk2.Checked;
-                ((GraphicsSurface)flowsheet.GetSurface()).SnapToGrid = chk2.Checked;
+                flowsheet.FlowsheetOptions.FlowsheetSnapToGrid = chkSnap.Checked;
+                ((GraphicsSurface)flowsheet.GetSurface()).SnapToGrid = chkSnap.Checked;
             };
 
             // The edit button starts hidden and is shown only by the spinner handler when position
