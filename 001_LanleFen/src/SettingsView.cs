@@ -113,8 +113,7 @@ namespace LanleFen
                     flowsheet.FlowsheetOptions.SelectedUnitSystem = myview.userunits;
                     editor.PutString("UU", JsonConvert.SerializeObject(myview.userunits));
                     editor.Apply();
-                    var appInstance = ((MainActivity)this.Context);
-                    appInstance.flowsheet.UpdateInterface();
+                    ((MainActivity)this.Context).flowsheet.UpdateInterface();
                 });
                 dialog.Create().Show();
             };
