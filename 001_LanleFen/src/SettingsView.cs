@@ -220,21 +220,21 @@ namespace LanleFen
             SKColors color = new SKColors();
             var fontcolors = color.GetType().GetFields().Select(x => x.Name).ToList();
             // The option stores the position: 0 = No, 1 = Yes, 2 = Smart.
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview, "Auto-Connect Added Objects", new string[] { "No", "Yes", "Smart" }, flowsheet.FlowsheetOptions.AddObjectsWithStreams, (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.AddObjectsWithStreams = arg3.SelectedItemPosition;
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview, "Auto-Connect Added Objects", new string[] { "No", "Yes", "Smart" }, flowsheet.FlowsheetOptions.AddObjectsWithStreams, (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.AddObjectsWithStreams = spinner.SelectedItemPosition;
             });
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Color", fontcolors, fontcolors.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor = fontcolors[arg3.SelectedItemPosition];
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Color", fontcolors, fontcolors.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor = fontcolors[spinner.SelectedItemPosition];
             });
             // One list serves both font size and line padding, covering 2 to 12. For example,
             // position 3 stores 5. A stored value outside that range is not found, and IndexOf
             // gives -1.
             List<string> paddings = new List<string>() { "2", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12" };
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(paddings[arg3.SelectedItemPosition]);
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(paddings[spinner.SelectedItemPosition]);
             });
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(paddings[arg3.SelectedItemPosition]);
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(paddings[spinner.SelectedItemPosition]);
             });
 
 
