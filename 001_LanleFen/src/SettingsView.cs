@@ -229,12 +229,12 @@ namespace LanleFen
             // One list serves both font size and line padding, covering 2 to 12. For example,
             // position 3 stores 5. A stored value outside that range is not found, and IndexOf
             // gives -1.
-            List<string> paddings = new List<string>() { "2", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12" };
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (sender, e, spinner) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(paddings[spinner.SelectedItemPosition]);
+            List<string> sizes = new List<string>() { "2", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12" };
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", sizes, sizes.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(sizes[spinner.SelectedItemPosition]);
             });
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (sender, e, spinner) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(paddings[spinner.SelectedItemPosition]);
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", sizes, sizes.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(sizes[spinner.SelectedItemPosition]);
             });
 
 
