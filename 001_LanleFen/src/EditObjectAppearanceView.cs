@@ -108,10 +108,10 @@ namespace LanleFen
             List<object> colorvalues = colors.GetType().GetFields().Select(x => x.GetValue(colors)).ToList();
 
             // The start index is -1 when LineColor is not exactly one of the named colours.
-            Shared.CreateAndAddSpinnerRow(layout, parentId, "Border/Fill Color", items, colorvalues.IndexOf(Graphic.LineColor), ((arg1, arg2, arg3) => {
+            Shared.CreateAndAddSpinnerRow(layout, parentId, "Border/Fill Color", items, colorvalues.IndexOf(Graphic.LineColor), ((sender, e, spinner) => {
                 // Turns the boxed colour into its string form, then parses that back into an
                 // SKColor.
-                Graphic.LineColor = SKColor.Parse(colorvalues[arg3.SelectedItemPosition].ToString());
+                Graphic.LineColor = SKColor.Parse(colorvalues[spinner.SelectedItemPosition].ToString());
             }));
 
             Shared.CreateAndAddDescriptionRow(layout, parentId, "You must enable the color override in order for this to have effect.");
