@@ -70,9 +70,9 @@ namespace LanleFen
 
             var spinner = FindViewById<Spinner>(Resource.Id.comboBox1);
             List<String> fontsizes = Resources.GetStringArray(Resource.Array.student_spinner_items).ToList();
-            var aa3 = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, fontsizes);
-            aa3.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerItem);
-            spinner.Adapter = aa3;
+            var fontSizeAdapter = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, fontsizes);
+            fontSizeAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerItem);
+            spinner.Adapter = fontSizeAdapter;
             // FontSize is truncated to an int for the lookup, as with text labels; a size that is
             // not listed gives index -1.
             spinner.SetSelection(fontsizes.IndexOf(((int)tobj.FontSize).ToString()));
@@ -100,8 +100,8 @@ namespace LanleFen
             // as the VisibleProperties key for expression IDs.
             objlist.Add("Calculator Expression");
 
-            var aa4 = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, objlist);
-            spinner2.Adapter = aa4;
+            var objectAdapter = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, objlist);
+            spinner2.Adapter = objectAdapter;
 
             LinearLayout container = FindViewById<LinearLayout>(Resource.Id.rll);
 
