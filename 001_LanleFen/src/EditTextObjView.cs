@@ -65,9 +65,9 @@ namespace LanleFen
 
             var spinner = FindViewById<Spinner>(Resource.Id.comboBox1);
             List<String> fontsizes = Resources.GetStringArray(Resource.Array.student_spinner_items).ToList();
-            var aa3 = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, fontsizes);
-            aa3.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerItem);
-            spinner.Adapter = aa3;
+            var fontSizeAdapter = new ArrayAdapter(Context, Android.Resource.Layout.SimpleSpinnerItem, 0, fontsizes);
+            fontSizeAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerItem);
+            spinner.Adapter = fontSizeAdapter;
             // Size is truncated to an int before lookup, so 12.7 preselects "12". A size that is
             // not in the array gives IndexOf -1.
             spinner.SetSelection(fontsizes.IndexOf(((int)txtobj.Size).ToString()));
