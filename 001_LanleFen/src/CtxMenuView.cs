@@ -117,14 +117,12 @@ namespace LanleFen
 					// generated.
 					PortableGlobalSettings.Settings.TaskCancellationTokenSource = new System.Threading.CancellationTokenSource();
 
-					var data = this.flowsheet.GetSelectedFlowsheetSimulationObject("");
-					var myobj = (PortableDTL.SimulationObjects_BaseClass)data;
+					var myobj = (PortableDTL.SimulationObjects_BaseClass)this.flowsheet.GetSelectedFlowsheetSimulationObject("");
 					// The debug report needs a property package. The first package in the
 					// flowsheet's collection is assigned to the object, replacing any it had. With
 					// no packages, only an error message is shown.
 					if (this.flowsheet.PropertyPackages.Count > 0) {
-						var pp = this.flowsheet.PropertyPackages.Values.First();
-						myobj.PropertyPackage = (PortableDTL.DTL.SimulationObjects.PropertyPackages.PropertyPackage)pp;
+						myobj.PropertyPackage = (PortableDTL.DTL.SimulationObjects.PropertyPackages.PropertyPackage)this.flowsheet.PropertyPackages.Values.First();
 						myobj.PropertyPackage.StabilityTestSeverity = 0;
 						// The key compounds are the keys of the flowsheet's selected compounds, so
 						// with none selected the array is empty.
