@@ -63,9 +63,9 @@ namespace LanleFen
                 var privacypolicy = "";
 
                 // The whole asset is read and its stream closed before the dialog is built.
-                using (StreamReader x = new StreamReader(Context.Assets.Open("PrivacyPolicy.txt")))
+                using (StreamReader reader = new StreamReader(Context.Assets.Open("PrivacyPolicy.txt")))
                 {
-                    privacypolicy = x.ReadToEnd();
+                    privacypolicy = reader.ReadToEnd();
                 }
 
                 var builder = new AlertDialog.Builder(Context);
@@ -84,9 +84,9 @@ namespace LanleFen
 
                 var changelog = "";
 
-                using (StreamReader x = new StreamReader(Context.Assets.Open("WhatsNew_Android.txt")))
+                using (StreamReader reader = new StreamReader(Context.Assets.Open("WhatsNew_Android.txt")))
                 {
-                    changelog = x.ReadToEnd();
+                    changelog = reader.ReadToEnd();
                 }
 
                 var builder = new AlertDialog.Builder(Context);
