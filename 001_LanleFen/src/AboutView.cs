@@ -74,8 +74,7 @@ namespace LanleFen
                 // The dialog cannot be cancelled, so it closes only through OK.
                 builder.SetCancelable(false);
                 builder.SetPositiveButton("OK", (s, args) => { return; });
-                var alertDialog = builder.Create();
-                alertDialog.Show();
+                builder.Create().Show();
 
             });
 
@@ -94,8 +93,7 @@ namespace LanleFen
                 builder.SetTitle("Version History");
                 builder.SetCancelable(false);
                 builder.SetPositiveButton("OK", (s, args) => { return; });
-                var alertDialog = builder.Create();
-                alertDialog.Show();
+                builder.Create().Show();
 
             });
 
