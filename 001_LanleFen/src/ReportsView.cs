@@ -130,8 +130,7 @@ namespace LanleFen
 
                         });
 
-                        var dialog = alert.Create();
-                        dialog.Show();
+                        alert.Create().Show();
                     });
                     // Returning here leaves the using block, which closes the stream, and the
                     // share step is skipped.
@@ -164,8 +163,7 @@ namespace LanleFen
 
                     });
 
-                    var dialog = alert.Create();
-                    dialog.Show();
+                    alert.Create().Show();
                 });
             }
 
