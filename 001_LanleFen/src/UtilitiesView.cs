@@ -67,8 +67,7 @@ namespace LanleFen
                 var builder = new AndroidX.AppCompat.App.AlertDialog.Builder(Context);
                 // A new view is built on every click, so its compound list matches the flowsheet
                 // at that moment.
-                var dialogView = new PureCompPropsView(Context, flowsheet);
-                builder.SetView(dialogView);
+                builder.SetView(new PureCompPropsView(Context, flowsheet));
                 builder.Create().Show();
             };
 
@@ -79,8 +78,7 @@ namespace LanleFen
             btntruecritpt.Click += (sender, e) =>
             {
                 var builder = new AndroidX.AppCompat.App.AlertDialog.Builder(Context);
-                var dialogView = new TrueCriticalPointView(Context, flowsheet);
-                builder.SetView(dialogView);
+                builder.SetView(new TrueCriticalPointView(Context, flowsheet));
                 builder.Create().Show();
             };
 
@@ -89,8 +87,7 @@ namespace LanleFen
             btnphenv.Click += (sender, e) =>
             {
                 var builder = new AndroidX.AppCompat.App.AlertDialog.Builder(Context);
-                var dialogView = new PhaseEnvelopeView(Context, flowsheet);
-                builder.SetView(dialogView);
+                builder.SetView(new PhaseEnvelopeView(Context, flowsheet));
                 builder.Create().Show();
             };
 
@@ -99,8 +96,7 @@ namespace LanleFen
             btnbinenv.Click += (sender, e) =>
             {
                 var builder = new AndroidX.AppCompat.App.AlertDialog.Builder(Context);
-                var dialogView = new BinaryEnvelopeView(Context, flowsheet);
-                builder.SetView(dialogView);
+                builder.SetView(new BinaryEnvelopeView(Context, flowsheet));
                 builder.Create().Show();
             };
 
