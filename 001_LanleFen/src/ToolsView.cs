@@ -47,29 +47,29 @@ namespace LanleFen
 			// Each tap builds a new view and dialog. Any state that lasts between openings is kept
 			// by the views themselves, not here.
 			this.FindViewById<Button>(Resource.Id.btnSensAnalysis).Click += (sender, e) => {
-				var dialog1 = new AlertDialog.Builder(Context);
-				dialog1.SetView(new SensAnalysisView(Context, flowsheet));
-				dialog1.Create().Show();
+				var builder = new AlertDialog.Builder(Context);
+				builder.SetView(new SensAnalysisView(Context, flowsheet));
+				builder.Create().Show();
 			};
 			this.FindViewById<Button>(Resource.Id.btnExDataRegression).Click += (sender, e) => {
-				var dialog1 = new AlertDialog.Builder(Context);
-				dialog1.SetView(new BulkC7PCharacterization(Context, flowsheet));
-				dialog1.Create().Show();
+				var builder = new AlertDialog.Builder(Context);
+				builder.SetView(new BulkC7PCharacterization(Context, flowsheet));
+				builder.Create().Show();
 			};
 			this.FindViewById<Button>(Resource.Id.btnDistCurvePCharacterization).Click += (sender, e) => {
-				var dialog1 = new AlertDialog.Builder(Context);
-				dialog1.SetView(new DIstCurvePCharacterization(Context, flowsheet));
-				dialog1.Create().Show();
+				var builder = new AlertDialog.Builder(Context);
+				builder.SetView(new DIstCurvePCharacterization(Context, flowsheet));
+				builder.Create().Show();
 			};
 			this.FindViewById<Button>(Resource.Id.btnCalcs).Click += (sender, e) => {
-				var dialog1 = new AlertDialog.Builder(Context);
-				dialog1.SetView(new CalculatorView(Context, flowsheet));
-				dialog1.Create().Show();
+				var builder = new AlertDialog.Builder(Context);
+				builder.SetView(new CalculatorView(Context, flowsheet));
+				builder.Create().Show();
 			};
 			this.FindViewById<Button>(Resource.Id.btnOptimizer).Click += (sender, e) => {
-				var dialog1 = new AlertDialog.Builder(Context);
-				dialog1.SetView(new OptimizerView(Context, flowsheet));
-				dialog1.Create().Show();
+				var builder = new AlertDialog.Builder(Context);
+				builder.SetView(new OptimizerView(Context, flowsheet));
+				builder.Create().Show();
 			};
 		}
 	}
