@@ -57,15 +57,15 @@ namespace LanleFen
 			// Throws if the backup folder does not exist; an empty folder shows no entries.
 			var backups = Directory.GetFiles (backups_path);
 
-			foreach (var sample in backups) {
+			foreach (var backup in backups) {
 
 				var b = (LinearLayout)LayoutInflater.FromContext (Context).Inflate (Resource.Layout.historyentry, null);
 				var btn = (Button)b.GetChildAt (0);
-				btn.Text = Path.GetFileName (sample);
+				btn.Text = Path.GetFileName (backup);
 				btn.Click += (sender, e) => {
 					if (dialog != null) dialog.Dismiss ();
 					try {
-						using (var stream = File.OpenRead (sample)) {
+						using (var stream = File.OpenRead (backup)) {
 							// The file is fully parsed here, before the task starts, so the stream
 							// can close at the end of the using block.
 							var xdoc = XDocument.Load (stream);
