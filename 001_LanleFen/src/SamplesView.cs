@@ -102,7 +102,7 @@ namespace LanleFen
 					}
 				});
 				
-				((TextView)row).Gravity = Android.Views.GravityFlags.CenterVertical | Android.Views.GravityFlags.Left;
+				row.Gravity = Android.Views.GravityFlags.CenterVertical | Android.Views.GravityFlags.Left;
 				
 			}
 		}
