@@ -33,10 +33,10 @@ namespace LanleFen
 		{
 			fsheet = fs;
 			fsurface = (PortableFlowsheetDrawing.GraphicsSurface)fs.GetSurface();
-			Initialize2();
+			Initialize();
 		}
 
-		private void Initialize2()
+		private void Initialize()
 		{
 
 			_scaleDetector = new ScaleGestureDetector(Context, new MyScaleListener(this));
