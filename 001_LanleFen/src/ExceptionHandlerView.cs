@@ -50,33 +50,33 @@ namespace LanleFen
 
 			// A missing "Object" entry gives null, which concatenates as an empty name; a
 			// non-string value makes this cast throw.
-			var obj = (string)ex.Data ["Object"];
+			var objectName = (string)ex.Data ["Object"];
 
 			// The first matching type wins, so a type deriving from another in this chain must be
 			// tested before its base.
 			if (ex is PortableSharedClasses.Exceptions.FlashCalculationException) {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "Flash Calculation Error");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.flashcalcerror));
 			} else if (ex is PortableSharedClasses.Exceptions.MaximumFlashIterationsExceededException) {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "Maximum Flash Iterations Exceeded");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.flashcalcerror2));
 			} else if (ex is PortableSharedClasses.Exceptions.UnitOperationCalculationException) {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "Calculation Error");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.defaultcalcerror));
 			} else if (ex is PortableSharedClasses.Exceptions.GeneralDivergenceException) {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "General Divergence Error");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.divergencerror));
 			} else if (ex is PortableSharedClasses.Exceptions.InvalidParameterException) {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "Invalid Input Parameter");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.invalidparametererror));
 			} else {
 				Shared.CreateAndAddLabelBoxRow(this, Resource.Id.listentryerrorinfo, "General Error");
-				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + obj + ".");
+				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, "An error occurred while calculating " + objectName + ".");
 				Shared.CreateAndAddDescriptionRow(this, Resource.Id.listentryerrorinfo, Resources.GetString(Resource.String.defaultcalcerror));
 			}
 
