@@ -93,18 +93,18 @@ namespace LanleFen
                 {                        
                 }).Show();
             };          
-            var spinner1 = Shared.CreateAndAddSpinnerRow(this, parentId, "Flowsheet Renderer", availrends, renderidx, (s, e, control) => { });
-            spinner1.SetSelection(renderidx);
+            var rendererspinner = Shared.CreateAndAddSpinnerRow(this, parentId, "Flowsheet Renderer", availrends, renderidx, (s, e, control) => { });
+            rendererspinner.SetSelection(renderidx);
             // Spinner selection events fire once when the row is first laid out with its initial
             // position. This flag swallows that first event, so opening the screen neither
             // rewrites "renderer" nor shows the restart dialog. Only later user picks are saved.
             var loaded = false;
-            spinner1.ItemSelected += (sender, e) =>
+            rendererspinner.ItemSelected += (sender, e) =>
             {
                 if (loaded)
                 {
                     var editor = prefs.Edit();
-                    editor.PutInt("renderer", spinner1.SelectedItemPosition);
+                    editor.PutInt("renderer", rendererspinner.SelectedItemPosition);
                     editor.Apply();
                     new AlertDialog.Builder(this.Context).SetTitle("DWSIM").SetIcon(Resource.Drawable.dialog_icon).SetMessage("Changes to the Flowsheet Renderer will be effective on the next application startup.")
                     .SetPositiveButton("OK", (sender2, e2) =>
