@@ -63,9 +63,9 @@ namespace LanleFen
                 var privacypolicy = "";
 
                 // The whole asset is read and its stream closed before the dialog is built.
-                using (StreamReader x = new StreamReader(Context.Assets.Open("PrivacyPolicy.txt")))
+                using (StreamReader reader = new StreamReader(Context.Assets.Open("PrivacyPolicy.txt")))
                 {
-                    privacypolicy = x.ReadToEnd();
+                    privacypolicy = reader.ReadToEnd();
                 }
 
                 var builder = new AlertDialog.Builder(Context);
@@ -74,8 +74,7 @@ namespace LanleFen
                 // The dialog cannot be cancelled, so it closes only through OK.
                 builder.SetCancelable(false);
                 builder.SetPositiveButton("OK", (s, args) => { return; });
-                var alertDialog = builder.Create();
-                alertDialog.Show();
+                builder.Create().Show();
 
             });
 
@@ -84,9 +83,9 @@ namespace LanleFen
 
                 var changelog = "";
 
-                using (StreamReader x = new StreamReader(Context.Assets.Open("WhatsNew_Android.txt")))
+                using (StreamReader reader = new StreamReader(Context.Assets.Open("WhatsNew_Android.txt")))
                 {
-                    changelog = x.ReadToEnd();
+                    changelog = reader.ReadToEnd();
                 }
 
                 var builder = new AlertDialog.Builder(Context);
@@ -94,8 +93,7 @@ namespace LanleFen
                 builder.SetTitle("Version History");
                 builder.SetCancelable(false);
                 builder.SetPositiveButton("OK", (s, args) => { return; });
-                var alertDialog = builder.Create();
-                alertDialog.Show();
+                builder.Create().Show();
 
             });
 

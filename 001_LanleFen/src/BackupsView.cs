@@ -57,15 +57,15 @@ namespace LanleFen
 			// Throws if the backup folder does not exist; an empty folder shows no entries.
 			var backups = Directory.GetFiles (backups_path);
 
-			foreach (var sample in backups) {
+			foreach (var backup in backups) {
 
 				var b = (LinearLayout)LayoutInflater.FromContext (Context).Inflate (Resource.Layout.historyentry, null);
 				var btn = (Button)b.GetChildAt (0);
-				btn.Text = Path.GetFileName (sample);
+				btn.Text = Path.GetFileName (backup);
 				btn.Click += (sender, e) => {
 					if (dialog != null) dialog.Dismiss ();
 					try {
-						using (var stream = File.OpenRead (sample)) {
+						using (var stream = File.OpenRead (backup)) {
 							// The file is fully parsed here, before the task starts, so the stream
 							// can close at the end of the using block.
 							var xdoc = XDocument.Load (stream);
@@ -83,7 +83,7 @@ namespace LanleFen
 									if (pdialog != null)
 										pdialog.Dismiss ();
 									if (t.Exception != null)
-										new AndroidX.AppCompat.App.AlertDialog.Builder (Context).SetMessage (t.Exception.ToString ()).SetIcon (2131230840).SetTitle ("Error").SetPositiveButton ("OK", (sender2, e2) => { }).Create ().Show ();
+										new AndroidX.AppCompat.App.AlertDialog.Builder (Context).SetMessage (t.Exception.ToString ()).SetIcon (Resource.Drawable.dialog_icon).SetTitle ("Error").SetPositiveButton ("OK", (sender2, e2) => { }).Create ().Show ();
 									// Fits the drawing to 95% of the view, e.g. 1000×800 px gives
 									// 950×760.
 									ma.surface.ZoomAll ((int)(ma.fview.Width * 0.95f), (int)(ma.fview.Height * 0.95f));
@@ -94,7 +94,7 @@ namespace LanleFen
 					} catch (System.Exception ex) {
 						var alert = new AndroidX.AppCompat.App.AlertDialog.Builder (Context);
 						alert.SetMessage (ex.ToString ());
-						alert.SetIcon (2131230840);
+						alert.SetIcon (Resource.Drawable.dialog_icon);
 						alert.SetTitle ("Error");
 						alert.SetPositiveButton ("OK", (sender2, e2) => {
 						});

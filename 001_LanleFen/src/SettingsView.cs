@@ -4,7 +4,6 @@ using Android.Content;
 using Android.Views;
 using Android.Widget;
 using Org.W3c.Dom;
-using Android.Content;
 using LanleFen.Code;
 using PortableInterfaces;
 using Newtonsoft.Json;
@@ -86,19 +85,19 @@ namespace LanleFen
 
             var btnEdit = FindViewById<ImageButton>(Resource.Id.btnEdit);
 
-            var chk1 = FindViewById<CheckBox>(Resource.Id.chkGrid);
-            chk1.Checked = flowsheet.FlowsheetOptions.FlowsheetDisplayGrid;
-            chk1.CheckedChange += (sender, e) =>
+            var chkGrid = FindViewById<CheckBox>(Resource.Id.chkGrid);
+            chkGrid.Checked = flowsheet.FlowsheetOptions.FlowsheetDisplayGrid;
+            chkGrid.CheckedChange += (sender, e) =>
             {
-                flowsheet.FlowsheetOptions.FlowsheetDisplayGrid = chk1.Checked;
-                ((GraphicsSurface)flowsheet.GetSurface()).ShowGrid = chk1.Checked;
+                flowsheet.FlowsheetOptions.FlowsheetDisplayGrid = chkGrid.Checked;
+                ((GraphicsSurface)flowsheet.GetSurface()).ShowGrid = chkGrid.Checked;
             };
-            var chk2 = FindViewById<CheckBox>(Resource.Id.chkSnap);
-            chk2.Checked = flowsheet.FlowsheetOptions.FlowsheetSnapToGrid;
-            chk2.CheckedChange += (sender, e) =>
+            var chkSnap = FindViewById<CheckBox>(Resource.Id.chkSnap);
+            chkSnap.Checked = flowsheet.FlowsheetOptions.FlowsheetSnapToGrid;
+            chkSnap.CheckedChange += (sender, e) =>
             {
-                flowsheet.FlowsheetOptions.FlowsheetSnapToGrid = chk2.Checked;
-                ((GraphicsSurface)flowsheet.GetSurface()).SnapToGrid = chk2.Checked;
+                flowsheet.FlowsheetOptions.FlowsheetSnapToGrid = chkSnap.Checked;
+                ((GraphicsSurface)flowsheet.GetSurface()).SnapToGrid = chkSnap.Checked;
             };
 
             // The edit button starts hidden and is shown only by the spinner handler when position
@@ -114,8 +113,7 @@ namespace LanleFen
                     flowsheet.FlowsheetOptions.SelectedUnitSystem = myview.userunits;
                     editor.PutString("UU", JsonConvert.SerializeObject(myview.userunits));
                     editor.Apply();
-                    var appInstance = ((MainActivity)this.Context);
-                    appInstance.flowsheet.UpdateInterface();
+                    ((MainActivity)this.Context).flowsheet.UpdateInterface();
                 });
                 dialog.Create().Show();
             };
@@ -222,21 +220,21 @@ namespace LanleFen
             SKColors color = new SKColors();
             var fontcolors = color.GetType().GetFields().Select(x => x.Name).ToList();
             // The option stores the position: 0 = No, 1 = Yes, 2 = Smart.
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview, "Auto-Connect Added Objects", new string[] { "No", "Yes", "Smart" }, flowsheet.FlowsheetOptions.AddObjectsWithStreams, (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.AddObjectsWithStreams = arg3.SelectedItemPosition;
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview, "Auto-Connect Added Objects", new string[] { "No", "Yes", "Smart" }, flowsheet.FlowsheetOptions.AddObjectsWithStreams, (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.AddObjectsWithStreams = spinner.SelectedItemPosition;
             });
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Color", fontcolors, fontcolors.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor = fontcolors[arg3.SelectedItemPosition];
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Color", fontcolors, fontcolors.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontColor = fontcolors[spinner.SelectedItemPosition];
             });
             // One list serves both font size and line padding, covering 2 to 12. For example,
             // position 3 stores 5. A stored value outside that range is not found, and IndexOf
             // gives -1.
-            List<string> paddings = new List<string>() { "2", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12" };
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(paddings[arg3.SelectedItemPosition]);
+            List<string> sizes = new List<string>() { "2", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12" };
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Font Size", sizes, sizes.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListFontSize = int.Parse(sizes[spinner.SelectedItemPosition]);
             });
-            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", paddings, paddings.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (arg1, arg2, arg3) => {
-                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(paddings[arg3.SelectedItemPosition]);
+            Code.Shared.CreateAndAddSpinnerRow(this, Resource.Id.textsettingsview2, "Line Padding", sizes, sizes.IndexOf(flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding.ToString()), (sender, e, spinner) => {
+                flowsheet.FlowsheetOptions.DisplayCornerPropertyListPadding = int.Parse(sizes[spinner.SelectedItemPosition]);
             });
 
 
