@@ -1208,34 +1208,34 @@ namespace LanleFen
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Convergence Parameters");
                         
-                        // Stores sender.Checked, the box state after the change.
+                        // Stores box.Checked, the state after the change.
                         Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, "Initialize Reaction Extents with Previous Values",
-                            obj.UsePreviousReactionExtents, (sen, e, sender) =>
+                            obj.UsePreviousReactionExtents, (sen, e, box) =>
                             {
-                                obj.UsePreviousReactionExtents = sender.Checked;
+                                obj.UsePreviousReactionExtents = box.Checked;
                             });
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "This will use the reaction extents from a previous solution to initialize the next calculation.");
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum Internal Iterations", obj.InternalLoopMaximumIterations,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalLoopMaximumIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum External Iterations", obj.ExternalLoopMaximumIterations,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.ExternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.ExternalLoopMaximumIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1244,24 +1244,24 @@ namespace LanleFen
                         // most six significant digits: 0.0001 shows as "0.0001" and 1E-07 as
                         // "1E-07".
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Maximum Error for Internal Convergence Loop", obj.InternalLoopTolerance,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                 
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalLoopTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalLoopTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
 
                         // Same G6 formatting as the internal tolerance.
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Maximum Error for External Convergence Loop", obj.ExternalLoopTolerance,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.ExternalLoopTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.ExternalLoopTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1572,19 +1572,19 @@ namespace LanleFen
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Convergence Parameters");
 
                         Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, "Initialize from Previous Solution", obj.InitializeFromPreviousSolution,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
-                                obj.InitializeFromPreviousSolution = sender.Checked;
+                                obj.InitializeFromPreviousSolution = box.Checked;
                             });
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum Iterations", obj.MaximumInternalIterations,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.MaximumInternalIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.MaximumInternalIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1592,12 +1592,12 @@ namespace LanleFen
                         // G6 here as well, so a tolerance like 1E-08 is not rounded away by the
                         // flowsheet number format.
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Convergence Tolerance", obj.InternalTolerance,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
