@@ -1029,9 +1029,9 @@ namespace LanleFen
                         // mapped back by name, so with duplicate names the first set with that
                         // name wins. rsets is captured at build time, and its order must match the
                         // spinner items.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
                         var p6 = 0;
@@ -1131,9 +1131,9 @@ namespace LanleFen
 
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
                         var p6 = 0;
@@ -1623,9 +1623,9 @@ namespace LanleFen
                         if (!SimObject.GetFlowsheet().ReactionSets.ContainsKey(obj.ReactionSetID)) obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Keys.First();
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
                         var p6 = 0;
@@ -1754,9 +1754,9 @@ namespace LanleFen
                         if (!SimObject.GetFlowsheet().ReactionSets.ContainsKey(obj.ReactionSetID)) obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Keys.FirstOrDefault();
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
                         var p6 = 0;
