@@ -1453,7 +1453,7 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Enter the list of elements, separated by spaces");
 
-                        var t1 = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
+                        var t1 = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
                             (sen, e2, box) =>
                             {
                                
@@ -1480,7 +1480,7 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Element Matrix for compounds in the following order: " + compstr);
 
-                        var t = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
+                        var t = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
                             (sen, e2, box) =>
                             {
                                 
@@ -1537,7 +1537,7 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Initial estimates for the final compound amounts (in " + su.molarflow + ") in the following order: " + compstr);
 
-                        var t2 = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
+                        var t2 = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
                             (sen, e2, box) =>
                             {
                                
