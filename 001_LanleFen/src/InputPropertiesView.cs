@@ -1453,7 +1453,7 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Enter the list of elements, separated by spaces");
 
-                        var t1 = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
+                        var elementsBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
                             (sen, e2, box) =>
                             {
                                
@@ -1472,15 +1472,15 @@ namespace LanleFen
                                 }
                             });
 
-                        t1.Hint = "Enter the list of elements, separated by spaces";
-                        t1.SetSingleLine(false);
-                        t1.SetLines(2);
+                        elementsBox.Hint = "Enter the list of elements, separated by spaces";
+                        elementsBox.SetSingleLine(false);
+                        elementsBox.SetLines(2);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Element Matrix");
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Element Matrix for compounds in the following order: " + compstr);
 
-                        var t = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
+                        var matrixBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
                             (sen, e2, box) =>
                             {
                                 
@@ -1528,16 +1528,16 @@ namespace LanleFen
                                 }
                             });
 
-                        t.Hint = "Enter the matrix of element amounts, separated by spaces, one line for each compound";
-                        t.SetSingleLine(false);
+                        matrixBox.Hint = "Enter the matrix of element amounts, separated by spaces, one line for each compound";
+                        matrixBox.SetSingleLine(false);
                         // The box height follows the compound count at open time.
-                        t.SetLines(obj.ComponentIDs.Count);
+                        matrixBox.SetLines(obj.ComponentIDs.Count);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Initial Estimates");
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Initial estimates for the final compound amounts (in " + su.molarflow + ") in the following order: " + compstr);
 
-                        var t2 = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
+                        var estimatesBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
                             (sen, e2, box) =>
                             {
                                
@@ -1566,8 +1566,8 @@ namespace LanleFen
                                     SimObject.GetFlowsheet().ShowMessage("Error parsing initial estimates: " + ex.Message, PortableInterfaces.IFlowsheet.MessageType.GeneralError);
                                 }
                             });
-                        t2.SetSingleLine(false);
-                        t2.SetLines(obj.ComponentIDs.Count);
+                        estimatesBox.SetSingleLine(false);
+                        estimatesBox.SetLines(obj.ComponentIDs.Count);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Convergence Parameters");
 
