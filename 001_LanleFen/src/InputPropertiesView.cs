@@ -2114,17 +2114,17 @@ namespace LanleFen
                         // flow for MassFlowBasis, molar flow otherwise, Ratio included. The shown
                         // value uses the mode at open time. The label lists both units because the
                         // box does not relabel when the mode changes.
-                        var x = 0.0;
+                        var stream1FlowSpec = 0.0;
                         if (obj.OperationMode == Splitter.OpMode.MassFlowBasis)
                         {
-                            x = UnitsConverter.ConvertFromSI(su.massflow, obj.StreamFlowSpec);
+                            stream1FlowSpec = UnitsConverter.ConvertFromSI(su.massflow, obj.StreamFlowSpec);
                         }
                         else
                         {
-                            x = UnitsConverter.ConvertFromSI(su.molarflow, obj.StreamFlowSpec);
+                            stream1FlowSpec = UnitsConverter.ConvertFromSI(su.molarflow, obj.StreamFlowSpec);
                         }
 
-                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 1 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", x,
+                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 1 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", stream1FlowSpec,
                             (sen, e2, box) =>
                             {
                                 
@@ -2152,17 +2152,17 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, SimObject.GetPropertyDescription("Stream 1 Mass/Mole Flow Spec"));
 
-                        var y = 0.0;
+                        var stream2FlowSpec = 0.0;
                         if (obj.OperationMode == Splitter.OpMode.MassFlowBasis)
                         {
-                            y = UnitsConverter.ConvertFromSI(su.massflow, obj.Stream2FlowSpec);
+                            stream2FlowSpec = UnitsConverter.ConvertFromSI(su.massflow, obj.Stream2FlowSpec);
                         }
                         else
                         {
-                            y = UnitsConverter.ConvertFromSI(su.molarflow, obj.Stream2FlowSpec);
+                            stream2FlowSpec = UnitsConverter.ConvertFromSI(su.molarflow, obj.Stream2FlowSpec);
                         }
 
-                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 2 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", y,
+                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 2 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", stream2FlowSpec,
                             (sen, e2, box) =>
                             {
                                 
