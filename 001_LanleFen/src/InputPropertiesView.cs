@@ -1392,7 +1392,7 @@ namespace LanleFen
                         }
                         elementmatrix = elementmatrix.TrimEnd('\n');
 
-                        var cnames2 = SimObject.GetFlowsheet().SelectedCompounds.Values.Select(x => x.Name).ToList();
+                        var compoundNames = SimObject.GetFlowsheet().SelectedCompounds.Values.Select(x => x.Name).ToList();
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Reacting Compounds");
 
@@ -1414,7 +1414,7 @@ namespace LanleFen
                             // Drops reacting compounds that are no longer selected in the
                             // flowsheet, so the checkboxes and the matrix cover current compounds
                             // only. This changes the object just by opening the editor.
-                            if (!cnames2.Contains(s)) obj.ComponentIDs.Remove(s);
+                            if (!compoundNames.Contains(s)) obj.ComponentIDs.Remove(s);
                         }
 
                         // The two trims turn "CH4, H2O, " into "CH4, H2O," and then into "CH4,
@@ -1425,11 +1425,11 @@ namespace LanleFen
                         // One checkbox per selected compound, in flowsheet order. ComponentIDs
                         // keeps its own order, and that order, shown in compstr, is the one the
                         // matrix and the estimates follow.
-                        foreach (var c2 in cnames2)
+                        foreach (var compoundName in compoundNames)
                         {
-                            // The foreach variable c2 is fresh on each iteration, so each callback
-                            // acts on its own compound name.
-                            Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, c2, obj.ComponentIDs.Contains(c2),
+                            // The foreach variable compoundName is fresh on each iteration, so each
+                            // callback acts on its own compound name.
+                            Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, compoundName, obj.ComponentIDs.Contains(compoundName),
                                 (sen, e2, box) =>
                                 {
                                     // Toggles membership from the list itself rather than from
@@ -1438,13 +1438,13 @@ namespace LanleFen
                                     // shifts the order the matrix and estimates expect. That is
                                     // why the description above asks to reopen the editor after
                                     // changing compounds.
-                                    if (obj.ComponentIDs.Contains(c2))
+                                    if (obj.ComponentIDs.Contains(compoundName))
                                     {
-                                        obj.ComponentIDs.Remove(c2);
+                                        obj.ComponentIDs.Remove(compoundName);
                                     }
                                     else
                                     {
-                                        obj.ComponentIDs.Add(c2);
+                                        obj.ComponentIDs.Add(compoundName);
                                     }
                                 });
                         }
