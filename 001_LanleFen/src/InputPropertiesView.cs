@@ -107,8 +107,8 @@ namespace LanleFen
             else
             {
                 // IndexOf gives -1 when the current package's tag is not in the list.
-                var c = SimObject.PreferredPropertyPackage.Tag;
-                Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Property Package", proppacks, proppacks.IndexOf(c),
+                var currentTag = SimObject.PreferredPropertyPackage.Tag;
+                Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Property Package", proppacks, proppacks.IndexOf(currentTag),
                     (sen, e2, spinner) =>
                     {
                         // Matched by Tag, so with duplicate tags the first package wins. proppacks
