@@ -118,7 +118,7 @@ namespace LanleFen
                     });
             }
 
-            var p1 = 0;
+            var flashAlgorithmPosition = 0;
             // Reads the stored flash algorithm through the base class field. The cast throws
             // InvalidCastException for an object that does not derive from
             // SimulationObjects_BaseClass. "Default" and "" share position 0, and three spellings
@@ -127,29 +127,29 @@ namespace LanleFen
             {
                 case "Default":
                 case "":
-                    p1 = 0;
+                    flashAlgorithmPosition = 0;
                     break;
                 case "VLE":
-                    p1 = 1;
+                    flashAlgorithmPosition = 1;
                     break;
                 case "VLLE":
-                    p1 = 2;
+                    flashAlgorithmPosition = 2;
                     break;
                 case "LLE":
-                    p1 = 3;
+                    flashAlgorithmPosition = 3;
                     break;
                 case "SVLE":
                 case "VSLE":
                 case "VLSE":
-                    p1 = 4;
+                    flashAlgorithmPosition = 4;
                     break;
                 case "SVLLE":
-                    p1 = 5;
+                    flashAlgorithmPosition = 5;
                     break;
             }
 
             Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Flash Algorithm", Resources.GetStringArray(Resource.Array.fapanel_fa),
-                p1, (sen, e2, spinner) =>
+                flashAlgorithmPosition, (sen, e2, spinner) =>
                 {
                     // Positions must follow the order of fapanel_fa. Writing back normalises the
                     // value: an object stored as "VSLE" or "VLSE" is shown at 4 and becomes "SVLE"
@@ -268,27 +268,27 @@ namespace LanleFen
                     {
                         var obj = (AdiabaticExpanderCompressor)SimObject;
 
-                        var p = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case AdiabaticExpanderCompressor.CalculationMode.OutletPressure:
-                                p = 0;
+                                calcModePosition = 0;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.DeltaP:
-                                p = 1;
+                                calcModePosition = 1;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.DeltaT:
-                                p = 2;
+                                calcModePosition = 2;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.PowerGenerated:
-                                p = 3;
+                                calcModePosition = 3;
                                 break;
                         }
 
                         // Positions follow ac_cm: outlet pressure 0, pressure change 1,
                         // temperature change 2, power 3.
                         Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.ac_cm),
-                            p, (sen, e2, spinner) =>
+                            calcModePosition, (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
                                 {
@@ -310,21 +310,21 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow2(this, Resource.Id.opv_editor_panel, SimObject.GetPropertyDescription("Calculation Mode"));
 
-                        var p3 = 0;
+                        var processPathPosition = 0;
                         switch (obj.ProcessPath)
                         {
                             case AdiabaticExpanderCompressor.ProcessPathType.Adiabatic:
-                                p3 = 0;
+                                processPathPosition = 0;
                                 break;
                             case AdiabaticExpanderCompressor.ProcessPathType.Polytropic:
-                                p3 = 1;
+                                processPathPosition = 1;
                                 break;
                         }
 
                         // Inline list, so position 0 is adiabatic and 1 polytropic in both this
                         // array and the switches.
                         Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Thermodynamic Path", new string[] { "Adiabatic", "Polytropic" },
-                            p3, (sen, e2, spinner) =>
+                            processPathPosition, (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
                                 {
@@ -434,23 +434,23 @@ namespace LanleFen
                     {
                         var obj = (HeaterCooler)SimObject;
 
-                        var c = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case HeaterCooler.CalculationMode.OutletTemperature:
-                                c = 0;
+                                calcModePosition = 0;
                                 break;
                             case HeaterCooler.CalculationMode.DeltaP:
-                                c = 1;
+                                calcModePosition = 1;
                                 break;
                             case HeaterCooler.CalculationMode.HeatAdded:
-                                c = 2;
+                                calcModePosition = 2;
                                 break;
                         }
 
                         // Positions follow heatercooler_cm: outlet temperature 0, pressure drop 1,
                         // heat added 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatercooler_cm), c,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatercooler_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -566,26 +566,26 @@ namespace LanleFen
                     {
                         var obj = (Pump)SimObject;
 
-                        var p10 = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case Pump.CalculationMode.Power:
-                                p10 = 0;
+                                calcModePosition = 0;
                                 break;
                             case Pump.CalculationMode.Delta_P:
-                                p10 = 1;
+                                calcModePosition = 1;
                                 break;
                             case Pump.CalculationMode.Efficiency:
-                                p10 = 2;
+                                calcModePosition = 2;
                                 break;
                             case Pump.CalculationMode.OutletPressure:
-                                p10 = 3;
+                                calcModePosition = 3;
                                 break;
                         }
 
                         // Positions follow pump_cm: power 0, pressure increase 1, efficiency 2,
                         // outlet pressure 3; both switches must keep this order.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pump_cm), p10,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pump_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -691,23 +691,23 @@ namespace LanleFen
                     {
                         var obj = (Mixer)SimObject;
 
-                        var p4 = 0;
+                        var pressureCalculationPosition = 0;
                         switch (obj.PressureCalculation)
                         {
                             case Mixer.PressureBehavior.Minimum:
-                                p4 = 0;
+                                pressureCalculationPosition = 0;
                                 break;
                             case Mixer.PressureBehavior.Average:
-                                p4 = 1;
+                                pressureCalculationPosition = 1;
                                 break;
                             case Mixer.PressureBehavior.Maximum:
-                                p4 = 2;
+                                pressureCalculationPosition = 2;
                                 break;
                         }
 
                         // Positions follow mixer_pressure_behavior: minimum 0, average 1, maximum
                         // 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Pressure Calculation Mode", Resources.GetStringArray(Resource.Array.mixer_pressure_behavior), p4,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Pressure Calculation Mode", Resources.GetStringArray(Resource.Array.mixer_pressure_behavior), pressureCalculationPosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -738,27 +738,27 @@ namespace LanleFen
                         // Spinner positions follow valve_cm, not the enum's declaration order:
                         // OUTLET_PRESSURE is 0 and DELTA_P is 1. This switch and the one in the
                         // callback must stay mirror images.
-                        var p5 = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case Valve.CalculationMode.DELTA_P:
-                                p5 = 1;
+                                calcModePosition = 1;
                                 break;
                             case Valve.CalculationMode.OUTLET_PRESSURE:
-                                p5 = 0;
+                                calcModePosition = 0;
                                 break;
                             case Valve.CalculationMode.Cv:
-                                p5 = 2;
+                                calcModePosition = 2;
                                 break;
                             case Valve.CalculationMode.Cg:
-                                p5 = 3;
+                                calcModePosition = 3;
                                 break;
                             case Valve.CalculationMode.OpeningPercent:
-                                p5 = 4;
+                                calcModePosition = 4;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.valve_cm), p5,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.valve_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1034,23 +1034,23 @@ namespace LanleFen
                             obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
                         // Positions follow reactor_cm: outlet temperature 0, isothermic 1,
                         // adiabatic 2; the same mapping is repeated for every reactor type.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1136,21 +1136,21 @@ namespace LanleFen
                             obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1276,21 +1276,21 @@ namespace LanleFen
                     {
                         var obj = (Reactor_Gibbs)SimObject;
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1628,21 +1628,21 @@ namespace LanleFen
                             obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1759,21 +1759,21 @@ namespace LanleFen
                             obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1940,24 +1940,24 @@ namespace LanleFen
                         foreach (var cs in obj.ComponentSepSpecs.Values)
                         {
 
-                            var s1 = 0;
+                            var sepSpecPosition = 0;
                             switch (cs.SepSpec)
                             {
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.Fraction:
-                                    s1 = 0;
+                                    sepSpecPosition = 0;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.MolarFlow:
-                                    s1 = 1;
+                                    sepSpecPosition = 1;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.Percent:
-                                    s1 = 2;
+                                    sepSpecPosition = 2;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.MassFlow:
-                                    s1 = 3;
+                                    sepSpecPosition = 3;
                                     break;
                             }
 
-                            Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, cs.ComponentID + " Separation Spec Type", Resources.GetStringArray(Resource.Array.compsepspectype), s1,
+                            Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, cs.ComponentID + " Separation Spec Type", Resources.GetStringArray(Resource.Array.compsepspectype), sepSpecPosition,
                                 (sen, e2, spinner) =>
                                 {
                                     switch (spinner.SelectedItemPosition)
@@ -2018,22 +2018,22 @@ namespace LanleFen
                     {
                         var obj = (Splitter)SimObject;
 
-                        var p9 = 0;
+                        var operationModePosition = 0;
                         switch (obj.OperationMode)
                         {
                             case Splitter.OpMode.Ratio:
-                                p9 = 0;
+                                operationModePosition = 0;
                                 break;
                             case Splitter.OpMode.MassFlowBasis:
-                                p9 = 1;
+                                operationModePosition = 1;
                                 break;
                             case Splitter.OpMode.MolarFlowBasis:
-                                p9 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
                         // Positions follow splitter_opmode: ratio 0, mass flow 1, molar flow 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Specification", Resources.GetStringArray(Resource.Array.splitter_opmode), p9,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Specification", Resources.GetStringArray(Resource.Array.splitter_opmode), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -2195,23 +2195,23 @@ namespace LanleFen
                    {
                         var obj = (Pipe)SimObject;
 
-                        var p2 = 0;
+                        var specificationPosition = 0;
                         switch (obj.Specification)
                         {
                             case Pipe.specmode.Isothermic:
-                                p2 = 0;
+                                specificationPosition = 0;
                                 break;
                             case Pipe.specmode.Calculate_DELTAP:
-                                p2 = 1;
+                                specificationPosition = 1;
                                 break;
                             case Pipe.specmode.Calculate_OUTLETP:
-                                p2 = 2;
+                                specificationPosition = 2;
                                 break;
                         }
 
                         // Positions follow pipe_cm: isothermic 0, calculate pressure drop 1,
                         // calculate outlet pressure 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pipe_cm), p2,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pipe_cm), specificationPosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -2453,41 +2453,41 @@ namespace LanleFen
                     {
                     var obj = (HeatExchanger)SimObject;
 
-                    var p7 = 0;
+                    var calcModePosition = 0;
                     switch (obj.CalculationMode)
                     {
                         case HeatExchanger.HeatExchangerCalcMode.HotOutletTemperature:
-                            p7 = 0;
+                            calcModePosition = 0;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ColdOutletTemperature:
-                            p7 = 1;
+                            calcModePosition = 1;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.OutletTemperatures:
-                            p7 = 2;
+                            calcModePosition = 2;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.OutletTemperaturesUA:
-                            p7 = 3;
+                            calcModePosition = 3;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.Area:
-                            p7 = 4;
+                            calcModePosition = 4;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ShellandTubeRating:
-                            p7 = 5;
+                            calcModePosition = 5;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ShellandTubeDesign:
-                            p7 = 6;
+                            calcModePosition = 6;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.PinchPoint:
-                            p7 = 7;
+                            calcModePosition = 7;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.CalcAreaOnly:
-                            p7 = 8;
+                            calcModePosition = 8;
                             break;
                     }
 
                     // Positions follow heatex_cm, nine modes from 0 to 8; both switches must keep
                     // this order.
-                    Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatex_cm), p7,
+                    Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatex_cm), calcModePosition,
                         (sen, e2, spinner) =>
                         {
                             switch (spinner.SelectedItemPosition)
