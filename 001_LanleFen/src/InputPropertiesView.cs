@@ -2317,7 +2317,7 @@ namespace LanleFen
                         // Each tap builds a new editor bound to obj.Profile and shows it in a
                         // dialog; nothing is copied back in this view.
                         Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Hydraulic Profile",
-                            (sen, e2, box) =>
+                            (sen, e2, button) =>
                             {
                                 AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                                 var editor = new PipeHydraulicProfileView(this.Context, SimObject.GetFlowsheet(), obj.Profile);
@@ -2329,7 +2329,7 @@ namespace LanleFen
 
                         // Same dialog pattern for obj.ThermalProfile.
                         Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Thermal Profile",
-                            (sen, e2, box) =>
+                            (sen, e2, button) =>
                             {
                                 AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                                 var editor = new PipeThermalProfileView(this.Context, SimObject.GetFlowsheet(), obj.ThermalProfile);
@@ -2541,7 +2541,7 @@ namespace LanleFen
                     // Shell and tube geometry is edited in its own dialog, which receives
                     // SimObject itself.
                     Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Shell and Tube Properties",
-                        (sen, e2, box) =>
+                        (sen, e2, button) =>
                         {
                             AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                             var editor = new ShellAndTubeEditorView(this.Context, SimObject);
