@@ -1464,8 +1464,7 @@ namespace LanleFen
                                     // entry between them. Changing Elements does not resize
                                     // ElementMatrix here; only the matrix box's own callback
                                     // rebuilds it.
-                                    var items = box.Text.Trim().Split(' ');
-                                    obj.Elements = items;
+                                    obj.Elements = box.Text.Trim().Split(' ');
                                 }
                                 catch (Exception ex)
                                 {
