@@ -107,8 +107,8 @@ namespace LanleFen
             else
             {
                 // IndexOf gives -1 when the current package's tag is not in the list.
-                var c = SimObject.PreferredPropertyPackage.Tag;
-                Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Property Package", proppacks, proppacks.IndexOf(c),
+                var currentTag = SimObject.PreferredPropertyPackage.Tag;
+                Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Property Package", proppacks, proppacks.IndexOf(currentTag),
                     (sen, e2, spinner) =>
                     {
                         // Matched by Tag, so with duplicate tags the first package wins. proppacks
@@ -118,7 +118,7 @@ namespace LanleFen
                     });
             }
 
-            var p1 = 0;
+            var flashAlgorithmPosition = 0;
             // Reads the stored flash algorithm through the base class field. The cast throws
             // InvalidCastException for an object that does not derive from
             // SimulationObjects_BaseClass. "Default" and "" share position 0, and three spellings
@@ -127,29 +127,29 @@ namespace LanleFen
             {
                 case "Default":
                 case "":
-                    p1 = 0;
+                    flashAlgorithmPosition = 0;
                     break;
                 case "VLE":
-                    p1 = 1;
+                    flashAlgorithmPosition = 1;
                     break;
                 case "VLLE":
-                    p1 = 2;
+                    flashAlgorithmPosition = 2;
                     break;
                 case "LLE":
-                    p1 = 3;
+                    flashAlgorithmPosition = 3;
                     break;
                 case "SVLE":
                 case "VSLE":
                 case "VLSE":
-                    p1 = 4;
+                    flashAlgorithmPosition = 4;
                     break;
                 case "SVLLE":
-                    p1 = 5;
+                    flashAlgorithmPosition = 5;
                     break;
             }
 
             Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Flash Algorithm", Resources.GetStringArray(Resource.Array.fapanel_fa),
-                p1, (sen, e2, spinner) =>
+                flashAlgorithmPosition, (sen, e2, spinner) =>
                 {
                     // Positions must follow the order of fapanel_fa. Writing back normalises the
                     // value: an object stored as "VSLE" or "VLSE" is shown at 4 and becomes "SVLE"
@@ -268,27 +268,27 @@ namespace LanleFen
                     {
                         var obj = (AdiabaticExpanderCompressor)SimObject;
 
-                        var p = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case AdiabaticExpanderCompressor.CalculationMode.OutletPressure:
-                                p = 0;
+                                calcModePosition = 0;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.DeltaP:
-                                p = 1;
+                                calcModePosition = 1;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.DeltaT:
-                                p = 2;
+                                calcModePosition = 2;
                                 break;
                             case AdiabaticExpanderCompressor.CalculationMode.PowerGenerated:
-                                p = 3;
+                                calcModePosition = 3;
                                 break;
                         }
 
                         // Positions follow ac_cm: outlet pressure 0, pressure change 1,
                         // temperature change 2, power 3.
                         Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.ac_cm),
-                            p, (sen, e2, spinner) =>
+                            calcModePosition, (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
                                 {
@@ -310,21 +310,21 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow2(this, Resource.Id.opv_editor_panel, SimObject.GetPropertyDescription("Calculation Mode"));
 
-                        var p3 = 0;
+                        var processPathPosition = 0;
                         switch (obj.ProcessPath)
                         {
                             case AdiabaticExpanderCompressor.ProcessPathType.Adiabatic:
-                                p3 = 0;
+                                processPathPosition = 0;
                                 break;
                             case AdiabaticExpanderCompressor.ProcessPathType.Polytropic:
-                                p3 = 1;
+                                processPathPosition = 1;
                                 break;
                         }
 
                         // Inline list, so position 0 is adiabatic and 1 polytropic in both this
                         // array and the switches.
                         Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Thermodynamic Path", new string[] { "Adiabatic", "Polytropic" },
-                            p3, (sen, e2, spinner) =>
+                            processPathPosition, (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
                                 {
@@ -434,23 +434,23 @@ namespace LanleFen
                     {
                         var obj = (HeaterCooler)SimObject;
 
-                        var c = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case HeaterCooler.CalculationMode.OutletTemperature:
-                                c = 0;
+                                calcModePosition = 0;
                                 break;
                             case HeaterCooler.CalculationMode.DeltaP:
-                                c = 1;
+                                calcModePosition = 1;
                                 break;
                             case HeaterCooler.CalculationMode.HeatAdded:
-                                c = 2;
+                                calcModePosition = 2;
                                 break;
                         }
 
                         // Positions follow heatercooler_cm: outlet temperature 0, pressure drop 1,
                         // heat added 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatercooler_cm), c,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatercooler_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -566,26 +566,26 @@ namespace LanleFen
                     {
                         var obj = (Pump)SimObject;
 
-                        var p10 = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case Pump.CalculationMode.Power:
-                                p10 = 0;
+                                calcModePosition = 0;
                                 break;
                             case Pump.CalculationMode.Delta_P:
-                                p10 = 1;
+                                calcModePosition = 1;
                                 break;
                             case Pump.CalculationMode.Efficiency:
-                                p10 = 2;
+                                calcModePosition = 2;
                                 break;
                             case Pump.CalculationMode.OutletPressure:
-                                p10 = 3;
+                                calcModePosition = 3;
                                 break;
                         }
 
                         // Positions follow pump_cm: power 0, pressure increase 1, efficiency 2,
                         // outlet pressure 3; both switches must keep this order.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pump_cm), p10,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pump_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -691,23 +691,23 @@ namespace LanleFen
                     {
                         var obj = (Mixer)SimObject;
 
-                        var p4 = 0;
+                        var pressureCalculationPosition = 0;
                         switch (obj.PressureCalculation)
                         {
                             case Mixer.PressureBehavior.Minimum:
-                                p4 = 0;
+                                pressureCalculationPosition = 0;
                                 break;
                             case Mixer.PressureBehavior.Average:
-                                p4 = 1;
+                                pressureCalculationPosition = 1;
                                 break;
                             case Mixer.PressureBehavior.Maximum:
-                                p4 = 2;
+                                pressureCalculationPosition = 2;
                                 break;
                         }
 
                         // Positions follow mixer_pressure_behavior: minimum 0, average 1, maximum
                         // 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Pressure Calculation Mode", Resources.GetStringArray(Resource.Array.mixer_pressure_behavior), p4,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Pressure Calculation Mode", Resources.GetStringArray(Resource.Array.mixer_pressure_behavior), pressureCalculationPosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -738,27 +738,27 @@ namespace LanleFen
                         // Spinner positions follow valve_cm, not the enum's declaration order:
                         // OUTLET_PRESSURE is 0 and DELTA_P is 1. This switch and the one in the
                         // callback must stay mirror images.
-                        var p5 = 0;
+                        var calcModePosition = 0;
                         switch (obj.CalcMode)
                         {
                             case Valve.CalculationMode.DELTA_P:
-                                p5 = 1;
+                                calcModePosition = 1;
                                 break;
                             case Valve.CalculationMode.OUTLET_PRESSURE:
-                                p5 = 0;
+                                calcModePosition = 0;
                                 break;
                             case Valve.CalculationMode.Cv:
-                                p5 = 2;
+                                calcModePosition = 2;
                                 break;
                             case Valve.CalculationMode.Cg:
-                                p5 = 3;
+                                calcModePosition = 3;
                                 break;
                             case Valve.CalculationMode.OpeningPercent:
-                                p5 = 4;
+                                calcModePosition = 4;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.valve_cm), p5,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.valve_cm), calcModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1029,28 +1029,28 @@ namespace LanleFen
                         // mapped back by name, so with duplicate names the first set with that
                         // name wins. rsets is captured at build time, and its order must match the
                         // spinner items.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
                         // Positions follow reactor_cm: outlet temperature 0, isothermic 1,
                         // adiabatic 2; the same mapping is repeated for every reactor type.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1131,26 +1131,26 @@ namespace LanleFen
 
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1208,34 +1208,34 @@ namespace LanleFen
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Convergence Parameters");
                         
-                        // Stores sender.Checked, the box state after the change.
+                        // Stores box.Checked, the state after the change.
                         Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, "Initialize Reaction Extents with Previous Values",
-                            obj.UsePreviousReactionExtents, (sen, e, sender) =>
+                            obj.UsePreviousReactionExtents, (sen, e, box) =>
                             {
-                                obj.UsePreviousReactionExtents = sender.Checked;
+                                obj.UsePreviousReactionExtents = box.Checked;
                             });
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "This will use the reaction extents from a previous solution to initialize the next calculation.");
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum Internal Iterations", obj.InternalLoopMaximumIterations,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalLoopMaximumIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum External Iterations", obj.ExternalLoopMaximumIterations,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.ExternalLoopMaximumIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.ExternalLoopMaximumIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1244,24 +1244,24 @@ namespace LanleFen
                         // most six significant digits: 0.0001 shows as "0.0001" and 1E-07 as
                         // "1E-07".
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Maximum Error for Internal Convergence Loop", obj.InternalLoopTolerance,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                 
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalLoopTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalLoopTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
 
                         // Same G6 formatting as the internal tolerance.
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Maximum Error for External Convergence Loop", obj.ExternalLoopTolerance,
-                            (sen, e, sender) =>
+                            (sen, e, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.ExternalLoopTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.ExternalLoopTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1276,21 +1276,21 @@ namespace LanleFen
                     {
                         var obj = (Reactor_Gibbs)SimObject;
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1392,7 +1392,7 @@ namespace LanleFen
                         }
                         elementmatrix = elementmatrix.TrimEnd('\n');
 
-                        var cnames2 = SimObject.GetFlowsheet().SelectedCompounds.Values.Select(x => x.Name).ToList();
+                        var compoundNames = SimObject.GetFlowsheet().SelectedCompounds.Values.Select(x => x.Name).ToList();
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Reacting Compounds");
 
@@ -1414,7 +1414,7 @@ namespace LanleFen
                             // Drops reacting compounds that are no longer selected in the
                             // flowsheet, so the checkboxes and the matrix cover current compounds
                             // only. This changes the object just by opening the editor.
-                            if (!cnames2.Contains(s)) obj.ComponentIDs.Remove(s);
+                            if (!compoundNames.Contains(s)) obj.ComponentIDs.Remove(s);
                         }
 
                         // The two trims turn "CH4, H2O, " into "CH4, H2O," and then into "CH4,
@@ -1425,11 +1425,11 @@ namespace LanleFen
                         // One checkbox per selected compound, in flowsheet order. ComponentIDs
                         // keeps its own order, and that order, shown in compstr, is the one the
                         // matrix and the estimates follow.
-                        foreach (var c2 in cnames2)
+                        foreach (var compoundName in compoundNames)
                         {
-                            // The foreach variable c2 is fresh on each iteration, so each callback
-                            // acts on its own compound name.
-                            Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, c2, obj.ComponentIDs.Contains(c2),
+                            // The foreach variable compoundName is fresh on each iteration, so each
+                            // callback acts on its own compound name.
+                            Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, compoundName, obj.ComponentIDs.Contains(compoundName),
                                 (sen, e2, box) =>
                                 {
                                     // Toggles membership from the list itself rather than from
@@ -1438,13 +1438,13 @@ namespace LanleFen
                                     // shifts the order the matrix and estimates expect. That is
                                     // why the description above asks to reopen the editor after
                                     // changing compounds.
-                                    if (obj.ComponentIDs.Contains(c2))
+                                    if (obj.ComponentIDs.Contains(compoundName))
                                     {
-                                        obj.ComponentIDs.Remove(c2);
+                                        obj.ComponentIDs.Remove(compoundName);
                                     }
                                     else
                                     {
-                                        obj.ComponentIDs.Add(c2);
+                                        obj.ComponentIDs.Add(compoundName);
                                     }
                                 });
                         }
@@ -1453,7 +1453,7 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Enter the list of elements, separated by spaces");
 
-                        var t1 = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
+                        var elementsBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elements,
                             (sen, e2, box) =>
                             {
                                
@@ -1464,23 +1464,22 @@ namespace LanleFen
                                     // entry between them. Changing Elements does not resize
                                     // ElementMatrix here; only the matrix box's own callback
                                     // rebuilds it.
-                                    var items = box.Text.Trim().Split(' ');
-                                    obj.Elements = items;
+                                    obj.Elements = box.Text.Trim().Split(' ');
                                 }
                                 catch (Exception ex)
                                 {
                                 }
                             });
 
-                        t1.Hint = "Enter the list of elements, separated by spaces";
-                        t1.SetSingleLine(false);
-                        t1.SetLines(2);
+                        elementsBox.Hint = "Enter the list of elements, separated by spaces";
+                        elementsBox.SetSingleLine(false);
+                        elementsBox.SetLines(2);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Element Matrix");
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Element Matrix for compounds in the following order: " + compstr);
 
-                        var t = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
+                        var matrixBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, elementmatrix,
                             (sen, e2, box) =>
                             {
                                 
@@ -1528,16 +1527,16 @@ namespace LanleFen
                                 }
                             });
 
-                        t.Hint = "Enter the matrix of element amounts, separated by spaces, one line for each compound";
-                        t.SetSingleLine(false);
+                        matrixBox.Hint = "Enter the matrix of element amounts, separated by spaces, one line for each compound";
+                        matrixBox.SetSingleLine(false);
                         // The box height follows the compound count at open time.
-                        t.SetLines(obj.ComponentIDs.Count);
+                        matrixBox.SetLines(obj.ComponentIDs.Count);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Initial Estimates");
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, "Initial estimates for the final compound amounts (in " + su.molarflow + ") in the following order: " + compstr);
 
-                        var t2 = (TextView)Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
+                        var estimatesBox = Shared.CreateAndAddFullTextBoxRow(this, Resource.Id.opv_editor_panel, estimates,
                             (sen, e2, box) =>
                             {
                                
@@ -1566,25 +1565,25 @@ namespace LanleFen
                                     SimObject.GetFlowsheet().ShowMessage("Error parsing initial estimates: " + ex.Message, PortableInterfaces.IFlowsheet.MessageType.GeneralError);
                                 }
                             });
-                        t2.SetSingleLine(false);
-                        t2.SetLines(obj.ComponentIDs.Count);
+                        estimatesBox.SetSingleLine(false);
+                        estimatesBox.SetLines(obj.ComponentIDs.Count);
 
                         Shared.CreateAndAddLabelBoxRow(this, Resource.Id.opv_editor_panel, "Convergence Parameters");
 
                         Shared.CreateAndAddCheckBoxRow(this, Resource.Id.opv_editor_panel, "Initialize from Previous Solution", obj.InitializeFromPreviousSolution,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
-                                obj.InitializeFromPreviousSolution = sender.Checked;
+                                obj.InitializeFromPreviousSolution = box.Checked;
                             });
 
 
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Maximum Iterations", obj.MaximumInternalIterations,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.MaximumInternalIterations = (int)sender.Text.ToDoubleFromCurrent();
+                                    obj.MaximumInternalIterations = (int)box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1592,12 +1591,12 @@ namespace LanleFen
                         // G6 here as well, so a tolerance like 1E-08 is not rounded away by the
                         // flowsheet number format.
                         Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, "G6", "Convergence Tolerance", obj.InternalTolerance,
-                            (sen, e2, sender) =>
+                            (sen, e2, box) =>
                             {
                                
-                                if (sender.Text.IsValidDouble())
+                                if (box.Text.IsValidDouble())
                                 {
-                                    obj.InternalTolerance = sender.Text.ToDoubleFromCurrent();
+                                    obj.InternalTolerance = box.Text.ToDoubleFromCurrent();
                                 }
                             });
 
@@ -1623,26 +1622,26 @@ namespace LanleFen
                         if (!SimObject.GetFlowsheet().ReactionSets.ContainsKey(obj.ReactionSetID)) obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Keys.First();
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1754,26 +1753,26 @@ namespace LanleFen
                         if (!SimObject.GetFlowsheet().ReactionSets.ContainsKey(obj.ReactionSetID)) obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Keys.FirstOrDefault();
                         var reactionsetorig = SimObject.GetFlowsheet().ReactionSets[obj.ReactionSetID].Name;
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (a1, a2, a3) =>
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Reaction Set", rsets, rsets.IndexOf(reactionsetorig), (sen, e2, spinner) =>
                         {
-                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[a3.SelectedItemPosition]).FirstOrDefault().ID;
+                            obj.ReactionSetID = SimObject.GetFlowsheet().ReactionSets.Values.Where((x) => x.Name == rsets[spinner.SelectedItemPosition]).FirstOrDefault().ID;
                         });
 
-                        var p6 = 0;
+                        var operationModePosition = 0;
                         switch (obj.ReactorOperationMode)
                         {
                             case OperationMode.OutletTemperature:
-                                p6 = 0;
+                                operationModePosition = 0;
                                 break;
                             case OperationMode.Isothermic:
-                                p6 = 1;
+                                operationModePosition = 1;
                                 break;
                             case OperationMode.Adiabatic:
-                                p6 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), p6,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.reactor_cm), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -1940,24 +1939,24 @@ namespace LanleFen
                         foreach (var cs in obj.ComponentSepSpecs.Values)
                         {
 
-                            var s1 = 0;
+                            var sepSpecPosition = 0;
                             switch (cs.SepSpec)
                             {
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.Fraction:
-                                    s1 = 0;
+                                    sepSpecPosition = 0;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.MolarFlow:
-                                    s1 = 1;
+                                    sepSpecPosition = 1;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.Percent:
-                                    s1 = 2;
+                                    sepSpecPosition = 2;
                                     break;
                                 case PortableDTL.UnitOperations.Auxiliary.SeparationSpec.MassFlow:
-                                    s1 = 3;
+                                    sepSpecPosition = 3;
                                     break;
                             }
 
-                            Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, cs.ComponentID + " Separation Spec Type", Resources.GetStringArray(Resource.Array.compsepspectype), s1,
+                            Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, cs.ComponentID + " Separation Spec Type", Resources.GetStringArray(Resource.Array.compsepspectype), sepSpecPosition,
                                 (sen, e2, spinner) =>
                                 {
                                     switch (spinner.SelectedItemPosition)
@@ -2018,22 +2017,22 @@ namespace LanleFen
                     {
                         var obj = (Splitter)SimObject;
 
-                        var p9 = 0;
+                        var operationModePosition = 0;
                         switch (obj.OperationMode)
                         {
                             case Splitter.OpMode.Ratio:
-                                p9 = 0;
+                                operationModePosition = 0;
                                 break;
                             case Splitter.OpMode.MassFlowBasis:
-                                p9 = 1;
+                                operationModePosition = 1;
                                 break;
                             case Splitter.OpMode.MolarFlowBasis:
-                                p9 = 2;
+                                operationModePosition = 2;
                                 break;
                         }
 
                         // Positions follow splitter_opmode: ratio 0, mass flow 1, molar flow 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Specification", Resources.GetStringArray(Resource.Array.splitter_opmode), p9,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Specification", Resources.GetStringArray(Resource.Array.splitter_opmode), operationModePosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -2114,17 +2113,17 @@ namespace LanleFen
                         // flow for MassFlowBasis, molar flow otherwise, Ratio included. The shown
                         // value uses the mode at open time. The label lists both units because the
                         // box does not relabel when the mode changes.
-                        var x = 0.0;
+                        var stream1FlowSpec = 0.0;
                         if (obj.OperationMode == Splitter.OpMode.MassFlowBasis)
                         {
-                            x = UnitsConverter.ConvertFromSI(su.massflow, obj.StreamFlowSpec);
+                            stream1FlowSpec = UnitsConverter.ConvertFromSI(su.massflow, obj.StreamFlowSpec);
                         }
                         else
                         {
-                            x = UnitsConverter.ConvertFromSI(su.molarflow, obj.StreamFlowSpec);
+                            stream1FlowSpec = UnitsConverter.ConvertFromSI(su.molarflow, obj.StreamFlowSpec);
                         }
 
-                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 1 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", x,
+                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 1 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", stream1FlowSpec,
                             (sen, e2, box) =>
                             {
                                 
@@ -2152,17 +2151,17 @@ namespace LanleFen
 
                         Shared.CreateAndAddDescriptionRow(this, Resource.Id.opv_editor_panel, SimObject.GetPropertyDescription("Stream 1 Mass/Mole Flow Spec"));
 
-                        var y = 0.0;
+                        var stream2FlowSpec = 0.0;
                         if (obj.OperationMode == Splitter.OpMode.MassFlowBasis)
                         {
-                            y = UnitsConverter.ConvertFromSI(su.massflow, obj.Stream2FlowSpec);
+                            stream2FlowSpec = UnitsConverter.ConvertFromSI(su.massflow, obj.Stream2FlowSpec);
                         }
                         else
                         {
-                            y = UnitsConverter.ConvertFromSI(su.molarflow, obj.Stream2FlowSpec);
+                            stream2FlowSpec = UnitsConverter.ConvertFromSI(su.molarflow, obj.Stream2FlowSpec);
                         }
 
-                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 2 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", y,
+                        Shared.CreateAndAddTextBoxRow(this, Resource.Id.opv_editor_panel, nf, "Stream 2 Mass/Mole Flow Spec (" + su.massflow + "|" + su.molarflow + ")", stream2FlowSpec,
                             (sen, e2, box) =>
                             {
                                 
@@ -2195,23 +2194,23 @@ namespace LanleFen
                    {
                         var obj = (Pipe)SimObject;
 
-                        var p2 = 0;
+                        var specificationPosition = 0;
                         switch (obj.Specification)
                         {
                             case Pipe.specmode.Isothermic:
-                                p2 = 0;
+                                specificationPosition = 0;
                                 break;
                             case Pipe.specmode.Calculate_DELTAP:
-                                p2 = 1;
+                                specificationPosition = 1;
                                 break;
                             case Pipe.specmode.Calculate_OUTLETP:
-                                p2 = 2;
+                                specificationPosition = 2;
                                 break;
                         }
 
                         // Positions follow pipe_cm: isothermic 0, calculate pressure drop 1,
                         // calculate outlet pressure 2.
-                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pipe_cm), p2,
+                        Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.pipe_cm), specificationPosition,
                             (sen, e2, spinner) =>
                             {
                                 switch (spinner.SelectedItemPosition)
@@ -2317,7 +2316,7 @@ namespace LanleFen
                         // Each tap builds a new editor bound to obj.Profile and shows it in a
                         // dialog; nothing is copied back in this view.
                         Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Hydraulic Profile",
-                            (sen, e2, box) =>
+                            (sen, e2, button) =>
                             {
                                 AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                                 var editor = new PipeHydraulicProfileView(this.Context, SimObject.GetFlowsheet(), obj.Profile);
@@ -2329,7 +2328,7 @@ namespace LanleFen
 
                         // Same dialog pattern for obj.ThermalProfile.
                         Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Thermal Profile",
-                            (sen, e2, box) =>
+                            (sen, e2, button) =>
                             {
                                 AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                                 var editor = new PipeThermalProfileView(this.Context, SimObject.GetFlowsheet(), obj.ThermalProfile);
@@ -2453,41 +2452,41 @@ namespace LanleFen
                     {
                     var obj = (HeatExchanger)SimObject;
 
-                    var p7 = 0;
+                    var calcModePosition = 0;
                     switch (obj.CalculationMode)
                     {
                         case HeatExchanger.HeatExchangerCalcMode.HotOutletTemperature:
-                            p7 = 0;
+                            calcModePosition = 0;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ColdOutletTemperature:
-                            p7 = 1;
+                            calcModePosition = 1;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.OutletTemperatures:
-                            p7 = 2;
+                            calcModePosition = 2;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.OutletTemperaturesUA:
-                            p7 = 3;
+                            calcModePosition = 3;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.Area:
-                            p7 = 4;
+                            calcModePosition = 4;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ShellandTubeRating:
-                            p7 = 5;
+                            calcModePosition = 5;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.ShellandTubeDesign:
-                            p7 = 6;
+                            calcModePosition = 6;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.PinchPoint:
-                            p7 = 7;
+                            calcModePosition = 7;
                             break;
                         case HeatExchanger.HeatExchangerCalcMode.CalcAreaOnly:
-                            p7 = 8;
+                            calcModePosition = 8;
                             break;
                     }
 
                     // Positions follow heatex_cm, nine modes from 0 to 8; both switches must keep
                     // this order.
-                    Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatex_cm), p7,
+                    Shared.CreateAndAddSpinnerRow(this, Resource.Id.opv_editor_panel, "Calculation Mode", Resources.GetStringArray(Resource.Array.heatex_cm), calcModePosition,
                         (sen, e2, spinner) =>
                         {
                             switch (spinner.SelectedItemPosition)
@@ -2541,7 +2540,7 @@ namespace LanleFen
                     // Shell and tube geometry is edited in its own dialog, which receives
                     // SimObject itself.
                     Shared.CreateAndAddButtonRow(this, Resource.Id.opv_editor_panel, "Edit Shell and Tube Properties",
-                        (sen, e2, box) =>
+                        (sen, e2, button) =>
                         {
                             AlertDialog.Builder builder = new AlertDialog.Builder(this.Context);
                             var editor = new ShellAndTubeEditorView(this.Context, SimObject);
