@@ -543,7 +543,7 @@ namespace LanleFen
                 i = compounds.IndexOf(column.Specs["C"].ComponentID);
             }
             Shared.CreateAndAddSpinnerRow(this, linearLayoutH.Id, "Compound", compounds, i, (arg1, arg2, arg3x) => {
-                column.Specs["C"].ComponentID = compounds[((Spinner)arg3x).SelectedItemPosition];
+                column.Specs["C"].ComponentID = compounds[arg3x.SelectedItemPosition];
             });
             // The spec value is stored as typed, with no unit conversion; its unit is kept
             // separately in SpecUnit.
@@ -597,7 +597,7 @@ namespace LanleFen
                 j = compounds.IndexOf(column.Specs["R"].ComponentID);
             }
             Shared.CreateAndAddSpinnerRow(this, linearLayoutH.Id, "Compound", compounds, j, (arg1, arg2, arg3x) => {
-                column.Specs["R"].ComponentID = compounds[((Spinner)arg3x).SelectedItemPosition];
+                column.Specs["R"].ComponentID = compounds[arg3x.SelectedItemPosition];
             });
             Shared.CreateAndAddTextBoxRow(this, linearLayoutH.Id, nf, "Value", column.Specs["R"].SpecValue, (arg1, arg2, arg3x) => {
                 if (Shared.IsValidDouble(arg3x.Text))
@@ -623,7 +623,7 @@ namespace LanleFen
             // must match the enum order.
             Shared.CreateAndAddSpinnerRow(this, linearLayoutH.Id, "Solving Scheme", strarray.ToList(), (int)column.SolverScheme, (arg1, arg2, arg3x) =>
             {
-                column.SolverScheme = (DistillationColumn.SolvingScheme)((Spinner)arg3x).SelectedItemPosition;
+                column.SolverScheme = (DistillationColumn.SolvingScheme)arg3x.SelectedItemPosition;
             });
             Shared.CreateAndAddTextBoxRow(this, linearLayoutH.Id, "N0", "Maximum Number of Iterations", column.MaxIterations, (arg1, arg2, arg3x) => {
                 if (Shared.IsValidDouble(arg3x.Text))
