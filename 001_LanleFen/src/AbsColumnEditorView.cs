@@ -59,8 +59,7 @@ namespace LanleFen
 
             FocusableInTouchMode = true;
 
-			// -1 and -2 are MatchParent and WrapContent, with weight 1.
-			this.LayoutParameters = new LayoutParams(-1, -2, 1);
+			this.LayoutParameters = new LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent, 1);
 
             var l = new LinearLayout(this.Context);
             l.Orientation = Orientation.Vertical;
@@ -68,7 +67,7 @@ namespace LanleFen
             // Rows are placed by passing this ID to the Code.Shared helpers. The stage dialog uses
             // 1001 for its own layout.
             l.Id = 1000;
-			l.LayoutParameters = new LinearLayout.LayoutParams(-1, -2, 1);
+			l.LayoutParameters = new LinearLayout.LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent, 1);
 
 			this.AddView(l);
 
