@@ -159,14 +159,13 @@ namespace LanleFen
                 {
                     // Stage numbers shown are one-based. Pressure is shown in the user's unit and
                     // stored in SI; text that does not parse leaves P unchanged.
-                    EditText t = Code.Shared.CreateAndAddDoubleTextBoxRow(sv, l2.Id, stage.Name, nf, (column.Stages.IndexOf(stage) + 1).ToString(),
+                    tlist.Add(Code.Shared.CreateAndAddDoubleTextBoxRow(sv, l2.Id, stage.Name, nf, (column.Stages.IndexOf(stage) + 1).ToString(),
                                   UnitsConverter.ConvertFromSI(su.pressure, stage.P), (arg10, arg20, arg30) => stage.Name = arg30.Text,
                                   (arg11, arg22, arg33) =>
                                   {
                                       if (Code.Shared.IsValidDouble(arg33.Text)) stage.P = UnitsConverter.ConvertToSI(su.pressure, Double.Parse(arg33.Text));
                                   }
-                              );
-                    tlist.Add(t);
+                              ));
                 }
 
                 Code.Shared.CreateAndAddButtonRow(sv, l2.Id, "Interpolate Pressures", (arg1a, arg2a, arg3a) =>
