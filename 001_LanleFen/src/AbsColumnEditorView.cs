@@ -160,15 +160,15 @@ namespace LanleFen
                     // Stage numbers shown are one-based. Pressure is shown in the user's unit and
                     // stored in SI; text that does not parse leaves P unchanged.
                     tlist.Add(Code.Shared.CreateAndAddDoubleTextBoxRow(sv, l2.Id, stage.Name, nf, (column.Stages.IndexOf(stage) + 1).ToString(),
-                                  UnitsConverter.ConvertFromSI(su.pressure, stage.P), (arg10, arg20, arg30) => stage.Name = arg30.Text,
-                                  (arg11, arg22, arg33) =>
+                                  UnitsConverter.ConvertFromSI(su.pressure, stage.P), (arg1x, arg2x, arg3x) => stage.Name = arg3x.Text,
+                                  (arg1x, arg2x, arg3x) =>
                                   {
-                                      if (Code.Shared.IsValidDouble(arg33.Text)) stage.P = UnitsConverter.ConvertToSI(su.pressure, Double.Parse(arg33.Text));
+                                      if (Code.Shared.IsValidDouble(arg3x.Text)) stage.P = UnitsConverter.ConvertToSI(su.pressure, Double.Parse(arg3x.Text));
                                   }
                               ));
                 }
 
-                Code.Shared.CreateAndAddButtonRow(sv, l2.Id, "Interpolate Pressures", (arg1a, arg2a, arg3a) =>
+                Code.Shared.CreateAndAddButtonRow(sv, l2.Id, "Interpolate Pressures", (arg1x, arg2x, arg3x) =>
                 {
                     var start = tlist[0].Text.ToDoubleFromCurrent();
                     var end = tlist[tlist.Count - 1].Text.ToDoubleFromCurrent();
