@@ -412,18 +412,13 @@ namespace LanleFen
 
             Code.Shared.CreateAndAddLabelBoxRow(this, lID, "INITIAL ESTIMATES");
 
-            string hint = "This feature allows you to override the initial estimates for temperature, flow and composition profiles in order to facilitate convergence.\nSeparate the values with spaces, using the same order as in the header.";
-
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "This feature allows you to override the initial estimates for temperature, flow and composition profiles in order to facilitate convergence.\nSeparate the values with spaces, using the same order as in the header.");
 
             Code.Shared.CreateAndAddDescriptionRow(this, lID, "");
 
-            hint = "Current Temmperature Units: " + su.temperature;
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
-            hint = "Current Molar Flow Units: " + su.molarflow;
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
-            hint = "Phase Composition (Liquid/Vapor/Liquid2) in Molar Fractions.";
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Current Temmperature Units: " + su.temperature);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Current Molar Flow Units: " + su.molarflow);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Phase Composition (Liquid/Vapor/Liquid2) in Molar Fractions.");
 
             Code.Shared.CreateAndAddCheckBoxRow(this, lID, "Override Temperature Estimates", column.UseTemperatureEstimates, (o, e, sender) =>
             {
