@@ -463,9 +463,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta1.Text.Split('\n');
+                    var lines = ta1.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {
@@ -510,9 +510,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta2.Text.Split('\n');
+                    var lines = ta2.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {
@@ -557,9 +557,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta3.Text.Split('\n');
+                    var lines = ta3.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {
