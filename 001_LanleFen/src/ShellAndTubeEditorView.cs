@@ -69,123 +69,123 @@ namespace LanleFen
 
             Code.Shared.CreateAndAddLabelBoxRow(this, result_id, "Shell Side Properties");
             // Rows start at 0.0 and are filled in below once all of them exist.
-            var et19 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Shells in Series", 0.0, null);
-            var et4 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Shell Passes", 0.0, null);
-            var et6 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Internal Diameter (" + units.diameter + ")", 0.0, null);
-            var et9 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Fouling Factor (" + units.foulingfactor + ")", 0.0, null);
-            var et11 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Baffle Spacing (" + units.thickness + ")", 0.0, null);
-            var et12 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Baffle Cut (% diameter)", 0.0, null);
+            var txtShellsInSeries = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Shells in Series", 0.0, null);
+            var txtShellPasses = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Shell Passes", 0.0, null);
+            var txtShellDi = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Internal Diameter (" + units.diameter + ")", 0.0, null);
+            var txtShellFouling = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Fouling Factor (" + units.foulingfactor + ")", 0.0, null);
+            var txtBaffleSpacing = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Baffle Spacing (" + units.thickness + ")", 0.0, null);
+            var txtBaffleCut = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Baffle Cut (% diameter)", 0.0, null);
             // The stored value is the list position, so the order of these entries must match the
             // meaning the model gives each integer.
-            var sp1 = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Baffle Type", new List<string>()
+            var spBaffleType = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Baffle Type", new List<string>()
                 { "Single", "Double", "Triple", "Quadruple" }, 0, (s, e, spinner) => { st.Shell_BaffleType = spinner.SelectedItemPosition; });
-            var sp2 = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Baffle Orientation", new List<string>()
+            var spBaffleOrientation = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Baffle Orientation", new List<string>()
                 { "Horizontal", "Vertical" }, 0, (s, e, spinner) => { st.Shell_BaffleOrientation = spinner.SelectedItemPosition; });
             Code.Shared.CreateAndAddLabelBoxRow(this, result_id, "Tube Side Properties");
-            var et23 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Internal Diameter (" + units.diameter + ")", 0.0, null);
-            var et7 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "External Diameter (" + units.diameter + ")", 0.0, null);
-            var et8 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Length (" + units.distance + ")", 0.0, null);
-            var et10 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Fouling Factor (" + units.foulingfactor + ")", 0.0, null);
-            var et14 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Roughness (" + units.diameter + ")", 0.0, null);
-            var et15 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Thermal Conductivity (" + units.thermalConductivity + ")", 0.0, null);
-            var et17 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Passes per Shell", 0.0, null);
-            var et18 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Tubes per Shell", 0.0, null);
-            var et20 = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Tube Spacing (" + units.thickness + ")", 0.0, null);
-            var sp3 = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Tube Layout", new List<string>()
+            var txtTubeDi = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Internal Diameter (" + units.diameter + ")", 0.0, null);
+            var txtTubeDe = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "External Diameter (" + units.diameter + ")", 0.0, null);
+            var txtTubeLength = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Length (" + units.distance + ")", 0.0, null);
+            var txtTubeFouling = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Fouling Factor (" + units.foulingfactor + ")", 0.0, null);
+            var txtTubeRoughness = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Roughness (" + units.diameter + ")", 0.0, null);
+            var txtTubeConductivity = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Thermal Conductivity (" + units.thermalConductivity + ")", 0.0, null);
+            var txtTubePassesPerShell = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Passes per Shell", 0.0, null);
+            var txtTubesPerShell = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Tubes per Shell", 0.0, null);
+            var txtTubePitch = Code.Shared.CreateAndAddTextBoxRow(this, result_id, nf, "Tube Spacing (" + units.thickness + ")", 0.0, null);
+            var spTubeLayout = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Tube Layout", new List<string>()
                 { "Triangle", "Rotated Triangle", "Square", "Rotated Square" }, 0, (s, e, spinner) => { st.Tube_Layout = spinner.SelectedItemPosition; });
-            var sp4 = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Fluid in Tubes", new List<string>()
+            var spTubeFluid = Code.Shared.CreateAndAddSpinnerRow(this, result_id, "Fluid in Tubes", new List<string>()
                 { "Hot", "Cold" }, 0, (s, e, spinner) => { st.Tube_Fluid = spinner.SelectedItemPosition; });
 
             // Fields are filled before the TextChanged handlers are attached. Otherwise populating
             // them would write the nf-rounded, back-converted value over the stored SI value. The
             // baffle cut is a percentage and is not unit-converted.
-            et12.Text = st.Shell_BaffleCut.ToString(nf);
-            et11.Text = UnitsConverter.ConvertFromSI(units.thickness, st.Shell_BaffleSpacing).ToString(nf);
+            txtBaffleCut.Text = st.Shell_BaffleCut.ToString(nf);
+            txtBaffleSpacing.Text = UnitsConverter.ConvertFromSI(units.thickness, st.Shell_BaffleSpacing).ToString(nf);
             // Counts are integers and are written without the number format.
-            et4.Text = st.Shell_NumberOfPasses.ToString();
-            et18.Text = st.Tube_NumberPerShell.ToString();
-            et6.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Shell_Di).ToString(nf);
-            et9.Text = UnitsConverter.ConvertFromSI(units.foulingfactor, st.Shell_Fouling).ToString(nf);
-            et19.Text = st.Shell_NumberOfShellsInSeries.ToString();
-            et7.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_De).ToString(nf);
-            et23.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_Di).ToString(nf);
-            et10.Text = UnitsConverter.ConvertFromSI(units.foulingfactor, st.Tube_Fouling).ToString(nf);
-            et8.Text = UnitsConverter.ConvertFromSI(units.distance, st.Tube_Length).ToString(nf);
-            et17.Text = st.Tube_PassesPerShell.ToString();
-            et20.Text = UnitsConverter.ConvertFromSI(units.thickness, st.Tube_Pitch).ToString(nf);
-            et14.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_Roughness).ToString(nf);
-            et15.Text = UnitsConverter.ConvertFromSI(units.thermalConductivity, st.Tube_ThermalConductivity).ToString(nf);
+            txtShellPasses.Text = st.Shell_NumberOfPasses.ToString();
+            txtTubesPerShell.Text = st.Tube_NumberPerShell.ToString();
+            txtShellDi.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Shell_Di).ToString(nf);
+            txtShellFouling.Text = UnitsConverter.ConvertFromSI(units.foulingfactor, st.Shell_Fouling).ToString(nf);
+            txtShellsInSeries.Text = st.Shell_NumberOfShellsInSeries.ToString();
+            txtTubeDe.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_De).ToString(nf);
+            txtTubeDi.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_Di).ToString(nf);
+            txtTubeFouling.Text = UnitsConverter.ConvertFromSI(units.foulingfactor, st.Tube_Fouling).ToString(nf);
+            txtTubeLength.Text = UnitsConverter.ConvertFromSI(units.distance, st.Tube_Length).ToString(nf);
+            txtTubePassesPerShell.Text = st.Tube_PassesPerShell.ToString();
+            txtTubePitch.Text = UnitsConverter.ConvertFromSI(units.thickness, st.Tube_Pitch).ToString(nf);
+            txtTubeRoughness.Text = UnitsConverter.ConvertFromSI(units.diameter, st.Tube_Roughness).ToString(nf);
+            txtTubeConductivity.Text = UnitsConverter.ConvertFromSI(units.thermalConductivity, st.Tube_ThermalConductivity).ToString(nf);
             // The spinner handlers were attached when the rows were created, so a selection event
             // here only stores back the index that was just read.
-            sp2.SetSelection(st.Shell_BaffleOrientation);
-            sp1.SetSelection(st.Shell_BaffleType);
-            sp3.SetSelection(st.Tube_Layout);
-            sp4.SetSelection(st.Tube_Fluid);
+            spBaffleOrientation.SetSelection(st.Shell_BaffleOrientation);
+            spBaffleType.SetSelection(st.Shell_BaffleType);
+            spTubeLayout.SetSelection(st.Tube_Layout);
+            spTubeFluid.SetSelection(st.Tube_Fluid);
 
             // Text that does not parse, such as an empty field or a lone sign, is ignored. The
             // model keeps its last valid value.
-            et12.TextChanged += (sender, e) =>
+            txtBaffleCut.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_BaffleCut = ((EditText)sender).Text.ToDoubleFromCurrent();
             };
-            et11.TextChanged += (sender, e) =>
+            txtBaffleSpacing.TextChanged += (sender, e) =>
             {
                 // Input is converted to SI. For example, with thickness in mm, typing 250 stores
                 // 0.25.
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_BaffleSpacing = UnitsConverter.ConvertToSI(units.thickness, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et4.TextChanged += (sender, e) =>
+            txtShellPasses.TextChanged += (sender, e) =>
             {
                 // The cast truncates toward zero, so "2.7" stores 2 passes and "-0.5" stores 0.
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_NumberOfPasses = (int)((EditText)sender).Text.ToDoubleFromCurrent();
             };
-            et18.TextChanged += (sender, e) =>
+            txtTubesPerShell.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_NumberPerShell = (int)((EditText)sender).Text.ToDoubleFromCurrent();
             };
-            et6.TextChanged += (sender, e) =>
+            txtShellDi.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_Di = UnitsConverter.ConvertToSI(units.diameter, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et9.TextChanged += (sender, e) =>
+            txtShellFouling.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_Fouling = UnitsConverter.ConvertToSI(units.foulingfactor, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et19.TextChanged += (sender, e) =>
+            txtShellsInSeries.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Shell_NumberOfShellsInSeries = (int)((EditText)sender).Text.ToDoubleFromCurrent();
             };
-            et7.TextChanged += (sender, e) =>
+            txtTubeDe.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_De = UnitsConverter.ConvertToSI(units.diameter, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et23.TextChanged += (sender, e) =>
+            txtTubeDi.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_Di = UnitsConverter.ConvertToSI(units.diameter, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et10.TextChanged += (sender, e) =>
+            txtTubeFouling.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_Fouling = UnitsConverter.ConvertToSI(units.foulingfactor, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et8.TextChanged += (sender, e) =>
+            txtTubeLength.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_Length = UnitsConverter.ConvertToSI(units.distance, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et17.TextChanged += (sender, e) =>
+            txtTubePassesPerShell.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_PassesPerShell = (int)((EditText)sender).Text.ToDoubleFromCurrent();
             };
-            et20.TextChanged += (sender, e) =>
+            txtTubePitch.TextChanged += (sender, e) =>
             {
                 // The "Tube Spacing" row edits Tube_Pitch, in thickness units.
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_Pitch = UnitsConverter.ConvertToSI(units.thickness, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et14.TextChanged += (sender, e) =>
+            txtTubeRoughness.TextChanged += (sender, e) =>
             {
                 // Roughness uses the diameter unit, not its own unit.
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_Roughness = UnitsConverter.ConvertToSI(units.diameter, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
-            et15.TextChanged += (sender, e) =>
+            txtTubeConductivity.TextChanged += (sender, e) =>
             {
                 if (((EditText)sender).Text.IsValidDouble()) st.Tube_ThermalConductivity = UnitsConverter.ConvertToSI(units.thermalConductivity, ((EditText)sender).Text.ToDoubleFromCurrent());
             };
