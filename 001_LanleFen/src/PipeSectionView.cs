@@ -72,11 +72,9 @@ namespace LanleFen
 			var lblConductivity = (TextView)this.FindViewById(Resource.Id.lblPipeWallThermalConductivity);
 			var lblIncrements = (TextView)this.FindViewById(Resource.Id.lblIncrements);
 
-			ArrayAdapter adapter1 = new ArrayAdapter(this.Context, Android.Resource.Layout.SimpleListItem1, 0, section.SectionTypes1);
-			cbType.Adapter = adapter1;
+			cbType.Adapter = new ArrayAdapter(this.Context, Android.Resource.Layout.SimpleListItem1, 0, section.SectionTypes1);
 
-			ArrayAdapter adapter2 = new ArrayAdapter(this.Context, Android.Resource.Layout.SimpleListItem1, 0, section.PipeMaterials);
-			cbMaterial.Adapter = adapter2;
+			cbMaterial.Adapter = new ArrayAdapter(this.Context, Android.Resource.Layout.SimpleListItem1, 0, section.PipeMaterials);
 
 			// The spinners start on the section's current type and material, looked up by position
 			// in the same arrays that fill the adapters.
