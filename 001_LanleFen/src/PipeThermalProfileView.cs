@@ -85,21 +85,21 @@ namespace LanleFen
             // Spinner positions follow the order of pipeeditor_tprofiletype: 0 is constant overall
             // HTC, 1 is adiabatic and 2 is constant convective HTC. This switch and the handler
             // below must keep the same mapping. Any other type shows position 0.
-            var d = 0;
+            var profiletypeidx = 0;
             switch (profile.TipoPerfil)
             {
                 case ThermalEditorDefinitions.ThermalProfileType.ConstantOverallHTCAndTemperatureProfiles:
-                    d = 0;
+                    profiletypeidx = 0;
                     break;
                 case ThermalEditorDefinitions.ThermalProfileType.ConstantConvectiveHTCAndHeatFlow:
-                    d = 2;
+                    profiletypeidx = 2;
                     break;
                 case ThermalEditorDefinitions.ThermalProfileType.Adiabatic:
-                    d = 1;
+                    profiletypeidx = 1;
                     break;
             }
 
-            CreateAndAddSpinnerRow(this, lview.Id, "Profile Type", this.Resources.GetStringArray(Resource.Array.pipeeditor_tprofiletype), d,
+            CreateAndAddSpinnerRow(this, lview.Id, "Profile Type", this.Resources.GetStringArray(Resource.Array.pipeeditor_tprofiletype), profiletypeidx,
                 new Action<object, Android.Widget.AdapterView.ItemSelectedEventArgs, Android.Widget.Spinner>((arg1, arg2, arg3) =>
                 { switch (arg2.Position)
                     {
