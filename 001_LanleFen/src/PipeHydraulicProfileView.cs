@@ -39,10 +39,10 @@ namespace LanleFen
             Initialize();
         }
 
-        public PipeHydraulicProfileView(Context context, IFlowsheet fs, PipeProfile sec) : base(context)
+        public PipeHydraulicProfileView(Context context, IFlowsheet fs, PipeProfile prof) : base(context)
         {
             flowsheet = fs;
-            profile = sec;
+            profile = prof;
 
             Initialize();
         }

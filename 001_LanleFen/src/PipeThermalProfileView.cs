@@ -40,11 +40,11 @@ namespace LanleFen
             Initialize();
         }
 
-        public PipeThermalProfileView(Context context, IFlowsheet fs, ThermalEditorDefinitions sec) : base(context)
+        public PipeThermalProfileView(Context context, IFlowsheet fs, ThermalEditorDefinitions prof) : base(context)
         {
             // Initialize reads flowsheet and profile, so they are assigned before it is called.
             flowsheet = fs;
-            profile = sec;
+            profile = prof;
 
             Initialize();
         }
