@@ -78,7 +78,7 @@ namespace LanleFen
 
             CreateAndAddLabelBoxRow(this, lview.Id, "PIPE SEGMENT - HYDRAULIC PROFILE EDITOR");
 
-            CreateAndAddButtonRow(this, lview.Id, "Add Segment", new Action<object, EventArgs, Android.Widget.Button>((arg1, arg2, arg3) =>
+            CreateAndAddButtonRow(this, lview.Id, "Add Segment", (arg1, arg2, arg3) =>
             {
                 // A new section takes the last key plus one, or 1 when there are none, so keys 1,
                 // 2 and 5 give 6. Defaults are 10 increments, length 1.0 and quantity 1.
@@ -101,9 +101,9 @@ namespace LanleFen
                                 alert.Create().Show();
                 };
                 lview2.AddView(editor);
-            }));
+            });
 
-            CreateAndAddButtonRow(this, lview.Id, "Remove All Segments", new Action<object, EventArgs, Android.Widget.Button>((arg1, arg2, arg3) =>
+            CreateAndAddButtonRow(this, lview.Id, "Remove All Segments", (arg1, arg2, arg3) =>
             {
                 Android.App.AlertDialog.Builder alert = new Android.App.AlertDialog.Builder(this.Context);
                 alert.SetMessage("Remove all segments?");
@@ -114,7 +114,7 @@ namespace LanleFen
                     lview2.RemoveAllViews();
                 });
                 alert.Create().Show();
-            }));
+            });
 
             lview.AddView(lview2);
 

@@ -100,7 +100,7 @@ namespace LanleFen
             }
 
             CreateAndAddSpinnerRow(this, lview.Id, "Profile Type", this.Resources.GetStringArray(Resource.Array.pipeeditor_tprofiletype), profiletypeidx,
-                new Action<object, Android.Widget.AdapterView.ItemSelectedEventArgs, Android.Widget.Spinner>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 { switch (arg2.Position)
                     {
                         case 0:
@@ -113,12 +113,12 @@ namespace LanleFen
                             profile.TipoPerfil = ThermalEditorDefinitions.ThermalProfileType.ConstantConvectiveHTCAndHeatFlow;
                             break;
                     }
-                }));
+                });
 
             CreateAndAddLabelBoxRow(this, lview.Id, "Defined HTC Parameters");
 
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Overall HTC (" + su.heat_transf_coeff + ")", UnitsConverter.ConvertFromSI(su.heat_transf_coeff, profile.CGTC_Definido),
-                new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     // Text that is not a valid number is ignored, so profile keeps the last valid
                     // value while the user is still typing.
@@ -126,22 +126,22 @@ namespace LanleFen
                     {
                         profile.CGTC_Definido = UnitsConverter.ConvertToSI(su.heat_transf_coeff, double.Parse(arg3.Text));
                     }
-                }));
+                });
 
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Ambient Temperature (" + su.temperature + ")", UnitsConverter.ConvertFromSI(su.temperature, profile.Temp_amb_definir),
-                new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     if (IsValidDouble(arg3.Text))
                     {
                         profile.Temp_amb_definir = UnitsConverter.ConvertToSI(su.temperature, double.Parse(arg3.Text));
                     }
-                }));
+                });
 
             // The gradient is shown as a converted temperature difference per converted length
             // unit. With a delta-T factor of 1.8 and 3.2808 length units per metre, 1 K/m shows as
             // 1.8 / 3.2808 ≈ 0.549.
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Ambient Temperature Gradient (" + su.deltaT + "/" + su.distance + ")", UnitsConverter.ConvertFromSI(su.deltaT, profile.AmbientTemperatureGradient) / UnitsConverter.ConvertFromSI(su.distance, 1.0),
-               new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    if (IsValidDouble(arg3.Text))
                    {
@@ -150,65 +150,65 @@ namespace LanleFen
                        // in metres. For example, 0.549 / 1.8 / 0.3048 gives back about 1.0.
                        profile.AmbientTemperatureGradient = UnitsConverter.ConvertToSI(su.deltaT, double.Parse(arg3.Text)) / UnitsConverter.ConvertToSI(su.distance, 1.0);
                    }
-               }));
+               });
 
             CreateAndAddLabelBoxRow(this, lview.Id, "Defined Heat Exchange Parameters");
 
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Heat Exchanged (" + su.heatflow + ")", UnitsConverter.ConvertFromSI(su.heatflow, profile.Calor_trocado),
-                new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     if (IsValidDouble(arg3.Text))
                     {
                         profile.Calor_trocado = UnitsConverter.ConvertToSI(su.heatflow, double.Parse(arg3.Text));
                     }
-                }));
+                });
 
             CreateAndAddLabelBoxRow(this, lview.Id, "Calculated HTC Parameters");
 
             // This is separate from Temp_amb_definir above. This ambient temperature belongs to
             // the calculated HTC parameters, although both rows carry the same label.
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Ambient Temperature (" + su.temperature + ")", UnitsConverter.ConvertFromSI(su.temperature, profile.Temp_amb_estimar),
-                new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     if (IsValidDouble(arg3.Text))
                     {
                         profile.Temp_amb_estimar = UnitsConverter.ConvertToSI(su.temperature, double.Parse(arg3.Text));
                     }
-                }));
+                });
 
             // Same unit handling as the defined gradient above, but stored in
             // AmbientTemperatureGradient_EstimateHTC.
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Ambient Temperature Gradient (" + su.deltaT + "/" + su.distance + ")", UnitsConverter.ConvertFromSI(su.deltaT, profile.AmbientTemperatureGradient_EstimateHTC) / UnitsConverter.ConvertFromSI(su.distance, 1.0),
-               new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    if (IsValidDouble(arg3.Text))
                    {
                        profile.AmbientTemperatureGradient_EstimateHTC = UnitsConverter.ConvertToSI(su.deltaT, double.Parse(arg3.Text)) / UnitsConverter.ConvertToSI(su.distance, 1.0);
                    }
-               }));
+               });
 
             CreateAndAddCheckBoxRow(this, lview.Id, "Include Pipe Walls", profile.Incluir_paredes,
-               new Action<object, Android.Widget.CompoundButton.CheckedChangeEventArgs, CheckBox>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    profile.Incluir_paredes = arg2.IsChecked;
-               }));
+               });
 
             CreateAndAddCheckBoxRow(this, lview.Id, "Include Internal HTC", profile.Incluir_cti,
-               new Action<object, Android.Widget.CompoundButton.CheckedChangeEventArgs, CheckBox>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    profile.Incluir_cti = arg2.IsChecked;
-               }));
+               });
 
             CreateAndAddCheckBoxRow(this, lview.Id, "Include Insulation", profile.Incluir_isolamento,
-               new Action<object, Android.Widget.CompoundButton.CheckedChangeEventArgs, CheckBox>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    profile.Incluir_isolamento = arg2.IsChecked;
-               }));
+               });
 
             // Material is stored as the spinner position, so the order of pipeeditor_isolmaterial
             // must match the cases below.
             CreateAndAddSpinnerRow(this, lview.Id, "Insulation Material", this.Resources.GetStringArray(Resource.Array.pipeeditor_isolmaterial), profile.Material,
-                new Action<object, Android.Widget.AdapterView.ItemSelectedEventArgs, Android.Widget.Spinner>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     profile.Material = arg2.Position;
                     // Each listed material overwrites Condtermica with a preset in SI, the same
@@ -239,20 +239,20 @@ namespace LanleFen
                             profile.Condtermica = 0.08;
                             break;
                     }
-                }));
+                });
 
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Insulation Thickness (" + su.thickness + ")", UnitsConverter.ConvertFromSI(su.thickness, profile.Espessura),
-                   new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                   (arg1, arg2, arg3) =>
                    {
                        if (IsValidDouble(arg3.Text))
                        {
                            // Thickness is stored in SI and converted back only for display.
                            profile.Espessura = UnitsConverter.ConvertToSI(su.thickness, double.Parse(arg3.Text));
                        }
-                   }));
+                   });
 
             CreateAndAddTextBoxRow(this, lview.Id, nf, "User-Def. Thermal Cond. (" + su.thermalConductivity + ")", UnitsConverter.ConvertFromSI(su.thermalConductivity, profile.Condtermica),
-                  new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                  (arg1, arg2, arg3) =>
                   {
                       if (IsValidDouble(arg3.Text))
                       {
@@ -260,31 +260,31 @@ namespace LanleFen
                           // Whichever of the two changes last wins.
                           profile.Condtermica = UnitsConverter.ConvertToSI(su.thermalConductivity, double.Parse(arg3.Text));
                       }
-                  }));
+                  });
 
             CreateAndAddCheckBoxRow(this, lview.Id, "Include External HTC", profile.Incluir_cte,
-               new Action<object, Android.Widget.CompoundButton.CheckedChangeEventArgs, CheckBox>((arg1, arg2, arg3) =>
+               (arg1, arg2, arg3) =>
                {
                    profile.Incluir_cte = arg2.IsChecked;
-               }));
+               });
 
             CreateAndAddSpinnerRow(this, lview.Id, "External Environment", this.Resources.GetStringArray(Resource.Array.pipeeditor_extenv), profile.Meio,
-                new Action<object, Android.Widget.AdapterView.ItemSelectedEventArgs, Android.Widget.Spinner>((arg1, arg2, arg3) =>
+                (arg1, arg2, arg3) =>
                 {
                     // Meio stores the spinner position unchanged.
                     profile.Meio = arg2.Position;
-                }));
+                });
 
             // No unit conversion is applied. The value is shown and stored as typed, in m/s or m
             // as the label says, whatever unit system is selected.
             CreateAndAddTextBoxRow(this, lview.Id, nf, "Velocity/Deepness (m/s | m)", profile.Velocidade,
-                  new Action<object, TextChangedEventArgs, EditText>((arg1, arg2, arg3) =>
+                  (arg1, arg2, arg3) =>
                   {
                       if (IsValidDouble(arg3.Text))
                       {
                           profile.Velocidade = double.Parse(arg3.Text);
                       }
-                  }));
+                  });
 
         }
 
