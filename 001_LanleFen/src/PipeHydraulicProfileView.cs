@@ -16,7 +16,7 @@ namespace LanleFen
 {
     /// <summary>
     /// Editor for the sections of a PipeProfile. The Sections dictionary and the child views in
-    /// lview2 are kept in step on every add and remove.
+    /// sectionsLayout are kept in step on every add and remove.
     /// </summary>
     public class PipeHydraulicProfileView : LinearLayout
     {
@@ -73,8 +73,8 @@ namespace LanleFen
 
             // Holds only the section editors. It is added to lview after the two buttons, so
             // sections, including ones added later, appear below the buttons.
-            var lview2 = new LinearLayout(this.Context);
-            lview2.Orientation = Android.Widget.Orientation.Vertical;
+            var sectionsLayout = new LinearLayout(this.Context);
+            sectionsLayout.Orientation = Android.Widget.Orientation.Vertical;
 
             CreateAndAddLabelBoxRow(this, lview.Id, "PIPE SEGMENT - HYDRAULIC PROFILE EDITOR");
 
@@ -96,11 +96,11 @@ namespace LanleFen
                                 // removes only that dictionary entry and that view.
                                 alert.SetPositiveButton("Yes", (sender2, e2) => {
                                     profile.Sections.Remove(ps.Indice);
-                                    lview2.RemoveView(editor);
+                                    sectionsLayout.RemoveView(editor);
                     });
                                 alert.Create().Show();
                 };
-                lview2.AddView(editor);
+                sectionsLayout.AddView(editor);
             });
 
             CreateAndAddButtonRow(this, lview.Id, "Remove All Segments", (arg1, arg2, arg3) =>
@@ -111,12 +111,12 @@ namespace LanleFen
                 // Clears both the dictionary and the views so they stay matched.
                 alert.SetPositiveButton("Yes", (sender2, e2) => {
                     profile.Sections.Clear();
-                    lview2.RemoveAllViews();
+                    sectionsLayout.RemoveAllViews();
                 });
                 alert.Create().Show();
             });
 
-            lview.AddView(lview2);
+            lview.AddView(sectionsLayout);
 
             // Each existing section gets an editor, in the dictionary's enumeration order, with
             // the same remove confirmation as new ones.
@@ -130,11 +130,11 @@ namespace LanleFen
                     alert.SetNegativeButton("No", (sender2, e2) => { });
                     alert.SetPositiveButton("Yes", (sender2, e2) => {
                         profile.Sections.Remove(section.Indice);
-                        lview2.RemoveView(editor);
+                        sectionsLayout.RemoveView(editor);
                     });
                     alert.Create().Show();
                 };
-                lview2.AddView(editor);
+                sectionsLayout.AddView(editor);
             }
 
         }
