@@ -59,8 +59,7 @@ namespace LanleFen
 
             FocusableInTouchMode = true;
 
-			// -1 and -2 are MatchParent and WrapContent, with weight 1.
-			this.LayoutParameters = new LayoutParams(-1, -2, 1);
+			this.LayoutParameters = new LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent, 1);
 
             var l = new LinearLayout(this.Context);
             l.Orientation = Orientation.Vertical;
@@ -68,7 +67,7 @@ namespace LanleFen
             // Rows are placed by passing this ID to the Code.Shared helpers. The stage dialog uses
             // 1001 for its own layout.
             l.Id = 1000;
-			l.LayoutParameters = new LinearLayout.LayoutParams(-1, -2, 1);
+			l.LayoutParameters = new LinearLayout.LayoutParams(ViewGroup.LayoutParams.MatchParent, ViewGroup.LayoutParams.WrapContent, 1);
 
 			this.AddView(l);
 
@@ -160,17 +159,16 @@ namespace LanleFen
                 {
                     // Stage numbers shown are one-based. Pressure is shown in the user's unit and
                     // stored in SI; text that does not parse leaves P unchanged.
-                    EditText t = Code.Shared.CreateAndAddDoubleTextBoxRow(sv, l2.Id, stage.Name, nf, (column.Stages.IndexOf(stage) + 1).ToString(),
-                                  UnitsConverter.ConvertFromSI(su.pressure, stage.P), (arg10, arg20, arg30) => stage.Name = arg30.Text,
-                                  (arg11, arg22, arg33) =>
+                    tlist.Add(Code.Shared.CreateAndAddDoubleTextBoxRow(sv, l2.Id, stage.Name, nf, (column.Stages.IndexOf(stage) + 1).ToString(),
+                                  UnitsConverter.ConvertFromSI(su.pressure, stage.P), (arg1x, arg2x, arg3x) => stage.Name = arg3x.Text,
+                                  (arg1x, arg2x, arg3x) =>
                                   {
-                                      if (Code.Shared.IsValidDouble(arg33.Text)) stage.P = UnitsConverter.ConvertToSI(su.pressure, Double.Parse(arg33.Text));
+                                      if (Code.Shared.IsValidDouble(arg3x.Text)) stage.P = UnitsConverter.ConvertToSI(su.pressure, Double.Parse(arg3x.Text));
                                   }
-                              );
-                    tlist.Add(t);
+                              ));
                 }
 
-                Code.Shared.CreateAndAddButtonRow(sv, l2.Id, "Interpolate Pressures", (arg1a, arg2a, arg3a) =>
+                Code.Shared.CreateAndAddButtonRow(sv, l2.Id, "Interpolate Pressures", (arg1x, arg2x, arg3x) =>
                 {
                     var start = tlist[0].Text.ToDoubleFromCurrent();
                     var end = tlist[tlist.Count - 1].Text.ToDoubleFromCurrent();
@@ -414,18 +412,13 @@ namespace LanleFen
 
             Code.Shared.CreateAndAddLabelBoxRow(this, lID, "INITIAL ESTIMATES");
 
-            string hint = "This feature allows you to override the initial estimates for temperature, flow and composition profiles in order to facilitate convergence.\nSeparate the values with spaces, using the same order as in the header.";
-
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "This feature allows you to override the initial estimates for temperature, flow and composition profiles in order to facilitate convergence.\nSeparate the values with spaces, using the same order as in the header.");
 
             Code.Shared.CreateAndAddDescriptionRow(this, lID, "");
 
-            hint = "Current Temmperature Units: " + su.temperature;
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
-            hint = "Current Molar Flow Units: " + su.molarflow;
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
-            hint = "Phase Composition (Liquid/Vapor/Liquid2) in Molar Fractions.";
-            Code.Shared.CreateAndAddDescriptionRow(this, lID, hint);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Current Temmperature Units: " + su.temperature);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Current Molar Flow Units: " + su.molarflow);
+            Code.Shared.CreateAndAddDescriptionRow(this, lID, "Phase Composition (Liquid/Vapor/Liquid2) in Molar Fractions.");
 
             Code.Shared.CreateAndAddCheckBoxRow(this, lID, "Override Temperature Estimates", column.UseTemperatureEstimates, (o, e, sender) =>
             {
@@ -470,9 +463,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta1.Text.Split('\n');
+                    var lines = ta1.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {
@@ -517,9 +510,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta2.Text.Split('\n');
+                    var lines = ta2.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {
@@ -564,9 +557,9 @@ namespace LanleFen
             {
                 try
                 {
-                    var val = ta3.Text.Split('\n');
+                    var lines = ta3.Text.Split('\n');
                     i = 0;
-                    foreach (var s in val)
+                    foreach (var s in lines)
                     {
                         if (i > 0 && i <= N)
                         {

@@ -16,7 +16,7 @@ namespace LanleFen
 {
     /// <summary>
     /// Editor for the sections of a PipeProfile. The Sections dictionary and the child views in
-    /// lview2 are kept in step on every add and remove.
+    /// sectionsLayout are kept in step on every add and remove.
     /// </summary>
     public class PipeHydraulicProfileView : LinearLayout
     {
@@ -39,10 +39,10 @@ namespace LanleFen
             Initialize();
         }
 
-        public PipeHydraulicProfileView(Context context, IFlowsheet fs, PipeProfile sec) : base(context)
+        public PipeHydraulicProfileView(Context context, IFlowsheet fs, PipeProfile prof) : base(context)
         {
             flowsheet = fs;
-            profile = sec;
+            profile = prof;
 
             Initialize();
         }
@@ -73,12 +73,12 @@ namespace LanleFen
 
             // Holds only the section editors. It is added to lview after the two buttons, so
             // sections, including ones added later, appear below the buttons.
-            var lview2 = new LinearLayout(this.Context);
-            lview2.Orientation = Android.Widget.Orientation.Vertical;
+            var sectionsLayout = new LinearLayout(this.Context);
+            sectionsLayout.Orientation = Android.Widget.Orientation.Vertical;
 
             CreateAndAddLabelBoxRow(this, lview.Id, "PIPE SEGMENT - HYDRAULIC PROFILE EDITOR");
 
-            CreateAndAddButtonRow(this, lview.Id, "Add Segment", new Action<object, EventArgs, Android.Widget.Button>((arg1, arg2, arg3) =>
+            CreateAndAddButtonRow(this, lview.Id, "Add Segment", (arg1, arg2, arg3) =>
             {
                 // A new section takes the last key plus one, or 1 when there are none, so keys 1,
                 // 2 and 5 give 6. Defaults are 10 increments, length 1.0 and quantity 1.
@@ -96,14 +96,14 @@ namespace LanleFen
                                 // removes only that dictionary entry and that view.
                                 alert.SetPositiveButton("Yes", (sender2, e2) => {
                                     profile.Sections.Remove(ps.Indice);
-                                    lview2.RemoveView(editor);
+                                    sectionsLayout.RemoveView(editor);
                     });
                                 alert.Create().Show();
                 };
-                lview2.AddView(editor);
-            }));
+                sectionsLayout.AddView(editor);
+            });
 
-            CreateAndAddButtonRow(this, lview.Id, "Remove All Segments", new Action<object, EventArgs, Android.Widget.Button>((arg1, arg2, arg3) =>
+            CreateAndAddButtonRow(this, lview.Id, "Remove All Segments", (arg1, arg2, arg3) =>
             {
                 Android.App.AlertDialog.Builder alert = new Android.App.AlertDialog.Builder(this.Context);
                 alert.SetMessage("Remove all segments?");
@@ -111,12 +111,12 @@ namespace LanleFen
                 // Clears both the dictionary and the views so they stay matched.
                 alert.SetPositiveButton("Yes", (sender2, e2) => {
                     profile.Sections.Clear();
-                    lview2.RemoveAllViews();
+                    sectionsLayout.RemoveAllViews();
                 });
                 alert.Create().Show();
-            }));
+            });
 
-            lview.AddView(lview2);
+            lview.AddView(sectionsLayout);
 
             // Each existing section gets an editor, in the dictionary's enumeration order, with
             // the same remove confirmation as new ones.
@@ -130,11 +130,11 @@ namespace LanleFen
                     alert.SetNegativeButton("No", (sender2, e2) => { });
                     alert.SetPositiveButton("Yes", (sender2, e2) => {
                         profile.Sections.Remove(section.Indice);
-                        lview2.RemoveView(editor);
+                        sectionsLayout.RemoveView(editor);
                     });
                     alert.Create().Show();
                 };
-                lview2.AddView(editor);
+                sectionsLayout.AddView(editor);
             }
 
         }
