@@ -161,6 +161,8 @@ namespace LanleFen
 				// Number of intervals, not points. For example, points 5, limits 300 and 400 gives
 				// 300, 325, 350, 375, 400; one point gives 300 alone.
 				var iv1np = mycase.iv1.points - 1;
+				// The sweep's divisor, never 0.
+				var iv1intervals = Math.Max (iv1np, 1);
 				var iv1id = mycase.iv1.objectID;
 				var iv1prop = mycase.iv1.propID;
 				// The dependent variables as the run starts, so rows added or removed meanwhile
@@ -177,7 +179,7 @@ namespace LanleFen
 					var iv1val0 = (double)(flowsheet.SimulationObjects [iv1id].GetPropertyValue (iv1prop));
 					try {
 					for(int i=0; i<=iv1np; i++){
-						var iv1val = iv1ll + i * (iv1ul - iv1ll) / Math.Max (iv1np, 1);
+						var iv1val = iv1ll + i * (iv1ul - iv1ll) / iv1intervals;
 						flowsheet.SimulationObjects [iv1id].SetPropertyValue (iv1prop, iv1val);		
 						((MainActivity)this.Context).SolveFlowsheet(true);
 						var dresults = new List<double>();
@@ -222,7 +224,7 @@ namespace LanleFen
 							var data = new double[iv1np + 1][];
 							for(int i = 0; i < iv1np + 1; i++){
 								data[i] = new double[mycase.results[i].Length + 1];
-								data[i][0] = iv1ll +i*(iv1ul-iv1ll)/Math.Max (iv1np, 1);
+								data[i][0] = iv1ll +i*(iv1ul-iv1ll)/iv1intervals;
 								data[i][0] = UnitsConverter.ConvertFromSI(mycase.iv1.unit, data[i][0]);
 								str.Append (data[i][0].ToString(nf));
 
