@@ -344,7 +344,17 @@ namespace LanleFen
                                 // A file holding JSON null deserializes to null and is skipped; one that fails to
                                 // deserialize shows the error.
                                 if (t.Exception != null)
-                                    ((Activity)this.Context).RunOnUiThread(() => { var alert = new AlertDialog.Builder(this.Context); alert.SetMessage(t.Exception.Message.ToString()); alert.SetIcon(Resource.Drawable.ic_warning_black_24dp); alert.SetTitle("Error"); alert.SetPositiveButton("OK", (sender, e) => { }); alert.Create().Show(); });
+                                {
+                                    ((Activity)this.Context).RunOnUiThread(() =>
+                                    {
+                                        var alert = new AlertDialog.Builder(this.Context);
+                                        alert.SetMessage(t.Exception.Message.ToString());
+                                        alert.SetIcon(Resource.Drawable.ic_warning_black_24dp);
+                                        alert.SetTitle("Error");
+                                        alert.SetPositiveButton("OK", (sender, e) => { });
+                                        alert.Create().Show();
+                                    });
+                                }
                                 else if (t.Result != null)
                                 {
                                     // A compound whose Name already exists is dropped without a
